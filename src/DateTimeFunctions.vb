@@ -542,7 +542,7 @@ Public Class DateTimeFunctions
         Else
             sDate = Year(DateToConvert).ToString + _
             Month(DateToConvert).ToString.PadLeft(2, "0") + _
-            Day(DateToConvert).ToString.PadLeft(2, "0")
+            DateAndTime.Day(DateToConvert).ToString.PadLeft(2, "0")
 
             Return Val(sDate)
         End If

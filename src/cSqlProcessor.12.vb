@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 
 Imports Fenbenex.AllCommon
-Imports Fenbenex.AllCommon.TrxEnums
+Imports Fenbenex.AllSystem.TrxEnums
 
 Partial Public Class cSqlProcessor
 

@@ -17,7 +17,7 @@ Partial Public Class cSqlProcessor
     ''' "ReturnValues :". A SystemType other than Macola, SAP or HANA returns 0 and leaves the
     ''' dataset and flags untouched.
     ''' </summary>
-    Public Overloads Function ReturnValues(ByVal oCmdObject As System.Data.SqlClient.SqlCommand, ByVal bInTransaction As Boolean, ByRef oRntDataset As DataSet, ByRef bRtnRecordsFound As Boolean, ByRef sRtnErrMsg As String) As Integer
+    Public Function ReturnValues(ByVal oCmdObject As System.Data.SqlClient.SqlCommand, ByVal bInTransaction As Boolean, ByRef oRntDataset As DataSet, ByRef bRtnRecordsFound As Boolean, ByRef sRtnErrMsg As String) As Integer
         Dim iRetVal As Integer
 
         Dim oda As System.Data.SqlClient.SqlDataAdapter

@@ -1,0 +1,17 @@
+#!/usr/bin/env bash
+# Builds the library, its stand-ins and its tests, starts the SQL Server stand-in on a fresh data
+# folder, runs the tests under Xvfb (forms need a display), then stops the stand-in.
+set -eu
+cd "$(dirname "$0")"
+dotnet build tests/Tests.vbproj -c Release -nologo -v q
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+server=""
+if [ -f stubs/SqlServer/SqlServer.vbproj ]; then
+  dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
+  data=$(mktemp -d)
+  dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" > "$data.log" 2>&1 &
+  server=$!
+  trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
+  for i in $(seq 1 60); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.5; done
+fi
+xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Release/net48/Tests.dll -parallel none
