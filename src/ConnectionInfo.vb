@@ -882,7 +882,7 @@ Imports SAPbobsCOM
     ''' paths in OpenFenbenexConnection, Parameters and Dispose.
     ''' </summary>
     Private c_SystemType As TrxEnums.SystemType = TrxEnums.SystemType.Macola
-    Private c_SAPDBType As TrxEnums.SAPDBType
+    Private c_SAPDBType As TrxEnums.SAPDBType = TrxEnums.SAPDBType.Undefined
     Private c_oSAPUserTables As New cSAPUserTables
 
 #End Region

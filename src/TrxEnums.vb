@@ -136,6 +136,18 @@ Public Class TrxEnums
         MSSQL2012
         MSSQL2014
         MSSQL2016
+        ''' <summary>
+        ''' Not yet known. -1, so the members above keep their numbers (HANADB stays 0).
+        ''' </summary>
+        Undefined = -1
+    End Enum
+
+    ''' <summary>
+    ''' The result of TrxCommon's Integer functions.
+    ''' </summary>
+    Public Enum ReturnCode
+        Successful = 0
+        Failure = -1
     End Enum
 
     Public Enum Action

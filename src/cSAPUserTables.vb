@@ -103,7 +103,7 @@ Implements IDisposable
     Private c_iTrx_id As Integer = 0
     Private c_oADOConnection As New SqlClient.SqlConnection
     Private c_oHANAConnection As Object
-    Private c_SAPDBType As TrxEnums.SAPDBType
+    Private c_SAPDBType As TrxEnums.SAPDBType = TrxEnums.SAPDBType.Undefined
     Private c_oSystemType As TrxEnums.SystemType = TrxEnums.SystemType.Macola
     Private trxCommon As New TrxCommon
 

@@ -19,7 +19,7 @@ Partial Public Class cSqlProcessor
 
     '*** BEGIN Implemented Methods
 
-    Private g_oSAPDBType As TrxEnums.SAPDBType
+    Private g_oSAPDBType As TrxEnums.SAPDBType = TrxEnums.SAPDBType.Undefined
     Private g_oSQLTransaction As SqlClient.SqlTransaction
     Private g_oSAPCompany As SAPbobsCOM.Company
     Private g_eSystemType As TrxEnums.SystemType
