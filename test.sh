@@ -2,6 +2,7 @@
 # Builds the library, its stand-ins and its tests, starts the SQL Server stand-in on a fresh data
 # folder, runs the tests under Xvfb (forms need a display), then stops the stand-in.
 set -eu
+export MONO_IOMAP=all  # the library builds paths with backslashes
 cd "$(dirname "$0")"
 dotnet build tests/Tests.vbproj -c Release -nologo -v q
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
