@@ -9,10 +9,7 @@ Namespace DevExpress.XtraBars
     End Enum
 
     Public Enum BarDockStyle
-        None
-        Left
         Top
-        Right
         Bottom
     End Enum
 
@@ -74,7 +71,7 @@ Namespace DevExpress.XtraBars
             f_oItem = oItem
         End Sub
 
-        Public ReadOnly Property Item As BarItem
+        Friend ReadOnly Property Item As BarItem
             Get
                 Return f_oItem
             End Get

@@ -10,7 +10,6 @@ Imports DevExpress.XtraEditors.Repository
 Namespace DevExpress.XtraEditors
 
     Public Enum LabelAutoSizeMode
-        None
         [Default]
         Horizontal
         Vertical
@@ -65,10 +64,6 @@ Namespace DevExpress.XtraEditors
 
         Public Shared Function Show(sText As String) As DialogResult
             Return MessageBox.Show(sText)
-        End Function
-
-        Public Shared Function Show(sText As String, sCaption As String) As DialogResult
-            Return MessageBox.Show(sText, sCaption)
         End Function
 
         Public Shared Function Show(sText As String, sCaption As String, eButtons As MessageBoxButtons) As DialogResult

@@ -10,11 +10,7 @@ Namespace DevExpress.XtraEditors.Controls
         [Default]
         NoBorder
         Simple
-        Flat
-        HotFlat
         UltraFlat
-        Style3D
-        Office2003
     End Enum
 
     Public Enum ButtonPredefines
@@ -53,18 +49,19 @@ Namespace DevExpress.XtraEditors.Controls
             EnableImageTransparency = bEnableImageTransparency
         End Sub
 
-        Public Property Kind As ButtonPredefines
-        Public Property Caption As String = ""
-        Public Property Width As Integer = -1
-        Public Property IsLeft As Boolean
-        Public Property ImageLocation As ImageLocation
-        Public Property Image As Image
-        Public Property Shortcut As KeyShortcut
-        Public Property Appearance As AppearanceObject
-        Public Property ToolTip As String = ""
-        Public Property Tag As Object
-        Public Property SuperTip As SuperToolTip
-        Public Property EnableImageTransparency As Boolean
+        ' Kept as given; the edit shows kind, caption, width, side, image and tool tip.
+        Friend Kind As ButtonPredefines
+        Friend Caption As String = ""
+        Friend Width As Integer = -1
+        Friend IsLeft As Boolean
+        Friend ImageLocation As ImageLocation
+        Friend Image As Image
+        Friend Shortcut As KeyShortcut
+        Friend Appearance As AppearanceObject
+        Friend ToolTip As String = ""
+        Friend Tag As Object
+        Friend SuperTip As SuperToolTip
+        Friend EnableImageTransparency As Boolean
 
         Public Property Enabled As Boolean
             Get
@@ -148,7 +145,7 @@ Namespace DevExpress.XtraEditors.Controls
 
         Public Property Description As String = ""
         Public Property Value As Object
-        Public Property ImageIndex As Integer = -1
+        Friend ImageIndex As Integer = -1
 
         Public Overrides Function ToString() As String
             Return Description

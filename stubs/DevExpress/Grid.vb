@@ -121,7 +121,7 @@ Namespace DevExpress.XtraGrid
     Public Class GridColumnSummaryItem
         Inherits GridSummaryItem
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
         Public Sub New(eSummaryType As SummaryItemType)
@@ -212,7 +212,7 @@ Namespace DevExpress.XtraGrid.Columns
             End Set
         End Property
 
-        Public Property GroupIndex As Integer
+        Friend Property GroupIndex As Integer
             Get
                 Return f_iGroupIndex
             End Get
@@ -286,7 +286,6 @@ Namespace DevExpress.XtraGrid.Views.Base
         Public Property DisplayText As String
         Public ReadOnly Property Graphics As Graphics
         Public ReadOnly Property Bounds As Rectangle
-        Public ReadOnly Property Appearance As New AppearanceObject
         ''' <summary>Set by a handler that drew the cell itself.</summary>
         Public Property Handled As Boolean
     End Class

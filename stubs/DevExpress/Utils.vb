@@ -12,17 +12,15 @@ Namespace DevExpress.Utils
     End Enum
 
     Public Enum HorzAlignment
-        [Default] = 0
-        Near = 1
-        Center = 2
-        Far = 3
+        [Default]
+        Near
+        Far
     End Enum
 
     Public Enum VertAlignment
-        [Default] = 0
-        Top = 1
-        Center = 2
-        Bottom = 3
+        [Default]
+        Top
+        Center
     End Enum
 
     Public Class TextOptions
@@ -52,8 +50,8 @@ Namespace DevExpress.Utils
 
         ' The label alignment that these options give, top-left when nothing is set.
         Friend Function ToContentAlignment() As ContentAlignment
-            Dim iCol As Integer = If(f_eHAlignment = HorzAlignment.Center, 1, If(f_eHAlignment = HorzAlignment.Far, 2, 0))
-            Dim iRow As Integer = If(f_eVAlignment = VertAlignment.Center, 1, If(f_eVAlignment = VertAlignment.Bottom, 2, 0))
+            Dim iCol As Integer = If(f_eHAlignment = HorzAlignment.Far, 2, 0)
+            Dim iRow As Integer = If(f_eVAlignment = VertAlignment.Center, 1, 0)
             Return CType(1 << (iRow * 4 + iCol), ContentAlignment)
         End Function
     End Class
@@ -285,17 +283,11 @@ Namespace DevExpress.Utils
     End Class
 
     Public Class KeyShortcut
-        Private ReadOnly f_eKey As Keys
+        Friend ReadOnly Key As Keys
 
         Public Sub New(eKey As Keys)
-            f_eKey = eKey
+            Key = eKey
         End Sub
-
-        Public ReadOnly Property Key As Keys
-            Get
-                Return f_eKey
-            End Get
-        End Property
     End Class
 
     Public MustInherit Class BaseToolTipItem
@@ -613,11 +605,8 @@ End Namespace
 Namespace DevExpress.LookAndFeel
 
     Public Enum LookAndFeelStyle
-        Flat = 0
-        UltraFlat = 1
-        Style3D = 2
-        Office2003 = 3
-        Skin = 4
+        Skin
+        UltraFlat
     End Enum
 
     ''' <summary>Skin settings. WinForms has no skins, so they are kept for the caller to read.</summary>
