@@ -10,6 +10,7 @@ Imports DevExpress.XtraEditors.Repository
 Namespace DevExpress.XtraEditors
 
     Public Enum LabelAutoSizeMode
+        None
         [Default]
         Horizontal
         Vertical
@@ -324,6 +325,7 @@ Namespace DevExpress.XtraEditors
         Protected Overridable Sub OnPropertiesChanged()
             [ReadOnly] = Repository.ReadOnly
             If Repository.MaxLength > 0 Then MaxLength = Repository.MaxLength
+            PasswordChar = Repository.PasswordChar
             MyBase.BorderStyle = If(Repository.BorderStyle = BorderStyles.NoBorder, System.Windows.Forms.BorderStyle.None, System.Windows.Forms.BorderStyle.Fixed3D)
             Repository.ApplyTo(Me)
         End Sub
