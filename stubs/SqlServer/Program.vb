@@ -1,0 +1,48 @@
+' Stand-in for Microsoft SQL Server, for the tests and the example (not the real server): a small TDS
+' server that keeps each database in a SQLite file and answers Mono's / .NET's System.Data.SqlClient.
+' Start: dotnet run --project stubs/SqlServer -- --data <folder> [--port N] [--lock-timeout MS]
+' The port also comes from SQLSTANDIN_PORT (the option wins); it listens on 127.0.0.1 only.
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+Module Program
+    Function Main(args As String()) As Integer
+        Dim dataDir As String = Environment.GetEnvironmentVariable("SQLSTANDIN_DATA")
+        Dim port = 1433
+        Dim envPort = Environment.GetEnvironmentVariable("SQLSTANDIN_PORT")
+        If Not String.IsNullOrEmpty(envPort) Then port = Integer.Parse(envPort)
+        Dim lockTimeout = 5000
+        Dim i = 0
+        While i < args.Length
+            Select Case args(i)
+                Case "--data" : i += 1 : dataDir = args(i)
+                Case "--port" : i += 1 : port = Integer.Parse(args(i))
+                Case "--lock-timeout" : i += 1 : lockTimeout = Integer.Parse(args(i))
+                Case "--trace" : Session.Verbose = True
+                Case Else
+                    Console.Error.WriteLine("usage: SqlServer --data <folder> [--port N] [--lock-timeout MS] [--trace]")
+                    Return 2
+            End Select
+            i += 1
+        End While
+        If String.IsNullOrEmpty(dataDir) Then
+            Console.Error.WriteLine("usage: SqlServer --data <folder> [--port N] [--lock-timeout MS] [--trace]")
+            Return 2
+        End If
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+        Values.Ansi = Encoding.GetEncoding(1252)
+        Server.Instance = New Server(dataDir) With {.LockTimeoutMs = lockTimeout}
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:" & port & ", data in " & Server.Instance.DataDir)
+        While True
+            Dim client = listener.AcceptTcpClient()
+            client.NoDelay = True
+            Dim s As New Session(client, Server.Instance)
+            Dim th As New Threading.Thread(AddressOf s.Run) With {.IsBackground = True, .Name = "session " & s.Spid}
+            th.Start()
+        End While
+        Return 0
+    End Function
+End Module
