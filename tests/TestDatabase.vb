@@ -1,0 +1,92 @@
+Imports System.Data.SqlClient
+Imports System.IO
+
+''' <summary>
+''' Test data on the SQL Server stand-in that test.sh starts: the product's schema scripts (src/Schema)
+''' make the Fenbenex catalog, msllockdb and each company database; the few ERP tables a test needs
+''' are made here as test data. FenbeNexLicense stays without rows.
+''' </summary>
+Public Module TestDatabase
+
+    Public Const Server As String = "localhost"
+    Private ReadOnly c_oLock As New Object
+    Private c_bReady As Boolean
+
+    ''' <summary>Runs SQL on a database of the stand-in; values go in as @p0, @p1 ...</summary>
+    Public Function Exec(ByVal sDatabase As String, ByVal sSql As String, ByVal ParamArray oValues() As Object) As Integer
+        Using oCon As New SqlConnection(ConnectionString(sDatabase)), oCmd As New SqlCommand(sSql, oCon)
+            AddValues(oCmd, oValues)
+            oCon.Open()
+            Return oCmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Public Function Scalar(ByVal sDatabase As String, ByVal sSql As String, ByVal ParamArray oValues() As Object) As Object
+        Using oCon As New SqlConnection(ConnectionString(sDatabase)), oCmd As New SqlCommand(sSql, oCon)
+            AddValues(oCmd, oValues)
+            oCon.Open()
+            Return oCmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Public Function Table(ByVal sDatabase As String, ByVal sSql As String, ByVal ParamArray oValues() As Object) As DataTable
+        Using oCon As New SqlConnection(ConnectionString(sDatabase)), oCmd As New SqlCommand(sSql, oCon)
+            AddValues(oCmd, oValues)
+            Dim oTable As New DataTable
+            Using oAdapter As New SqlDataAdapter(oCmd)
+                oAdapter.Fill(oTable)
+            End Using
+            Return oTable
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The Fenbenex catalog and msllockdb, once per run, with the login the library's security check
+    ''' looks for (wisysuser).
+    ''' </summary>
+    Public Sub EnsureCatalog()
+        SyncLock c_oLock
+            If c_bReady Then Return
+            Exec("master", "IF NOT EXISTS (select name from master..syslogins where name = 'wisysuser') CREATE LOGIN wisysuser WITH PASSWORD = 'x'")
+            CreateDatabase("Fenbenex", "FenbenexCatalog.sql")
+            CreateDatabase("msllockdb", "MslLockDb.sql")
+            c_bReady = True
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' A Macola 7.x company database: the product's ws* tables and Macola's compfile_sql with its one
+    ''' row (comp_key_1 = 1). Made once; later calls find it.
+    ''' </summary>
+    Public Function MacolaCompany(ByVal sDatabase As String) As String
+        EnsureCatalog()
+        SyncLock c_oLock
+            If CreateDatabase(sDatabase, "CompanyDatabase.sql") Then
+                Exec(sDatabase, "CREATE TABLE compfile_sql (comp_key_1 int, display_name varchar(40), comp_no_of_dec smallint, " &
+                     "Uses_im_fg char(1), Uses_oe_fg char(1), Uses_po_fg char(1), Uses_ar_fg char(1), Uses_ap_fg char(1), Uses_gl_fg char(1))")
+                Exec(sDatabase, "insert into compfile_sql values (1, @p0, 4, 'Y', 'Y', 'N', 'Y', 'Y', 'N')", sDatabase & " Company")
+            End If
+        End SyncLock
+        Return sDatabase
+    End Function
+
+    ''' <summary>Creates the database from a schema script and maps wisysuser into it; False when it was there.</summary>
+    Private Function CreateDatabase(ByVal sDatabase As String, ByVal sScript As String) As Boolean
+        If CInt(Scalar("master", "select count(*) from master..sysdatabases where name = @p0", sDatabase)) > 0 Then Return False
+        Exec("master", "CREATE DATABASE [" & sDatabase & "]")
+        Exec(sDatabase, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", sScript)))
+        Exec(sDatabase, "CREATE USER wisysuser FOR LOGIN wisysuser")
+        Return True
+    End Function
+
+    Private Function ConnectionString(ByVal sDatabase As String) As String
+        Return "data source=" & Server & ";initial catalog=" & sDatabase & ";user id=sa;password=x;pooling=false"
+    End Function
+
+    Private Sub AddValues(ByVal oCmd As SqlCommand, ByVal oValues() As Object)
+        For i As Integer = 0 To oValues.Length - 1
+            oCmd.Parameters.AddWithValue("@p" & i, If(oValues(i), DBNull.Value))
+        Next
+    End Sub
+
+End Module
