@@ -50,9 +50,10 @@ Namespace SQLDMO
     End Class
 
     ''' <summary>
-    ''' Connect signs in to the server (SqlClient; Windows authentication when LoginSecure, else
-    ''' Login / Password) and fails as the sign-in fails. HostName is the client workstation's name
-    ''' that the connection gives the server.
+    ''' Connect signs in to the server through SqlClient and fails as the sign-in fails: with Login /
+    ''' Password, or when LoginSecure as the current user (Environment.UserName, no password), as
+    ''' Windows authentication is not to be had here. HostName is the client workstation's name that
+    ''' the connection gives the server.
     ''' </summary>
     <ComVisible(True), ProgId("SQLDMO.SQLServer")>
     Public Class SQLServer
@@ -65,7 +66,7 @@ Namespace SQLDMO
             oBuilder.DataSource = If(ServerName Is Nothing, "(local)", CStr(ServerName))
             oBuilder.WorkstationID = HostName
             If LoginSecure Then
-                oBuilder.IntegratedSecurity = True
+                oBuilder.UserID = Environment.UserName
             Else
                 oBuilder.UserID = If(Login Is Nothing, "", CStr(Login))
                 oBuilder.Password = If(Password Is Nothing, "", CStr(Password))
