@@ -512,7 +512,7 @@ Partial Public Class cSqlProcessor
             Return -1
         Finally
             ' Release Objects
-            If objRecordSet IsNot Nothing Then
+            If objRecordSet IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(objRecordSet) Then
                 Runtime.InteropServices.Marshal.FinalReleaseComObject(objRecordSet)
             End If
         End Try
