@@ -145,4 +145,11 @@ Public Class frmNewServer
   Private Sub frmNewServer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
   End Sub
 
+  ''' <summary>
+  ''' SpinAnimation calls this back through Invoke: the form that owns its busy window.
+  ''' </summary>
+  Public Function WhoAmI() As Object
+    Return Me
+  End Function
+
 End Class
