@@ -329,6 +329,7 @@ Namespace DevExpress.XtraEditors
         Protected Overridable Sub OnPropertiesChanged()
             [ReadOnly] = Repository.ReadOnly
             If Repository.MaxLength > 0 Then MaxLength = Repository.MaxLength
+            PasswordChar = Repository.PasswordChar
             MyBase.BorderStyle = If(Repository.BorderStyle = BorderStyles.NoBorder, System.Windows.Forms.BorderStyle.None, System.Windows.Forms.BorderStyle.Fixed3D)
             Repository.ApplyTo(Me)
         End Sub

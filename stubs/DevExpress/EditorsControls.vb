@@ -285,6 +285,17 @@ Namespace DevExpress.XtraEditors.Repository
     Public Class RepositoryItemTextEdit
         Inherits RepositoryItem
         Private f_iMaxLength As Integer
+        Private f_cPasswordChar As Char
+
+        Public Property PasswordChar As Char
+            Get
+                Return f_cPasswordChar
+            End Get
+            Set(value As Char)
+                f_cPasswordChar = value
+                OnPropertiesChanged()
+            End Set
+        End Property
 
         Public Property MaxLength As Integer
             Get
