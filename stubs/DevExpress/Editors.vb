@@ -101,6 +101,27 @@ Namespace DevExpress.XtraEditors
                 Return f_oAppearance
             End Get
         End Property
+
+        ''' <summary>
+        ''' On .NET a modal form closes after the Click handlers have run; Mono's Button closes it
+        ''' (FormClosing) as it sets the form's DialogResult, before them. The handlers run first
+        ''' here, so that what they set (frmCompanyLogin's selection) is there when FormClosing looks.
+        ''' </summary>
+        Protected Overrides Sub OnClick(e As EventArgs)
+            Dim eResult As DialogResult = DialogResult
+            Dim oForm As Form = FindForm()
+            If eResult = DialogResult.None OrElse oForm Is Nothing Then
+                MyBase.OnClick(e)
+                Return
+            End If
+            DialogResult = DialogResult.None
+            Try
+                MyBase.OnClick(e)
+            Finally
+                DialogResult = eResult
+            End Try
+            If oForm.Visible AndAlso oForm.DialogResult = DialogResult.None Then oForm.DialogResult = eResult
+        End Sub
     End Class
 
     ''' <summary>A Label; AutoSizeMode Default/Horizontal size it to its text, Vertical keeps the width
