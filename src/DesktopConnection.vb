@@ -937,7 +937,7 @@ Public Class DesktopConnection
                     If DialogResult = Windows.Forms.DialogResult.OK Then
                         c_sDatabase = oFrm.cmbDataBases.Text
                         c_sServerName = oFrm.cmbServers.Text
-                        c_sFenbenexUser = oFrm.txtFenbenexPassword.Text
+                        c_sFenbenexUser = oFrm.txtFenbenexUser.Text
 
                         sRtnErrMsg = ""
                         iRtn = ReadSettingsTableForSqlUserAndPassword(sRtnErrMsg)

@@ -92,8 +92,8 @@ Public Class License
     End Function
 
     ''' <summary>
-    ''' Inserts one wsUsers row. Columns listed in the statement but given no parameter here depend
-    ''' on how ProcessSQL handles missing parameters.
+    ''' Inserts one wsUsers row. The columns the caller gives no value for are written empty (NULL),
+    ''' the flags False, and the last change is the creation.
     ''' </summary>
     Public Function WriteNewWsUserRecord(ByVal sUserName As String, ByVal sFullName As String, eSecurityLevel As UserSecurityLevel, sCreatedBy As String, ByRef sRtnErrMsg As String) As Integer
         Dim iRtnCode As Integer
@@ -158,6 +158,14 @@ Public Class License
             g_objSqlCmd.Parameters.Add("@CreatedBy", SqlDbType.VarChar, 50).Value = sCreatedBy
             ' Date.Today stores the date with a midnight time.
             g_objSqlCmd.Parameters.Add("@CreatedDate", SqlDbType.DateTime, 8).Value = Date.Today
+            g_objSqlCmd.Parameters.Add("@DomainUserName", SqlDbType.VarChar, 50).Value = DBNull.Value
+            g_objSqlCmd.Parameters.Add("@Password", SqlDbType.VarChar, 255).Value = DBNull.Value
+            g_objSqlCmd.Parameters.Add("@UserImage", SqlDbType.VarBinary, -1).Value = DBNull.Value
+            For Each sFlag As String In {"@UseADforPassword", "@IsAMUser", "@IsAEUser", "@IsAWUser", "@BlockAccess"}
+                g_objSqlCmd.Parameters.Add(sFlag, SqlDbType.Bit).Value = False
+            Next
+            g_objSqlCmd.Parameters.Add("@LastModifiedBy", SqlDbType.VarChar, 50).Value = sCreatedBy
+            g_objSqlCmd.Parameters.Add("@LastModifiedDate", SqlDbType.DateTime, 8).Value = Date.Today
 
             Dim lSuppliedSeed As Integer = 0
             Dim lRecordsChanged As Integer = 0
