@@ -2204,7 +2204,6 @@ Public Class DesktopConnection
         oFrm.DatabaseVersion = sDatabaseVersion.Trim
         oFrm.DatabaseBuild = sDatabaseBuild.Trim
 
-        oFrm.OverSeatCountMode = frmAbout.OverCountLimitType.SeatCount
         oFrm.AssignDataTableForUsers(dtAllUsers)
         oFrm.AssignDataTableForLicense(dtLicense)
         oFrm.SetFormValues(sAppName, sApplicationPath)
@@ -2358,6 +2357,7 @@ Public Class DesktopConnection
             dtRtn = New DataTable
 
             oAdapter.Fill(dtRtn)
+            rtnData = dtRtn
             dtRtnAllUsers = dtRtn
 
         Catch ex As Exception
