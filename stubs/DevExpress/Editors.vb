@@ -103,24 +103,29 @@ Namespace DevExpress.XtraEditors
         End Property
 
         ''' <summary>
-        ''' On .NET a modal form closes after the Click handlers have run; Mono's Button closes it
-        ''' (FormClosing) as it sets the form's DialogResult, before them. The handlers run first
-        ''' here, so that what they set (frmCompanyLogin's selection) is there when FormClosing looks.
+        ''' On .NET a button hands the form its DialogResult and the modal form closes after the Click
+        ''' handlers have run; Mono's Form closes (FormClosing) as soon as it is given the result,
+        ''' before them. Here the form gets the result as on .NET (Mono's field, no close), the
+        ''' handlers run, then the form is closed with the result it has: what the handlers set is
+        ''' there when FormClosing looks (frmCompanyLogin's selection), and a handler's Close() keeps
+        ''' the result (frmNewServer's OK).
         ''' </summary>
         Protected Overrides Sub OnClick(e As EventArgs)
             Dim eResult As DialogResult = DialogResult
             Dim oForm As Form = FindForm()
-            If eResult = DialogResult.None OrElse oForm Is Nothing Then
+            Dim oField As Reflection.FieldInfo = GetType(Form).GetField("dialog_result", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If eResult = DialogResult.None OrElse oForm Is Nothing OrElse oField Is Nothing Then
                 MyBase.OnClick(e)
                 Return
             End If
+            oField.SetValue(oForm, eResult)
             DialogResult = DialogResult.None
             Try
                 MyBase.OnClick(e)
             Finally
                 DialogResult = eResult
             End Try
-            If oForm.Visible AndAlso oForm.DialogResult = DialogResult.None Then oForm.DialogResult = eResult
+            If oForm.Visible AndAlso oForm.DialogResult <> DialogResult.None Then oForm.DialogResult = oForm.DialogResult
         End Sub
     End Class
 
