@@ -99,9 +99,9 @@ Public Class StartupXml
                             oDataSet.Tables("CompanyServers").AcceptChanges()
                             ' The file is rewritten once for each matching row. WriteSchema
                             ' keeps column types such as Int32 for Color in the file, so they
-                            ' read back the same. "StartUp.XML" and "Startup.XML" name the
-                            ' same file, because Windows file names ignore case.
-                            oDataSet.WriteXml(sFolder & "\StartUp.XML", XmlWriteMode.WriteSchema)
+                            ' read back the same. The name is spelt as where it is read, as
+                            ' file names are case-sensitive off Windows.
+                            oDataSet.WriteXml(sFolder & "\Startup.XML", XmlWriteMode.WriteSchema)
                         End If
                     Next
 
@@ -147,7 +147,7 @@ Public Class StartupXml
                         If rsooocRow("Server").ToString.Trim.ToUpper = sServer.Trim.ToUpper Then
                             rsooocRow("LastUsed") = Date.Now
                             oDataSet.Tables("CompanyServers").AcceptChanges()
-                            oDataSet.WriteXml(sFolder & "\StartUp.XML", XmlWriteMode.WriteSchema)
+                            oDataSet.WriteXml(sFolder & "\Startup.XML", XmlWriteMode.WriteSchema)
                         End If
                     Next
 
@@ -192,7 +192,7 @@ Public Class StartupXml
                         ' collection being looped over. The loop must therefore exit straight
                         ' after.
                         oDataSet.Tables("CompanyServers").AcceptChanges()
-                        oDataSet.WriteXml(sFolder & "\StartUp.XML", XmlWriteMode.WriteSchema)
+                        oDataSet.WriteXml(sFolder & "\Startup.XML", XmlWriteMode.WriteSchema)
                         Exit For
                     End If
                 Next
