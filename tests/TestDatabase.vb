@@ -89,4 +89,34 @@ Public Module TestDatabase
         Next
     End Sub
 
+    ''' <summary>
+    ''' A Macola ES company database: the product's ws* tables and ES's humres (users) and bedryf
+    ''' (company, bedrnm = its name). Made once; later calls find it.
+    ''' </summary>
+    Public Function MacolaESCompany(ByVal sDatabase As String) As String
+        EnsureCatalog()
+        SyncLock c_oLock
+            If CreateDatabase(sDatabase, "CompanyDatabase.sql") Then
+                Exec(sDatabase, "CREATE TABLE humres (usr_id varchar(20))")
+                Exec(sDatabase, "CREATE TABLE bedryf (bedrnm varchar(40))")
+                Exec(sDatabase, "insert into bedryf values (@p0)", sDatabase & " ES Company")
+            End If
+        End SyncLock
+        Return sDatabase
+    End Function
+
+    ''' <summary>
+    ''' Macola Progression's SCREENS database with its user table syspass_sql, which
+    ''' DesktopConnection reads for a 7.x company. Made once.
+    ''' </summary>
+    Public Sub ProgressionScreens()
+        EnsureCatalog()
+        SyncLock c_oLock
+            If CInt(Scalar("master", "select count(*) from master..sysdatabases where name = 'SCREENS'")) = 0 Then
+                Exec("master", "CREATE DATABASE [SCREENS]")
+                Exec("SCREENS", "CREATE TABLE syspass_sql (pass_user char(4), pass_user_password char(10))")
+            End If
+        End SyncLock
+    End Sub
+
 End Module
