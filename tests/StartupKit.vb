@@ -54,11 +54,38 @@ Public Module StartupKit
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
     End Sub
 
+    <ThreadStatic> Private c_oSweeper As Timer
+
+    ''' <summary>
+    ''' Closes a window that stays open over 15 seconds (one nothing drives, as a fault would show),
+    ''' so that the test ends in its asserts instead of waiting for ever.
+    ''' </summary>
+    Private Sub StartSweeper()
+        If c_oSweeper IsNot Nothing Then Return
+        Dim oOpenSince As New Dictionary(Of Form, Date)
+        c_oSweeper = New Timer With {.Interval = 1000}
+        AddHandler c_oSweeper.Tick, Sub()
+                                        Dim oOpen As List(Of Form) = Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible).ToList()
+                                        For Each oGone As Form In oOpenSince.Keys.Except(oOpen).ToList()
+                                            oOpenSince.Remove(oGone)
+                                        Next
+                                        For Each oForm As Form In oOpen
+                                            If Not oOpenSince.ContainsKey(oForm) Then oOpenSince(oForm) = Date.Now
+                                            If Date.Now - oOpenSince(oForm) > TimeSpan.FromSeconds(15) Then
+                                                Console.WriteLine("Left open, closed: " & oForm.GetType.Name & " " & oForm.Text)
+                                                oForm.Close()
+                                            End If
+                                        Next
+                                    End Sub
+        c_oSweeper.Start()
+    End Sub
+
     ''' <summary>
     ''' Runs oDrive on the window of this type when it shows (within 20 seconds). A driver that fails
     ''' closes the window, so the test goes on to its asserts.
     ''' </summary>
     Public Sub WhenShown(ByVal sTypeName As String, ByVal oDrive As Action(Of Form))
+        StartSweeper()
         Dim oTimer As New Timer With {.Interval = 100}
         Dim dtGiveUp As Date = Date.Now.AddSeconds(20)
         AddHandler oTimer.Tick, Sub()
