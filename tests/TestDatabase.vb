@@ -55,16 +55,29 @@ Public Module TestDatabase
     End Sub
 
     ''' <summary>
-    ''' A Macola 7.x company database: the product's ws* tables and Macola's compfile_sql with its one
-    ''' row (comp_key_1 = 1). Made once; later calls find it.
+    ''' A Macola 7.x company database: the product's ws* tables and the Macola tables the session open
+    ''' reads: compfile_sql with its one row (comp_key_1 = 1, 4 decimals; the module flags im, oe, ar,
+    ''' ap, sfc and bomp are Y, the other 19 N), SFCTLFIL_SQL (numeric shop orders Y), APCTLFIL_SQL
+    ''' (numeric vendors Y) and ARCTLFIL_SQL (numeric customers N). Made once; later calls find it.
     ''' </summary>
     Public Function MacolaCompany(ByVal sDatabase As String) As String
         EnsureCatalog()
         SyncLock c_oLock
             If CreateDatabase(sDatabase, "CompanyDatabase.sql") Then
+                Dim sFlags() As String = {"sy", "rm", "mv", "bc", "ed", "je", "pp", "crp", "ms", "mrp", "spr", "spc", "lp",
+                                          "po", "jc", "sfc", "bomp", "oe", "im", "cm", "gl", "ad", "pr", "ap", "ar"}
+                Dim sYes() As String = {"im", "oe", "ar", "ap", "sfc", "bomp"}
                 Exec(sDatabase, "CREATE TABLE compfile_sql (comp_key_1 int, display_name varchar(40), comp_no_of_dec smallint, " &
-                     "Uses_im_fg char(1), Uses_oe_fg char(1), Uses_po_fg char(1), Uses_ar_fg char(1), Uses_ap_fg char(1), Uses_gl_fg char(1))")
-                Exec(sDatabase, "insert into compfile_sql values (1, @p0, 4, 'Y', 'Y', 'N', 'Y', 'Y', 'N')", sDatabase & " Company")
+                     String.Join(", ", sFlags.Select(Function(f) "Uses_" & f & "_fg char(1)")) & ")")
+                Exec(sDatabase, "insert into compfile_sql (comp_key_1, display_name, comp_no_of_dec, " &
+                     String.Join(", ", sFlags.Select(Function(f) "Uses_" & f & "_fg")) & ") values (1, @p0, 4, " &
+                     String.Join(", ", sFlags.Select(Function(f) If(sYes.Contains(f), "'Y'", "'N'"))) & ")", sDatabase & " Company")
+                Exec(sDatabase, "CREATE TABLE SFCTLFIL_SQL (ctl_key int, ord_numeric char(1))")
+                Exec(sDatabase, "insert into SFCTLFIL_SQL values (1, 'Y')")
+                Exec(sDatabase, "CREATE TABLE APCTLFIL_SQL (use_vend_no char(1), ctl_key int)")
+                Exec(sDatabase, "insert into APCTLFIL_SQL values ('Y', 1)")
+                Exec(sDatabase, "CREATE TABLE ARCTLFIL_SQL (use_next_cus_no char(1), ctl_key int)")
+                Exec(sDatabase, "insert into ARCTLFIL_SQL values ('N', 1)")
             End If
         End SyncLock
         Return sDatabase
@@ -88,5 +101,25 @@ Public Module TestDatabase
             oCmd.Parameters.AddWithValue("@p" & i, If(oValues(i), DBNull.Value))
         Next
     End Sub
+
+    ''' <summary>
+    ''' A Macola ES company database: MacolaCompany's tables plus the ES tables the session open reads:
+    ''' cicmpy (which makes it ES), bedryf with build 396, and EbcPropTypes with customers (debcode)
+    ''' left aligned and vendors (crdcode) right aligned. Made once; later calls find it.
+    ''' </summary>
+    Public Function MacolaEsCompany(ByVal sDatabase As String) As String
+        MacolaCompany(sDatabase)
+        SyncLock c_oLock
+            If CInt(Scalar(sDatabase, "select count(*) from INFORMATION_SCHEMA.TABLES where TABLE_NAME = 'cicmpy'")) = 0 Then
+                Exec(sDatabase, "CREATE TABLE cicmpy (cmp_code char(20))")
+                Exec(sDatabase, "CREATE TABLE bedryf (build varchar(20))")
+                Exec(sDatabase, "insert into bedryf values ('396')")
+                Exec(sDatabase, "CREATE TABLE EbcPropTypes (TypeName varchar(30), RightAligned smallint)")
+                Exec(sDatabase, "insert into EbcPropTypes values ('debcode', 0)")
+                Exec(sDatabase, "insert into EbcPropTypes values ('crdcode', 1)")
+            End If
+        End SyncLock
+        Return sDatabase
+    End Function
 
 End Module
