@@ -101,6 +101,7 @@ Partial Public Class cSqlProcessor
         End Get
         Set(ByVal Value As String)
             c_sCurrentConnString = Value
+            If g_oSQLMacLockConnection.State = ConnectionState.Closed Then g_oSQLMacLockConnection.ConnectionString = Value
         End Set
     End Property
 
