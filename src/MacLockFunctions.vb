@@ -297,8 +297,7 @@ Public Class MacLockFunctions
 
             With c_oCmdDeleteWithRowID.Parameters
 
-                ' @SessionID is always 0 here, so only rows stored with SessionID 0 match.
-                .Item("@SessionID").Value = iSessionID
+                .Item("@SessionID").Value = c_iSpid
                 .Item("@ServerName").Value = c_oDataConnection.ServerRealName
                 .Item("@DBName").Value = sDatabase
                 .Item("@TableName").Value = sTableName
