@@ -197,6 +197,7 @@ Imports SAPbobsCOM
                 'Not allowed to have a blank language 
                 'code. Default tp US English
                 ' -----------------------------------
+                sRtnLanguageCode = sCmnText
             Else
                 sCmnText = sRtnLanguageCode
             End If
@@ -271,6 +272,7 @@ Imports SAPbobsCOM
                 'Not allowed to have a blank language 
                 'code. Default tp US English
                 ' -----------------------------------
+                sRtnLanguageCode = sCmnText
             Else
                 sCmnText = sRtnLanguageCode
             End If
