@@ -489,14 +489,13 @@ Public Class WsSettings
 
             For Each oRow In c_oDataSet.Tables(0).Rows
 
-                If IsDBNull(oRow.Item(SettingsTypeString)) Then
+                If IsDBNull(oRow.Item(SettingsTypeInt)) Then
                     iIntValue = 0
                 Else
                     ' The number for the four warning and quantity options comes from the
-                    ' stringvalue column, not intvalue. A blank or NULL string gives 0, a
-                    ' non-numeric string makes CInt throw so the method returns -1, and anything
+                    ' intvalue column, where UpdateCombo stores it. A NULL gives 0, and anything
                     ' above 32767 overflows the Int16.
-                    iIntValue = IIf(oRow.Item(SettingsTypeString).ToString.Trim = "", 0, CInt(oRow.Item(SettingsTypeString).ToString))
+                    iIntValue = IIf(oRow.Item(SettingsTypeInt).ToString.Trim = "", 0, CInt(oRow.Item(SettingsTypeInt).ToString))
                 End If
                 If iIntValue < 0 Then iIntValue = 0
                 If IsDBNull(oRow.Item(SettingsTypeInt)) Then
@@ -858,8 +857,7 @@ Public Class WsSettings
         End Try
     End Function
     ''' <summary>
-    ''' Unlike the single-name version, no column is skipped here. The first non-NULL column in
-    ''' table order is returned.
+    ''' As the single-name version, the first non-NULL value column in table order is returned.
     ''' </summary>
     Public Function ReturnValue(ByVal sSettingGroup As String, ByVal sSettingName As String) As Object
         Try
@@ -867,7 +865,7 @@ Public Class WsSettings
                 If oDataRow.Item("settingGroup").ToString.Trim.ToUpper = sSettingGroup.Trim.ToUpper Then
                     If oDataRow.Item("settingName").ToString.Trim.ToUpper = sSettingName.Trim.ToUpper Then
                         For Each oDataColumn As DataColumn In c_oDataSet.Tables(0).Columns
-                            If IsDBNull(oDataRow.Item(oDataColumn)) = False Then
+                            If oDataColumn.ColumnName.ToUpper.Trim <> "SETTINGGROUP" And oDataColumn.ColumnName.ToUpper.Trim <> "SETTINGNAME" And oDataColumn.ColumnName.ToUpper.Trim <> "VALUETYPE" AndAlso IsDBNull(oDataRow.Item(oDataColumn)) = False Then
                                 Return oDataRow.Item(oDataColumn)
                             End If
                         Next
