@@ -1870,6 +1870,8 @@ Public Class UserCustomize
             With c_cmdRead.Parameters
                 Dim guID As New Guid(sProcessID)
                 .Item("@ProcessID").Value = guID
+                ' No language is given here: as in DeleteLayout, NULL lists the language-neutral rows.
+                .Item("@LanguageCode").Value = System.DBNull.Value
             End With
             Dim iReturnCode As Integer = 0
             iReturnCode = c_oSqlProcessor.ReturnValues(c_cmdRead, False, dtRtnRecords, bRtnRecordsFound, sRtnErrMsg)
