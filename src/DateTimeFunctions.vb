@@ -590,16 +590,17 @@ Public Class DateTimeFunctions
                 If Len(iTimeFormat) = 5 Then
                     dtConverted = dtConverted + " " & Left(sTime, 1) & ":" & Mid(sTime, 2, 2) & ":" & Right(sTime, 2) + " AM"
                 Else
-                    If Val(Left(LongTimeToConvert, 2)) < 13 Then
+                    If Val(Left(LongTimeToConvert, 2)) < 12 Then
                         dtConverted = dtConverted + " " & Left(sTime, 2) & ":" & Mid(sTime, 3, 2) & ":" & Right(sTime, 2) + " AM"
                     Else
                         strAMPM = "AM"
                         Dim hold As Short
 
                         hold = Val(Left(sTime, 2))
-                        ' Hours above 12 are shown as PM, e.g. 143000 becomes "2:30:00 PM".
-                        If hold > 12 Then
-                            hold = hold - 12
+                        ' Hours from 12 are shown as PM, e.g. 120000 becomes "12:00:00 PM" and 143000
+                        ' becomes "2:30:00 PM".
+                        If hold >= 12 Then
+                            If hold > 12 Then hold = hold - 12
                             strAMPM = "PM"
                         End If
 
