@@ -1,7 +1,9 @@
 ' Stand-in for Microsoft SQL Server, for the tests and the example (not the real server): a small TDS
 ' server that keeps each database in a SQLite file and answers Mono's / .NET's System.Data.SqlClient.
 ' Start: dotnet run --project stubs/SqlServer -- --data <folder> [--port N] [--lock-timeout MS]
-' The port also comes from SQLSTANDIN_PORT (the option wins); it listens on 127.0.0.1 only.
+' The port also comes from SQLSTANDIN_PORT (the option wins). It listens on every address of the
+' machine, so that it also answers at its @@SERVERNAME (the machine name), which ConnectionInfo
+' connects to when it is given localhost.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -33,9 +35,9 @@ Module Program
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Values.Ansi = Encoding.GetEncoding(1252)
         Server.Instance = New Server(dataDir) With {.LockTimeoutMs = lockTimeout}
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        Dim listener As New TcpListener(IPAddress.Any, port)
         listener.Start()
-        Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:" & port & ", data in " & Server.Instance.DataDir)
+        Console.WriteLine("SQL Server stand-in listening on port " & port & ", data in " & Server.Instance.DataDir)
         While True
             Dim client = listener.AcceptTcpClient()
             client.NoDelay = True
