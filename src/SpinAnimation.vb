@@ -16,7 +16,7 @@ Public Class SpinAnimation
     Dim c_fParentForm 'as form
     Dim c_oHostingForm
     Public sendInform As Inform
-    Public Delegate Sub Inform()
+    Public Delegate Function Inform() As Object
 
     Dim spinnerPosition As Integer = 25
     Dim spinWait As Integer = 25

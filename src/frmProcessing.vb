@@ -7,7 +7,7 @@ Public Class frmProcessing
 
     Private c_fParentForm As Object
     Private c_oHostingForm As Object
-    Public Delegate Sub Inform()
+    Public Delegate Function Inform() As Object
     Public sendInform As Inform
     Public Sub ShowMe()
         ' 0.6 opacity lets the owner window show through. Showing with an owner keeps this window
