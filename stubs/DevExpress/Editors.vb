@@ -67,10 +67,6 @@ Namespace DevExpress.XtraEditors
             Return MessageBox.Show(sText)
         End Function
 
-        Public Shared Function Show(sText As String, sCaption As String) As DialogResult
-            Return MessageBox.Show(sText, sCaption)
-        End Function
-
         Public Shared Function Show(sText As String, sCaption As String, eButtons As MessageBoxButtons) As DialogResult
             Return MessageBox.Show(sText, sCaption, eButtons)
         End Function
