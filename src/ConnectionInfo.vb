@@ -1670,9 +1670,10 @@ Imports SAPbobsCOM
                     End If
                 End If
 
-                ' Rebuilds c_sDatabaseConnectionString in "Server=...;UserID=...;Password=..."
-                ' form for both SAP and HANA; OpenSAPDatabase opens with it.
-                iRtn = SetAllVarsConnectionStrHANA(sRtnErrMsg)
+                ' HANA: rebuilds c_sDatabaseConnectionString in "Server=...;UserID=...;Password=..."
+                ' form. SAP on SQL Server keeps the SqlClient string of SetAllVarsConnectionStr (with
+                ' the company database); SqlClient rejects the key UserID. OpenSAPDatabase opens with it.
+                If c_SAPDBType = TrxEnums.SAPDBType.HANADB Then iRtn = SetAllVarsConnectionStrHANA(sRtnErrMsg)
                 If iRtn <> 0 Then
                     Return iRtn
                 End If

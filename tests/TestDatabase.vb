@@ -89,4 +89,28 @@ Public Module TestDatabase
         Next
     End Sub
 
+    ''' <summary>
+    ''' An SAP Business One company database on SQL Server: the product's ws* tables and the few SAP
+    ''' tables the code reads: OITM (the database is classified as SAP), OUSR with the users manager
+    ''' and clerk (the DI sign-in), and OUDO registering the UDO "WSPACK" on the user table
+    ''' "@WSPACK" (DocEntry key, two user fields). Made once; later calls find it.
+    ''' </summary>
+    Public Function SAPCompany(ByVal sDatabase As String) As String
+        EnsureCatalog()
+        SyncLock c_oLock
+            If CreateDatabase(sDatabase, "CompanyDatabase.sql") Then
+                Exec(sDatabase, "CREATE TABLE OITM (ItemCode nvarchar(50), ItemName nvarchar(100), OnHand numeric(19,6))")
+                Exec(sDatabase, "insert into OITM values (@p0, @p1, @p2)", "A100", "Bolt", 12.5)
+                Exec(sDatabase, "insert into OITM values (@p0, @p1, @p2)", "B200", "Nut", 40)
+                Exec(sDatabase, "CREATE TABLE OUSR (USERID int, USER_CODE nvarchar(25), U_NAME nvarchar(155))")
+                Exec(sDatabase, "insert into OUSR values (1, @p0, @p1)", "manager", "Manager")
+                Exec(sDatabase, "insert into OUSR values (2, @p0, @p1)", "clerk", "Clerk")
+                Exec(sDatabase, "CREATE TABLE OUDO (Code nvarchar(20), TableName nvarchar(19))")
+                Exec(sDatabase, "insert into OUDO values (@p0, @p1)", "WSPACK", "WSPACK")
+                Exec(sDatabase, "CREATE TABLE [@WSPACK] (DocEntry int, U_Carton nvarchar(30), U_Weight nvarchar(30))")
+            End If
+        End SyncLock
+        Return sDatabase
+    End Function
+
 End Module
