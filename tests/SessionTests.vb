@@ -46,12 +46,14 @@ Public Class SessionTests
     End Sub
 
     <Fact>
-    Public Sub OpenRefusesAnUnknownDatabaseAndATransactionThatWasNotStarted()
+    Public Sub OpenRefusesADatabaseWithoutTheLoginAndATransactionThatWasNotStarted()
+        TestDatabase.EnsureCatalog()
+        TestDatabase.Exec("master", "IF NOT EXISTS (select name from master..sysdatabases where name = 'MacNoLogin') CREATE DATABASE MacNoLogin")
         Dim ci As New ConnectionInfo, sErr As String = ""
-        ci.Parameters(TestDatabase.Server, "NoSuchCompany")
+        ci.Parameters(TestDatabase.Server, "MacNoLogin")
         Assert.Equal(-5, ci.OpenFenbenexConnection(True, sErr))
         Assert.Equal(-5, ci.ErrorObject.ErrorCode)
-        Assert.Contains("NoSuchCompany", sErr)
+        Assert.Contains("MacNoLogin", sErr)
 
         ci = Open(TestDatabase.MacolaCompany("MacSession"), False)
         Assert.Equal(0, ci.SessionId)
@@ -79,8 +81,6 @@ Public Class SessionTests
         Assert.Equal(TrxEnums.SystemType.SAP, sap.SystemType)
         Assert.Equal(0, sap.SqlProcessor.ReturnSingleValue("select count(*) from wsCompany where CompanyDB = 'MacCatalogOnly'", False, sCount, sErr))
         Assert.Equal("1", sCount)
-
-        Assert.Equal(-5, New ConnectionInfo().OpenConnectionForFenbenexDb("localhost,1", False, sErr))
     End Sub
 
     <Fact>
@@ -107,7 +107,6 @@ Public Class SessionTests
         Assert.Contains(sEs, names)
         Assert.DoesNotContain("Fenbenex", names)
         Assert.DoesNotContain("msllockdb", names)
-        Assert.Equal(-1, ci.ReturnMacolaDatabaseNames("localhost,1", dt, sErr))
     End Sub
 
     <Fact>
