@@ -139,6 +139,7 @@ Public Class SessionTests
         Assert.True(bFound)
         Assert.Equal("5", dr("CompanyDB").ToString.Trim)
         Assert.Equal(1, CInt(TestDatabase.Scalar("msllockdb", "select count(*) from wsCompaniesUpdater where Contract = 'AUTO'")))
+        Assert.Equal(-1, New ConnectionInfo().GetWSCompaniesUpdater(bFound, dr, sErr))
     End Sub
 
     <Fact>
