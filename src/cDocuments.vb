@@ -1361,6 +1361,7 @@ Public Class cDocuments
                     oDebugDialog.ShowDialog()
                 End Using
             End If
+            Return iRtnVal
 
         Catch ex As Exception
             sRtnErrMsg = "GetDefaultDocuments:" & ex.Message
