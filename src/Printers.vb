@@ -438,8 +438,7 @@ Public Class Printers
                                                            ByRef sRtnErrMsg As String) As Integer
         colDocumentPrinters = New DataStructures.DocumentPrinters
         bRtnPrinterFound = False
-        ' There is no Try here, so a missing table throws to the caller. The result is always
-        ' 0, and bRtnPrinterFound tells whether any row matched.
+        ' The result is always 0, and bRtnPrinterFound tells whether any row matched.
         If c_dtDocumentPrinters.Rows.Count > 0 Then
             Dim drow As DataRow = Nothing
             Dim sDocType As String = ""
@@ -711,5 +710,9 @@ Public Class Printers
         ' Debug mode is read once per instance. While it is on, the methods stop at each step
         ' with a blocking message box.
         Call CheckIfDebugTurnedOn()
+        Dim dsPrinterXML As DataSet = Nothing
+        CreateMissingDataTables(dsPrinterXML)
+        c_dtDocumentPrinters = dsPrinterXML.Tables("Printers")
+        c_dtDocTypeOutput = dsPrinterXML.Tables("DocTypeOutput")
     End Sub
 End Class
