@@ -275,6 +275,7 @@ Partial Public Class DataStructures
                     Case "LM"
                         Return TrxEnums.DatePeriodType.LastMonth
                     Case "LY"
+                        Return TrxEnums.DatePeriodType.LastYear
                     Case Else
                         Return TrxEnums.DatePeriodType.AllDates
                 End Select
