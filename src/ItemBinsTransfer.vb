@@ -54,7 +54,7 @@ Partial Public Class DataStructures
         End Class
 
         ''' <summary>
-        ''' Merges transfers keyed on the trimmed, upper-cased from-bin followed by the to-bin,
+        ''' Merges transfers keyed on the trimmed, upper-cased from-bin, a tab and the to-bin,
         ''' keeping the first transfer for each key and the order of first appearance. Example:
         ''' "A1"→"B2" 4 and " a1"→"b2 " 1 become "A1"→"B2" 5. A Nothing bin number throws. Returns
         ''' Nothing.
@@ -67,15 +67,15 @@ Partial Public Class DataStructures
             Dim colSerialLots As New Collection
 
             For Each itmBin As DataStructures.ItemBinTransfer In m_Bins
-                If itmTempCol.Contains(itmBin.FromBinNumber.Trim.ToUpper & itmBin.ToBinNumber.Trim.ToUpper) = False Then
-                    itmTempCol.Add(itmBin, itmBin.FromBinNumber.Trim.ToUpper & itmBin.ToBinNumber.Trim.ToUpper)
+                If itmTempCol.Contains(itmBin.FromBinNumber.Trim.ToUpper & vbTab & itmBin.ToBinNumber.Trim.ToUpper) = False Then
+                    itmTempCol.Add(itmBin, itmBin.FromBinNumber.Trim.ToUpper & vbTab & itmBin.ToBinNumber.Trim.ToUpper)
                     colSerialLots = New Collection
                 Else
                     bLotSerialMfgMismatch = True
                     If bLotSerialMfgMismatch = False Then
                         itmTempCol.Add(itmBin, itmBin.FromBinNumber.Trim.ToUpper)
                     Else
-                        itmTmp = itmTempCol(itmBin.FromBinNumber.Trim.ToUpper & itmBin.ToBinNumber.Trim.ToUpper)
+                        itmTmp = itmTempCol(itmBin.FromBinNumber.Trim.ToUpper & vbTab & itmBin.ToBinNumber.Trim.ToUpper)
                         With itmTmp
                             ' The Quantity setter rounds the sum to g_iDecimalPlacesForQtyTrx.
                             .Quantity += itmBin.Quantity
