@@ -89,4 +89,16 @@ Public Module TestDatabase
         Next
     End Sub
 
+    ''' <summary>
+    ''' Macola's customer and item masters with the columns the document rules read (customer type,
+    ''' product category, carton quantity), made once in a company database; the rows are the test's.
+    ''' </summary>
+    Public Sub MacolaCustomersAndItems(ByVal sDatabase As String)
+        SyncLock c_oLock
+            If CInt(Scalar(sDatabase, "select count(*) from INFORMATION_SCHEMA.TABLES where TABLE_NAME = 'arcusfil_sql'")) > 0 Then Return
+            Exec(sDatabase, "CREATE TABLE arcusfil_sql (cus_no char(20), cus_type_cd char(8))")
+            Exec(sDatabase, "CREATE TABLE imitmidx_sql (item_no char(30), prod_cat char(3), cube_qty_per int)")
+        End SyncLock
+    End Sub
+
 End Module
