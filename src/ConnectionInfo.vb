@@ -197,6 +197,7 @@ Imports SAPbobsCOM
                 'Not allowed to have a blank language 
                 'code. Default tp US English
                 ' -----------------------------------
+                sRtnLanguageCode = sCmnText
             Else
                 sCmnText = sRtnLanguageCode
             End If
@@ -271,6 +272,7 @@ Imports SAPbobsCOM
                 'Not allowed to have a blank language 
                 'code. Default tp US English
                 ' -----------------------------------
+                sRtnLanguageCode = sCmnText
             Else
                 sCmnText = sRtnLanguageCode
             End If
@@ -1670,9 +1672,10 @@ Imports SAPbobsCOM
                     End If
                 End If
 
-                ' Rebuilds c_sDatabaseConnectionString in "Server=...;UserID=...;Password=..."
-                ' form for both SAP and HANA; OpenSAPDatabase opens with it.
-                iRtn = SetAllVarsConnectionStrHANA(sRtnErrMsg)
+                ' HANA: rebuilds c_sDatabaseConnectionString in "Server=...;UserID=...;Password=..."
+                ' form. SAP on SQL Server keeps the SqlClient string of SetAllVarsConnectionStr (with
+                ' the company database); SqlClient rejects the key UserID. OpenSAPDatabase opens with it.
+                If c_SAPDBType = TrxEnums.SAPDBType.HANADB Then iRtn = SetAllVarsConnectionStrHANA(sRtnErrMsg)
                 If iRtn <> 0 Then
                     Return iRtn
                 End If
