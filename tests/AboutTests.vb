@@ -61,6 +61,7 @@ Public Class AboutTests
                                          f.Close()
                                      End Sub)
         oHost.ShowDialog()
+        oHost.Dispose()
         Assert.Equal({" You have reached your concurrent seat license limit of 3", "5.2  build: 118", "3.2  build: 105.7", "6.1  build: 201", "Current Users (2)"}, oSeen)
     End Sub
 

@@ -65,7 +65,9 @@ Public Class CompanyListTests
                                                                 StartupKit.Click(f, If(bCanTest AndAlso sError = "", "cmdOK", "cmdCancel"))
                                                             End Sub)
                        Dim eResult As DialogResult = oForm.ShowDialog()
-                       Return {eResult.ToString, oForm.EnteredServerName, bCanTest.ToString, sError}
+                       Dim sEntered As String = oForm.EnteredServerName
+                       oForm.Dispose()
+                       Return {eResult.ToString, sEntered, bCanTest.ToString, sError}
                    End Function
 
         Assert.Equal({"OK", "127.0.0.1", "True", ""}, oTry("srvann", "127.0.0.1"))

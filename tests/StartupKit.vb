@@ -6,10 +6,10 @@ Imports System.Windows.Forms
 ''' DesktopConnection (the SQL login in its ws setup, Progression's SCREENS database), a folder of
 ''' their own for the user's application data, and a driver for the modal windows the library opens.
 ''' </summary>
-Public Module StartupKit
+Public NotInheritable Class StartupKit
 
     ''' <summary>A Macola 7.x company whose ws setup holds the SQL login that DesktopConnection reads.</summary>
-    Public Function StartupCompany(ByVal sDatabase As String) As String
+    Public Shared Function StartupCompany(ByVal sDatabase As String) As String
         TestDatabase.MacolaCompany(sDatabase)
         TestDatabase.ProgressionScreens()
         If CInt(TestDatabase.Scalar(sDatabase, "select count(*) from wssettings_sql where settingname = 'sqluser'")) = 0 Then
@@ -23,7 +23,7 @@ Public Module StartupKit
     End Function
 
     ''' <summary>DesktopConnection started on the company for the user, as an add-on starts it.</summary>
-    Public Function Started(ByVal sDatabase As String, ByVal sUser As String) As DesktopConnection
+    Public Shared Function Started(ByVal sDatabase As String, ByVal sUser As String) As DesktopConnection
         Dim oDesk As New DesktopConnection
         Dim sErr As String = ""
         Assert.True(oDesk.Initialize({"-R" & TestDatabase.Server, "-D" & StartupCompany(sDatabase), "-U" & sUser}, TrxEnums.SAPDBType.MSSQL, sErr) = 0, sErr)
@@ -31,7 +31,7 @@ Public Module StartupKit
     End Function
 
     ''' <summary>A session on the company, as ConnectionInfo's callers open it.</summary>
-    Public Function Session(ByVal sDatabase As String) As ConnectionInfo
+    Public Shared Function Session(ByVal sDatabase As String) As ConnectionInfo
         Dim oConnection As New ConnectionInfo
         oConnection.Parameters(TestDatabase.Server, StartupCompany(sDatabase))
         Dim sErr As String = ""
@@ -43,24 +43,24 @@ Public Module StartupKit
     ''' Points the user's application data (CompanyList.XML, the connect log) at a new empty folder
     ''' (Mono takes it from XDG_CONFIG_HOME) and returns the library's Agility folder in it.
     ''' </summary>
-    Public Function PrivateAgilityFolder() As String
+    Public Shared Function PrivateAgilityFolder() As String
         Dim sRoot As String = Path.Combine(Path.GetTempPath(), "startup-" & Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(sRoot)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", sRoot)
         Return Path.Combine(sRoot, "Fenbenex", "Agility")
     End Function
 
-    Public Sub SharedAppData()
+    Public Shared Sub SharedAppData()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
     End Sub
 
-    <ThreadStatic> Private c_oSweeper As Timer
+    <ThreadStatic> Private Shared c_oSweeper As Timer
 
     ''' <summary>
     ''' Closes a window that stays open over 15 seconds (one nothing drives, as a fault would show),
     ''' so that the test ends in its asserts instead of waiting for ever.
     ''' </summary>
-    Private Sub StartSweeper()
+    Private Shared Sub StartSweeper()
         If c_oSweeper IsNot Nothing Then Return
         Dim oOpenSince As New Dictionary(Of Form, Date)
         c_oSweeper = New Timer With {.Interval = 1000}
@@ -84,7 +84,7 @@ Public Module StartupKit
     ''' Runs oDrive on the window of this type when it shows (within 20 seconds). A driver that fails
     ''' closes the window, so the test goes on to its asserts.
     ''' </summary>
-    Public Sub WhenShown(ByVal sTypeName As String, ByVal oDrive As Action(Of Form))
+    Public Shared Sub WhenShown(ByVal sTypeName As String, ByVal oDrive As Action(Of Form))
         StartSweeper()
         Dim oTimer As New Timer With {.Interval = 100}
         Dim dtGiveUp As Date = Date.Now.AddSeconds(20)
@@ -105,7 +105,7 @@ Public Module StartupKit
     End Sub
 
     ''' <summary>Closes the next message box and hands back its text.</summary>
-    Public Sub WhenMessageShown(ByVal oText As Action(Of String))
+    Public Shared Sub WhenMessageShown(ByVal oText As Action(Of String))
         WhenShown("MessageBoxForm", Sub(f)
                                         ' Mono's message box keeps its text in this field.
                                         Dim oField As Reflection.FieldInfo = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
@@ -114,21 +114,21 @@ Public Module StartupKit
                                     End Sub)
     End Sub
 
-    Public Function Find(Of T As Control)(ByVal oParent As Control, ByVal sName As String) As T
+    Public Shared Function Find(Of T As Control)(ByVal oParent As Control, ByVal sName As String) As T
         Return DirectCast(oParent.Controls.Find(sName, True)(0), T)
     End Function
 
-    Public Function Text(ByVal oParent As Control, ByVal sName As String) As String
+    Public Shared Function Text(ByVal oParent As Control, ByVal sName As String) As String
         Return Find(Of Control)(oParent, sName).Text
     End Function
 
-    Public Sub Click(ByVal oParent As Control, ByVal sName As String)
+    Public Shared Sub Click(ByVal oParent As Control, ByVal sName As String)
         Find(Of Button)(oParent, sName).PerformClick()
     End Sub
 
     ''' <summary>The view of a grid on the form, to focus a row.</summary>
-    Public Function Grid(ByVal oParent As Control, ByVal sName As String) As DevExpress.XtraGrid.Views.Grid.GridView
+    Public Shared Function Grid(ByVal oParent As Control, ByVal sName As String) As DevExpress.XtraGrid.Views.Grid.GridView
         Return DirectCast(Find(Of DevExpress.XtraGrid.GridControl)(oParent, sName).MainView, DevExpress.XtraGrid.Views.Grid.GridView)
     End Function
 
-End Module
+End Class

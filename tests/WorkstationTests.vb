@@ -17,6 +17,7 @@ Public Class WorkstationTests
                                                End Sub)
         Assert.Equal(DialogResult.OK, oPick.ShowDialog())
         Assert.Equal("carl", oPick.SelectedRow("UserName"))
+        oPick.Dispose()
 
         Dim oNone As New frmEmulateUser, bCanPick As Boolean = True
         oNone.AssignUserDataTable(oUsers.Clone())
@@ -27,6 +28,7 @@ Public Class WorkstationTests
         Assert.Equal(DialogResult.Cancel, oNone.ShowDialog())
         Assert.False(bCanPick)
         Assert.Null(oNone.SelectedRow)
+        oNone.Dispose()
     End Sub
 
     <Fact>
