@@ -79,7 +79,7 @@ Public Class StartupTests
 
     <Fact>
     Public Sub ConnectDialogOpensTheProgressionCompanyForTheUserTyped()
-        TestDatabase.MacolaESStartupCompany("StartES")
+        TestDatabase.MacolaEsCompany("StartES")
         StartupKit.StartupCompany("StartES") : StartupKit.StartupCompany("StartMac7")
         Dim bLocked As Boolean
         StartupKit.WhenShown("frmConnect", Sub(f)

@@ -140,35 +140,21 @@ Public Module TestDatabase
 
     ''' <summary>
     ''' A Macola ES company database: MacolaCompany's tables plus the ES tables the session open reads:
-    ''' cicmpy (which makes it ES), bedryf with build 396, and EbcPropTypes with customers (debcode)
-    ''' left aligned and vendors (crdcode) right aligned. Made once; later calls find it.
+    ''' cicmpy (which makes it ES), ES's users (humres), bedryf with build 396 and the company name, and
+    ''' EbcPropTypes with customers (debcode) left aligned and vendors (crdcode) right aligned. Made once;
+    ''' later calls find it.
     ''' </summary>
     Public Function MacolaEsCompany(ByVal sDatabase As String) As String
         MacolaCompany(sDatabase)
         SyncLock c_oLock
             If CInt(Scalar(sDatabase, "select count(*) from INFORMATION_SCHEMA.TABLES where TABLE_NAME = 'cicmpy'")) = 0 Then
                 Exec(sDatabase, "CREATE TABLE cicmpy (cmp_code char(20))")
-                Exec(sDatabase, "CREATE TABLE bedryf (build varchar(20))")
-                Exec(sDatabase, "insert into bedryf values ('396')")
+                Exec(sDatabase, "CREATE TABLE humres (usr_id varchar(20))")
+                Exec(sDatabase, "CREATE TABLE bedryf (build varchar(20), bedrnm varchar(40))")
+                Exec(sDatabase, "insert into bedryf values ('396', @p0)", sDatabase & " ES Company")
                 Exec(sDatabase, "CREATE TABLE EbcPropTypes (TypeName varchar(30), RightAligned smallint)")
                 Exec(sDatabase, "insert into EbcPropTypes values ('debcode', 0)")
                 Exec(sDatabase, "insert into EbcPropTypes values ('crdcode', 1)")
-            End If
-        End SyncLock
-        Return sDatabase
-    End Function
-
-    ''' <summary>
-    ''' A Macola ES company as DesktopConnection's start-up checks see it: the product's ws* tables,
-    ''' ES's users (humres) and bedryf with the company name (bedrnm). Made once; later calls find it.
-    ''' </summary>
-    Public Function MacolaESStartupCompany(ByVal sDatabase As String) As String
-        EnsureCatalog()
-        SyncLock c_oLock
-            If CreateDatabase(sDatabase, "CompanyDatabase.sql") Then
-                Exec(sDatabase, "CREATE TABLE humres (usr_id varchar(20))")
-                Exec(sDatabase, "CREATE TABLE bedryf (bedrnm varchar(40))")
-                Exec(sDatabase, "insert into bedryf values (@p0)", sDatabase & " ES Company")
             End If
         End SyncLock
         Return sDatabase
