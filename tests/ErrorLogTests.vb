@@ -3,18 +3,10 @@ Imports System.IO
 ' J29: the error log (ConnectionInfo.ErrorLog) into WiErrLog, its SQLNoAudit switch, and SaveTextToFile.
 Public Class ErrorLogTests
 
-    Private Function Open(ByVal sDatabase As String) As ConnectionInfo
-        Dim ci As New ConnectionInfo
-        Dim sErr As String = ""
-        ci.Parameters(TestDatabase.Server, sDatabase)
-        Assert.True(ci.OpenFenbenexConnection(False, sErr) = 0, sErr)
-        Return ci
-    End Function
-
     <Fact>
     Public Sub InsertWritesWiErrLogUnlessSqlNoAuditIsOn()
         Dim db As String = TestDatabase.MacolaCompany("MacErrLog")
-        Dim ci As ConnectionInfo = Open(db)
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(db)
         Dim sErr As String = "", n As Integer
         With ci.ErrorLog
             .TrxDate = #5/6/2025 10:11:12 AM#
@@ -38,14 +30,14 @@ Public Class ErrorLogTests
         ' SQLNoAudit = 1 in the company's settings switches the log off for the next session.
         ci.Settings.UpdateCombo("ws Setup", 1, "SQLNoAudit", n, sErr)
         ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
-        Dim ci2 As ConnectionInfo = Open(db)
+        Dim ci2 As ConnectionInfo = TestDatabase.OpenSession(db)
         ci2.ErrorLog.ErrorMessage = "third"
         Assert.Equal(0, ci2.ErrorLog.Insert(sErr))
         ci2.Settings.Delete("ws Setup", "SQLNoAudit", sErr)
         ci2.CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
         Assert.Equal(2, CInt(TestDatabase.Scalar(db, "select count(*) from WiErrLog")))
         ' A session without the switch turns the log back on (the switch is process-wide).
-        Open(db).CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
+        TestDatabase.OpenSession(db).CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
     End Sub
 
     <Fact>

@@ -1,13 +1,6 @@
 ' J1, J4-J8: a Macola company session through ConnectionInfo, as an add-on opens and closes it.
 Public Class SessionTests
 
-    Private Shared Function Open(ByVal sDatabase As String, ByVal bWrap As Boolean) As ConnectionInfo
-        Dim ci As New ConnectionInfo, sErr As String = ""
-        ci.Parameters(TestDatabase.Server, sDatabase)
-        Assert.Equal(0, ci.OpenFenbenexConnection(bWrap, sErr))
-        Return ci
-    End Function
-
     Private Shared Function Insert(ByVal ci As ConnectionInfo, ByVal iTermId As Integer, ByVal bInTrx As Boolean) As Integer
         Dim iRows As Integer, sErr As String = ""
         Using cmd As New SqlClient.SqlCommand("insert into wsTerms (TermsID, LanguageCode, Description) values (@id, 'en_US', 'x')")
@@ -20,7 +13,7 @@ Public Class SessionTests
     Public Sub OpenReadsTheCompanyAndCloseCommitsOrRollsBack()
         Dim db As String = TestDatabase.MacolaCompany("MacSession")
         Dim sErr As String = ""
-        Dim ci As ConnectionInfo = Open(db, True)
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(db, True)
         Assert.Equal(TrxEnums.MacolaVersion.Version7x, ci.MacolaVersion)
         Assert.True(ci.SessionId > 0)
         Assert.True(ci.SqlTransactionInUse())
@@ -55,7 +48,7 @@ Public Class SessionTests
         Assert.Equal(-5, ci.ErrorObject.ErrorCode)
         Assert.Contains("MacNoLogin", sErr)
 
-        ci = Open(TestDatabase.MacolaCompany("MacSession"), False)
+        ci = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacSession"), False)
         Assert.Equal(0, ci.SessionId)
         Assert.False(ci.SqlTransactionInUse())
         Assert.Equal(-1, Insert(ci, 103, True))
@@ -114,7 +107,7 @@ Public Class SessionTests
         Dim db As String = TestDatabase.MacolaCompany("MacTerms")
         TestDatabase.Exec("Fenbenex", "insert into wsUsers (UserName, LanguageCode) values ('terms_fr', 'fr_FR')")
         TestDatabase.Exec(db, "insert into wsTerms values (10, 'en_US', 'Order %1 of %2'), (10, 'fr_FR', 'Commande %1 de %2')")
-        Dim ci As ConnectionInfo = Open(db, False)
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(db, False)
         Dim sCode As String = "", sTerm As String = ""
         ci.GetCurrentLangCode("terms_fr", sCode)
         Assert.Equal("fr-FR", sCode)
@@ -131,7 +124,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub CompaniesUpdaterCounterKeepsOneRow()
-        Dim ci As ConnectionInfo = Open(TestDatabase.MacolaCompany("MacSession"), False)
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacSession"), False)
         Dim sErr As String = "", bFound As Boolean, dr As DataRow = Nothing
         Assert.Equal(0, ci.SetWSCompaniesUpdater(3, sErr))
         Assert.Equal(0, ci.SetWSCompaniesUpdater(5, sErr))
@@ -144,7 +137,7 @@ Public Class SessionTests
 
     <Fact>
     Public Sub MacolaFormatFactsOf7xAndES()
-        Dim c7x As ConnectionInfo = Open(TestDatabase.MacolaCompany("MacClassify7x"), False)
+        Dim c7x As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacClassify7x"), False)
         Assert.Equal(4S, c7x.DecimalPlacesForQtyTrx)
         Assert.True(c7x.NumericShopOrders)
         Assert.True(c7x.NumericVendorProgressionOnly)
@@ -152,7 +145,7 @@ Public Class SessionTests
         Assert.Equal("000000000123", c7x.FormatVendor("123"))
         Assert.Equal("V1", c7x.FormatVendor("V1"))
 
-        Dim cEs As ConnectionInfo = Open(TestDatabase.MacolaEsCompany("MacClassifyEs"), False)
+        Dim cEs As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaEsCompany("MacClassifyEs"), False)
         Assert.True(cEs.RightAlignVendorEsOnly)
         Assert.False(cEs.RightAlignCustomerEsOnly)
         Assert.Equal("123".PadLeft(20), cEs.FormatVendor("123"))

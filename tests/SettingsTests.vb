@@ -1,17 +1,9 @@
 ' J27: ws settings (ConnectionInfo.Settings) in wssettings_sql of a Macola company.
 Public Class SettingsTests
 
-    Private Function Open(ByVal sDatabase As String) As ConnectionInfo
-        Dim ci As New ConnectionInfo
-        Dim sErr As String = ""
-        ci.Parameters(TestDatabase.Server, TestDatabase.MacolaCompany(sDatabase))
-        Assert.True(ci.OpenFenbenexConnection(False, sErr) = 0, sErr)
-        Return ci
-    End Function
-
     <Fact>
     Public Sub WritesReadsAndReturnsSettings()
-        Dim ci As ConnectionInfo = Open("MacSettings")
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacSettings"))
         Dim s As WsSettings = ci.Settings
         Dim n As Integer, sErr As String = "", bFound As Boolean, dt As DataTable = Nothing
         Assert.Equal(0, s.UpdateString("Labels", "Zebra 1", "Printer", n, sErr))
@@ -40,7 +32,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub UpsertsUpdateTheirRowAndInsertUpdateDeleteKeepToTheirKey()
-        Dim ci As ConnectionInfo = Open("MacSettingsUpsert")
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacSettingsUpsert"))
         Dim s As WsSettings = ci.Settings
         Dim db As String = ci.Database
         Dim n As Integer, sErr As String = "", bFound As Boolean, dr As DataRow = Nothing

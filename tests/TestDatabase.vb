@@ -12,6 +12,14 @@ Public Module TestDatabase
     Private ReadOnly c_oLock As New Object
     Private c_bReady As Boolean
 
+    ''' <summary>A session on a company database as an add-on opens it: Parameters, then OpenFenbenexConnection.</summary>
+    Public Function OpenSession(ByVal sDatabase As String, Optional ByVal bWrap As Boolean = False) As ConnectionInfo
+        Dim ci As New ConnectionInfo, sErr As String = ""
+        ci.Parameters(Server, sDatabase)
+        Assert.True(ci.OpenFenbenexConnection(bWrap, sErr) = 0, sErr)
+        Return ci
+    End Function
+
     ''' <summary>Runs SQL on a database of the stand-in; values go in as @p0, @p1 ...</summary>
     Public Function Exec(ByVal sDatabase As String, ByVal sSql As String, ByVal ParamArray oValues() As Object) As Integer
         Using oCon As New SqlConnection(ConnectionString(sDatabase)), oCmd As New SqlCommand(sSql, oCon)

@@ -4,14 +4,6 @@ Imports DevExpress.XtraGrid.Views.Grid
 ' J28: user layouts (ConnectionInfo.UserCustomize) in wsLayout of a Macola company.
 Public Class UserCustomizeTests
 
-    Private Function Open(ByVal sDatabase As String) As ConnectionInfo
-        Dim ci As New ConnectionInfo
-        Dim sErr As String = ""
-        ci.Parameters(TestDatabase.Server, TestDatabase.MacolaCompany(sDatabase))
-        Assert.True(ci.OpenFenbenexConnection(False, sErr) = 0, sErr)
-        Return ci
-    End Function
-
     Private Function NewGrid() As GridView
         Dim oView As New GridView
         For Each sField As String In {"ItemNo", "Qty", "Loc"}
@@ -26,7 +18,7 @@ Public Class UserCustomizeTests
 
     <Fact>
     Public Sub SavedGridLayoutRestoresIntoANewGrid()
-        Dim ci As ConnectionInfo = Open("MacLayouts")
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacLayouts"))
         Dim uc As UserCustomize = ci.UserCustomize
         Dim sProcess As String = Guid.NewGuid.ToString
         Dim sErr As String = "", bFound As Boolean, oDock As Object = Nothing, sID As String = ""
@@ -68,7 +60,7 @@ Public Class UserCustomizeTests
 
     <Fact>
     Public Sub LayoutsAssignedToOthersAreHidden()
-        Dim ci As ConnectionInfo = Open("MacLayoutRoles")
+        Dim ci As ConnectionInfo = TestDatabase.OpenSession(TestDatabase.MacolaCompany("MacLayoutRoles"))
         Dim uc As UserCustomize = ci.UserCustomize
         Dim db As String = ci.Database
         Dim sProcess As String = Guid.NewGuid.ToString
