@@ -41,6 +41,33 @@ Namespace DevExpress.XtraEditors
                 Return f_oAppearance
             End Get
         End Property
+
+        Private f_bClosingRaised As Boolean
+
+        Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
+            f_bClosingRaised = True
+            MyBase.OnFormClosing(e)
+        End Sub
+
+        ''' <summary>
+        ''' Close (WM_CLOSE) closes a disabled form too, as on .NET. Mono's Form drops WM_CLOSE on a disabled
+        ''' form without a word, and Mono's ShowDialog disables the open forms of all threads (.NET: of its own
+        ''' thread only): a busy window that a worker thread shows and closes (SpinAnimation's frmProcessing)
+        ''' stayed open for good when another thread's dialog opened just before it closed.
+        ''' </summary>
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            Const WM_CLOSE As Integer = &H10
+            If m.Msg <> WM_CLOSE Then
+                MyBase.WndProc(m)
+                Return
+            End If
+            f_bClosingRaised = False
+            MyBase.WndProc(m)
+            If Not f_bClosingRaised AndAlso Not IsDisposed AndAlso Not Enabled Then
+                Enabled = True
+                MyBase.WndProc(m)
+            End If
+        End Sub
     End Class
 
     Public Class XtraUserControl
