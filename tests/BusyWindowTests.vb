@@ -14,7 +14,7 @@ Public Class BusyWindowTests
     End Class
 
     Private Function OpenForm(ByVal sTypeName As String) As Form
-        Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType.Name = sTypeName)
+        Return StartupKit.OpenForms().FirstOrDefault(Function(f) f.GetType.Name = sTypeName)
     End Function
 
     ''' <summary>Waits (pumping this thread's messages) up to 5 s for the condition.</summary>

@@ -65,8 +65,12 @@ Public Class CompanyListTests
                                                                 StartupKit.Click(f, If(bCanTest AndAlso sError = "", "cmdOK", "cmdCancel"))
                                                             End Sub)
                        Dim eResult As DialogResult = oForm.ShowDialog()
+                       ' The server test shows a busy window over the dialog from a worker thread; the dialog
+                       ' goes, and the next one opens, once that window is gone.
+                       Dim bBusyGone As Boolean = StartupKit.BusyWindowsGone(oForm)
                        Dim sEntered As String = oForm.EnteredServerName
                        oForm.Dispose()
+                       Assert.True(bBusyGone, "The busy window stayed open")
                        Return {eResult.ToString, sEntered, bCanTest.ToString, sError}
                    End Function
 

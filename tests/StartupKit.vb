@@ -54,6 +54,36 @@ Public NotInheritable Class StartupKit
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Nothing)
     End Sub
 
+    ''' <summary>
+    ''' The open forms, copied under the lock that Mono adds and removes them under: a busy window
+    ''' (frmProcessing) opens and closes on a worker thread, and an enumeration that it changes fails.
+    ''' </summary>
+    Public Shared Function OpenForms() As Form()
+        SyncLock Application.OpenForms
+            Return Application.OpenForms.Cast(Of Form).ToArray()
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Waits (pumping this thread's messages) up to 5 seconds until the busy windows (frmProcessing) that
+    ''' the library shows over oOwner from a worker thread are closed and disposed: the worker closes one
+    ''' after the library's call has returned, and leaves its owner's window list only as it is disposed.
+    ''' </summary>
+    Public Shared Function BusyWindowsGone(ByVal oOwner As Form) As Boolean
+        For i As Integer = 1 To 100
+            Application.DoEvents()
+            Threading.Thread.Sleep(If(i = 1, 0, 50))
+            Dim oOwned As Form()
+            Try
+                oOwned = oOwner.OwnedForms
+            Catch ex As ArgumentOutOfRangeException  ' the worker changed the list while it was copied
+                Continue For
+            End Try
+            If OpenForms().Where(Function(f) f.GetType.Name = "frmProcessing").Concat(oOwned).All(Function(f) f.IsDisposed) Then Return True
+        Next
+        Return False
+    End Function
+
     <ThreadStatic> Private Shared c_oSweeper As Timer
 
     ''' <summary>
@@ -65,7 +95,7 @@ Public NotInheritable Class StartupKit
         Dim oOpenSince As New Dictionary(Of Form, Date)
         c_oSweeper = New Timer With {.Interval = 1000}
         AddHandler c_oSweeper.Tick, Sub()
-                                        Dim oOpen As List(Of Form) = Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible).ToList()
+                                        Dim oOpen As List(Of Form) = OpenForms().Where(Function(f) f.Visible).ToList()
                                         For Each oGone As Form In oOpenSince.Keys.Except(oOpen).ToList()
                                             oOpenSince.Remove(oGone)
                                         Next
@@ -89,7 +119,7 @@ Public NotInheritable Class StartupKit
         Dim oTimer As New Timer With {.Interval = 100}
         Dim dtGiveUp As Date = Date.Now.AddSeconds(20)
         AddHandler oTimer.Tick, Sub()
-                                    Dim oForm As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType.Name = sTypeName AndAlso f.Visible)
+                                    Dim oForm As Form = OpenForms().FirstOrDefault(Function(f) f.GetType.Name = sTypeName AndAlso f.Visible)
                                     If oForm Is Nothing AndAlso Date.Now < dtGiveUp Then Return
                                     oTimer.Stop()
                                     oTimer.Dispose()
