@@ -1,18 +1,20 @@
 #!/usr/bin/env bash
-# Builds the library, its stand-ins and its tests, starts the SQL Server stand-in on a fresh data
+# Builds the library, its stand-ins, the example and the tests, starts the SQL Server stand-in on a fresh data
 # folder, runs the tests under Xvfb (forms need a display), then stops the stand-in.
 set -eu
 export MONO_IOMAP=all  # the library builds paths with backslashes
 cd "$(dirname "$0")"
-dotnet build tests/Tests.vbproj -c Release -nologo -v q
-packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
-server=""
-if [ -f stubs/SqlServer/SqlServer.vbproj ]; then
-  dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
-  data=$(mktemp -d)
-  dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" > "$data.log" 2>&1 &
-  server=$!
-  trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
-  for i in $(seq 1 60); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.5; done
+if (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
+  echo "port 1433 is in use: stop that server first (the tests talk to localhost:1433)" >&2
+  exit 1
 fi
+dotnet build tests/Tests.vbproj -c Release -nologo -v q
+dotnet build example/Example.vbproj -c Release -nologo -v q
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
+data=$(mktemp -d)
+dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" > "$data.log" 2>&1 &
+server=$!
+trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
+for i in $(seq 1 60); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.5; done
 xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Release/net48/Tests.dll -parallel none
