@@ -1,9 +1,9 @@
 ' Stand-in for Microsoft SQL Server, for the tests and the example (not the real server): a small TDS
 ' server that keeps each database in a SQLite file and answers Mono's / .NET's System.Data.SqlClient.
 ' Start: dotnet run --project stubs/SqlServer -- --data <folder> [--port N] [--lock-timeout MS]
-' The port also comes from SQLSTANDIN_PORT (the option wins). It listens on every address of the
-' machine, so that it also answers at its @@SERVERNAME (the machine name), which ConnectionInfo
-' connects to when it is given localhost.
+' The port also comes from SQLSTANDIN_PORT (the option wins). It listens on 127.0.0.1 and on the
+' addresses of the machine's own name, so that it also answers at its @@SERVERNAME (the machine
+' name), which ConnectionInfo connects to when it is given localhost.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -35,9 +35,26 @@ Module Program
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Values.Ansi = Encoding.GetEncoding(1252)
         Server.Instance = New Server(dataDir) With {.LockTimeoutMs = lockTimeout}
-        Dim listener As New TcpListener(IPAddress.Any, port)
-        listener.Start()
-        Console.WriteLine("SQL Server stand-in listening on port " & port & ", data in " & Server.Instance.DataDir)
+        Dim addresses As New List(Of IPAddress) From {IPAddress.Loopback}
+        Try
+            For Each a In Dns.GetHostAddresses(Server.Instance.MachineName)
+                If a.AddressFamily = AddressFamily.InterNetwork AndAlso Not addresses.Contains(a) Then addresses.Add(a)
+            Next
+        Catch ex As SocketException
+            Console.Error.WriteLine("the machine name " & Server.Instance.MachineName & " does not resolve: " & ex.Message)
+        End Try
+        Dim listeners = addresses.Select(Function(a) New TcpListener(a, port)).ToList()
+        listeners.ForEach(Sub(l) l.Start())
+        Console.WriteLine("SQL Server stand-in listening on " & String.Join(", ", addresses) & " port " & port & ", data in " & Server.Instance.DataDir)
+        For Each l In listeners.Skip(1)
+            Dim th As New Threading.Thread(Sub() Accept(l)) With {.IsBackground = True}
+            th.Start()
+        Next
+        Accept(listeners(0))
+        Return 0
+    End Function
+
+    Private Sub Accept(listener As TcpListener)
         While True
             Dim client = listener.AcceptTcpClient()
             client.NoDelay = True
@@ -45,6 +62,5 @@ Module Program
             Dim th As New Threading.Thread(AddressOf s.Run) With {.IsBackground = True, .Name = "session " & s.Spid}
             th.Start()
         End While
-        Return 0
-    End Function
+    End Sub
 End Module
