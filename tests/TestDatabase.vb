@@ -95,7 +95,7 @@ Public Module TestDatabase
     Private Function CreateDatabase(ByVal sDatabase As String, ByVal sScript As String) As Boolean
         If CInt(Scalar("master", "select count(*) from master..sysdatabases where name = @p0", sDatabase)) > 0 Then Return False
         Exec("master", "CREATE DATABASE [" & sDatabase & "]")
-        Exec(sDatabase, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", sScript)))
+        Exec(sDatabase, File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(TestDatabase).Assembly.Location), "Schema", sScript)))
         Exec(sDatabase, "CREATE USER wisysuser FOR LOGIN wisysuser")
         Return True
     End Function
