@@ -400,7 +400,7 @@ Namespace DevExpress.XtraGrid.Views.Base
 
         Public Function GetRowCellValue(iRowHandle As Integer, sFieldName As String) As Object
             If iRowHandle < 0 OrElse iRowHandle >= RowCount Then Return Nothing
-            Dim oProperty As PropertyDescriptor = ItemProperties().Find(sFieldName, True)
+            Dim oProperty As PropertyDescriptor = BoundList.ItemProperties(f_oList).Find(sFieldName, True)
             Return If(oProperty Is Nothing, Nothing, oProperty.GetValue(f_oList(iRowHandle)))
         End Function
 
@@ -415,7 +415,7 @@ Namespace DevExpress.XtraGrid.Views.Base
         Friend Overrides Sub DataSourceChanged()
             If Not IsShown Then Return
             Dim oSource As Object = GridControl.DataSource
-            Dim oList As IList = If(TypeOf oSource Is IListSource, DirectCast(oSource, IListSource).GetList(), TryCast(oSource, IList))
+            Dim oList As IList = BoundList.ListOf(oSource)
             If oList IsNot f_oList Then
                 If TypeOf f_oList Is IBindingList Then RemoveHandler DirectCast(f_oList, IBindingList).ListChanged, AddressOf OnListChanged
                 f_oList = oList
@@ -430,17 +430,11 @@ Namespace DevExpress.XtraGrid.Views.Base
         ' A view without columns gets one visible column per field of the data, as DevExpress does.
         Private Sub PopulateColumns()
             f_oColumns.BeginUpdate()
-            For Each oProperty As PropertyDescriptor In ItemProperties()
+            For Each oProperty As PropertyDescriptor In BoundList.ItemProperties(f_oList)
                 f_oColumns.Add(New GridColumn With {.Name = "col" & oProperty.Name, .FieldName = oProperty.Name, .Caption = oProperty.DisplayName, .Visible = True})
             Next
             f_oColumns.EndUpdate()
         End Sub
-
-        Private Function ItemProperties() As PropertyDescriptorCollection
-            If TypeOf f_oList Is ITypedList Then Return DirectCast(f_oList, ITypedList).GetItemProperties(Nothing)
-            If f_oList IsNot Nothing AndAlso f_oList.Count > 0 Then Return TypeDescriptor.GetProperties(f_oList(0))
-            Return PropertyDescriptorCollection.Empty
-        End Function
 
         Private Sub OnListChanged(sender As Object, e As ListChangedEventArgs)
             ValidateFocus()
@@ -483,7 +477,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             f_bSyncing = True
             Try
                 ApplyGrouping()
-                Dim oProperties As PropertyDescriptorCollection = ItemProperties()
+                Dim oProperties As PropertyDescriptorCollection = BoundList.ItemProperties(f_oList)
                 oGrid.Columns.Clear()
                 For Each oColumn As GridColumn In f_oColumns.VisibleItems()
                     Dim oProperty As PropertyDescriptor = oProperties.Find(oColumn.FieldName, True)
@@ -511,7 +505,7 @@ Namespace DevExpress.XtraGrid.Views.Base
             Dim oGroup As GridColumn = f_oColumns.Where(Function(o) o.GroupIndex >= 0).OrderBy(Function(o) o.GroupIndex).FirstOrDefault()
             Dim oSortable As IBindingList = TryCast(f_oList, IBindingList)
             If oGroup Is Nothing OrElse oSortable Is Nothing OrElse Not oSortable.SupportsSorting Then Return
-            Dim oProperty As PropertyDescriptor = ItemProperties().Find(oGroup.FieldName, True)
+            Dim oProperty As PropertyDescriptor = BoundList.ItemProperties(f_oList).Find(oGroup.FieldName, True)
             If oProperty Is Nothing Then Return
             If oSortable.IsSorted AndAlso oSortable.SortProperty IsNot Nothing AndAlso oSortable.SortProperty.Name = oProperty.Name Then Return
             oSortable.ApplySort(oProperty, ListSortDirection.Ascending)

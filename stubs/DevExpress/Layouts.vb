@@ -275,11 +275,11 @@ Namespace DevExpress.XtraVerticalGrid
             Set(value As Object)
                 If TypeOf f_oList Is IBindingList Then RemoveHandler DirectCast(f_oList, IBindingList).ListChanged, AddressOf OnListChanged
                 f_oDataSource = value
-                f_oList = If(TypeOf value Is IListSource, DirectCast(value, IListSource).GetList(), TryCast(value, IList))
+                f_oList = BoundList.ListOf(value)
                 If TypeOf f_oList Is IBindingList Then AddHandler DirectCast(f_oList, IBindingList).ListChanged, AddressOf OnListChanged
                 If Rows.Count = 0 Then
                     Rows.BeginUpdate()
-                    For Each oProperty As PropertyDescriptor In ItemProperties()
+                    For Each oProperty As PropertyDescriptor In BoundList.ItemProperties(f_oList)
                         Rows.Add(New EditorRow With {.Name = "row" & oProperty.Name, .FieldName = oProperty.Name, .Caption = oProperty.DisplayName, .Visible = True})
                     Next
                     Rows.EndUpdate()
@@ -290,12 +290,6 @@ Namespace DevExpress.XtraVerticalGrid
 
         Protected Overrides Function CreateItem() As EditorRow
             Return New EditorRow
-        End Function
-
-        Private Function ItemProperties() As PropertyDescriptorCollection
-            If TypeOf f_oList Is ITypedList Then Return DirectCast(f_oList, ITypedList).GetItemProperties(Nothing)
-            If f_oList IsNot Nothing AndAlso f_oList.Count > 0 Then Return TypeDescriptor.GetProperties(f_oList(0))
-            Return PropertyDescriptorCollection.Empty
         End Function
 
         Private Sub OnListChanged(sender As Object, e As ListChangedEventArgs)
@@ -309,7 +303,7 @@ Namespace DevExpress.XtraVerticalGrid
             For iRecord As Integer = 0 To Math.Max(iRecords, 1) - 1
                 Grid.Columns.Add("Record" & iRecord.ToString, "")
             Next
-            Dim oProperties As PropertyDescriptorCollection = ItemProperties()
+            Dim oProperties As PropertyDescriptorCollection = BoundList.ItemProperties(f_oList)
             For Each oRow As EditorRow In Rows.VisibleItems()
                 Dim oShown As DataGridViewRow = Grid.Rows(Grid.Rows.Add())
                 oShown.HeaderCell.Value = oRow.DisplayCaption

@@ -511,6 +511,20 @@ Namespace DevExpress.Utils
         End Sub
     End Class
 
+    ''' <summary>The rows of a control's data source and their fields (grids and vertical grids).</summary>
+    Friend Module BoundList
+
+        Friend Function ListOf(oSource As Object) As IList
+            Return If(TypeOf oSource Is IListSource, DirectCast(oSource, IListSource).GetList(), TryCast(oSource, IList))
+        End Function
+
+        Friend Function ItemProperties(oList As IList) As PropertyDescriptorCollection
+            If TypeOf oList Is ITypedList Then Return DirectCast(oList, ITypedList).GetItemProperties(Nothing)
+            If oList IsNot Nothing AndAlso oList.Count > 0 Then Return TypeDescriptor.GetProperties(oList(0))
+            Return PropertyDescriptorCollection.Empty
+        End Function
+    End Module
+
     ''' <summary>The XML form of the stand-in's layouts: a Layout element with one Column element per
     ''' item (name, field, caption, visibility, position, width).</summary>
     Friend Module LayoutXml
