@@ -196,8 +196,14 @@ Partial Public Class Session
     ' ------------------------------------------------------------------ batches
     Private Sub RunBatch(sql As String, out As TdsBuilder)
         _doneTok = TokDone
+        RunReportingErrors(out, Sub() ExecuteText(sql, New Vars, out))
+        FinishBatch(out)
+    End Sub
+
+    ' Runs a batch's statements; an error ends them and goes to the client with its number.
+    Private Sub RunReportingErrors(out As TdsBuilder, statements As Action)
         Try
-            ExecuteText(sql, New Vars, out)
+            statements()
         Catch ex As SqlError
             WriteError(out, ex)
             Done(out, DoneError, 0, 0)
@@ -207,32 +213,26 @@ Partial Public Class Session
             Done(out, DoneError, 0, 0)
             Console.Error.WriteLine(ex.ToString())
         End Try
-        FinishBatch(out)
     End Sub
 
     Private Sub RunExecuteSql(stmt As String, decl As String, ps As List(Of RpcParam), out As TdsBuilder, isRpc As Boolean)
         If isRpc Then _doneTok = TokDoneInProc
-        Try
-            Dim vars As New Vars
-            For Each d In ParseDecl(decl)
-                Dim p = ps.FirstOrDefault(Function(x) x.Name.Equals(d.Item1, StringComparison.OrdinalIgnoreCase))
-                If p Is Nothing OrElse (p.IsDefault AndAlso p.Value Is Nothing) Then
-                    Throw New SqlError(8178, "The parameterized query '(" & decl & ")" & stmt & "' expects the parameter '" & d.Item1 & "', which was not supplied.")
-                End If
-                vars.Add(d.Item1, If(d.Item2, p.Type), p.Value)
-            Next
-            ExecuteText(stmt, vars, out)
-        Catch ex As SqlError
-            WriteError(out, ex)
-            Done(out, DoneError, 0, 0)
-        Catch ex As ReturnSignal
-        Catch ex As Exception
-            WriteError(out, New SqlError(50000, "Stand-in server: " & ex.Message))
-            Done(out, DoneError, 0, 0)
-            Console.Error.WriteLine(ex.ToString())
-        End Try
+        RunReportingErrors(out, Sub() ExecuteText(stmt, BindParameters(stmt, decl, ps), out))
         If isRpc Then Flush(out)
     End Sub
+
+    ' The declared parameters with the values the call gives them (error 8178 for one it leaves out).
+    Private Function BindParameters(stmt As String, decl As String, ps As List(Of RpcParam)) As Vars
+        Dim vars As New Vars
+        For Each d In ParseDecl(decl)
+            Dim p = ps.FirstOrDefault(Function(x) x.Name.Equals(d.Item1, StringComparison.OrdinalIgnoreCase))
+            If p Is Nothing OrElse (p.IsDefault AndAlso p.Value Is Nothing) Then
+                Throw New SqlError(8178, "The parameterized query '(" & decl & ")" & stmt & "' expects the parameter '" & d.Item1 & "', which was not supplied.")
+            End If
+            vars.Add(d.Item1, If(d.Item2, p.Type), p.Value)
+        Next
+        Return vars
+    End Function
 
     ' "@a int, @b nvarchar(50) OUTPUT" -> names and types
     Private Function ParseDecl(decl As String) As List(Of (String, TSqlType))

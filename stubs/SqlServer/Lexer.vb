@@ -118,51 +118,13 @@ Public Module Lexer
                 If isN Then i += 1
                 i += 1
                 Dim sb As New StringBuilder
-                Dim closed = False
-                While i < n
-                    If sql(i) = "'"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "'"c Then
-                            sb.Append("'"c) : i += 2
-                        Else
-                            i += 1 : closed = True : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                If Not closed Then Throw New SqlError(105, "Unclosed quotation mark after the character string '" & sb.ToString() & "'.")
+                If Not ReadQuoted(sql, i, "'"c, sb) Then Throw New SqlError(105, "Unclosed quotation mark after the character string '" & sb.ToString() & "'.")
                 r.Add(New Tok(If(isN, TokKind.NStr, TokKind.Str), sb.ToString(), start))
-            ElseIf c = "["c Then
+            ElseIf c = "["c OrElse c = """"c Then
                 Dim start = i
                 i += 1
                 Dim sb As New StringBuilder
-                While i < n
-                    If sql(i) = "]"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "]"c Then
-                            sb.Append("]"c) : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
-                r.Add(New Tok(TokKind.QIdent, sb.ToString(), start))
-            ElseIf c = """"c Then
-                Dim start = i
-                i += 1
-                Dim sb As New StringBuilder
-                While i < n
-                    If sql(i) = """"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = """"c Then
-                            sb.Append(""""c) : i += 2
-                        Else
-                            i += 1 : Exit While
-                        End If
-                    Else
-                        sb.Append(sql(i)) : i += 1
-                    End If
-                End While
+                ReadQuoted(sql, i, If(c = "["c, "]"c, c), sb)
                 r.Add(New Tok(TokKind.QIdent, sb.ToString(), start))
             ElseIf c = "0"c AndAlso i + 1 < n AndAlso (sql(i + 1) = "x"c OrElse sql(i + 1) = "X"c) Then
                 Dim start = i
@@ -216,6 +178,21 @@ Public Module Lexer
         "COMMIT", "ROLLBACK", "SAVE", "OPEN", "FETCH", "CLOSE", "DEALLOCATE", "RAISERROR", "GO"}
 
     ' Index of the matching close parenthesis for the open one at index i.
+    ' Reads a quoted text from i (past its opening quote) into sb up to the closing quote, where a doubled
+    ' quote stands for one; i ends past the closing quote. False when the text is not closed.
+    Private Function ReadQuoted(sql As String, ByRef i As Integer, quote As Char, sb As StringBuilder) As Boolean
+        While i < sql.Length
+            If sql(i) <> quote Then
+                sb.Append(sql(i)) : i += 1
+            ElseIf i + 1 < sql.Length AndAlso sql(i + 1) = quote Then
+                sb.Append(quote) : i += 2
+            Else
+                i += 1 : Return True
+            End If
+        End While
+        Return False
+    End Function
+
     Public Function MatchParen(t As List(Of Tok), i As Integer) As Integer
         Dim d = 0
         For j = i To t.Count - 1
