@@ -1,22 +1,16 @@
-Imports System.IO
 Imports Microsoft.Win32
 
 ' J33: local settings files in the user's application data (AgilitySettings, DebugFlags) and the registry.
 Public Class LocalSettingsTests
     Implements IDisposable
 
-    Private ReadOnly c_sOldConfig As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
-    Private ReadOnly c_sAppData As String = Path.Combine(Path.GetTempPath(), "LocalSettingsTests-" & Guid.NewGuid.ToString("N"))
-
-    ' The user's application data folder is a fresh one for each test (Mono finds it through XDG_CONFIG_HOME).
+    ' The user's application data folder is a fresh one for each test.
     Public Sub New()
-        Directory.CreateDirectory(c_sAppData)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", c_sAppData)
+        StartupKit.PrivateAgilityFolder()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", c_sOldConfig)
-        Directory.Delete(c_sAppData, True)
+        StartupKit.SharedAppData()
     End Sub
 
     <Fact>

@@ -5,18 +5,11 @@ Imports System.Windows.Forms
 Public Class LogFileTests
     Implements IDisposable
 
-    Private ReadOnly c_sOldConfig As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
-    Private ReadOnly c_sAppData As String = Path.Combine(Path.GetTempPath(), "LogFileTests-" & Guid.NewGuid.ToString("N"))
-
-    ' The user's application data folder is a fresh one for each test (Mono finds it through XDG_CONFIG_HOME).
-    Public Sub New()
-        Directory.CreateDirectory(c_sAppData)
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", c_sAppData)
-    End Sub
+    ' The user's application data folder is a fresh one for each test.
+    Private ReadOnly c_sFenbenexFolder As String = Path.GetDirectoryName(StartupKit.PrivateAgilityFolder())
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", c_sOldConfig)
-        Directory.Delete(c_sAppData, True)
+        StartupKit.SharedAppData()
     End Sub
 
     ''' <summary>Shows the log through oShow, records the window's caption and text, runs oDrive on it, closes it.</summary>
@@ -44,7 +37,7 @@ Public Class LogFileTests
     <Fact>
     Public Sub WritesShowsAndDeletesALog()
         Dim oLog As New LogFile
-        Dim sFile As String = Path.Combine(c_sAppData, "Fenbenex", "Trx.log")
+        Dim sFile As String = Path.Combine(c_sFenbenexFolder, "Trx.log")
         Assert.Equal(0, oLog.WriteToLogFile("Trx.log", "first entry"))
         Assert.Equal(0, oLog.WriteToLogFile("Trx.log", "second entry"))
         Dim aLines() As String = File.ReadAllLines(sFile)
@@ -62,7 +55,7 @@ Public Class LogFileTests
         Assert.Equal(File.ReadAllText(sFile), sCopied)
 
         ' An empty log shows an empty window; a log that is not there is not shown.
-        File.WriteAllText(Path.Combine(c_sAppData, "Fenbenex", "Empty.log"), "")
+        File.WriteAllText(Path.Combine(c_sFenbenexFolder, "Empty.log"), "")
         Assert.Equal(0, Show(Function() oLog.ShowLogFile("Empty.log"), Nothing, sSeen))
         Assert.Equal("Log File|", sSeen)
         Assert.Equal(-1, Show(Function() oLog.ShowLogFile("Missing.log"), Nothing, sSeen))
