@@ -5,9 +5,6 @@
 ''' </summary>
 Public Class FenbenexErrorObject
 
-    Private c_iErrorPoint As Integer = 0
-    Private c_dQuantity As Double = 0
-
     Public Property ErrorCode As Integer = 0
     Public Property UserFriendlyErrorMessage As String = ""
     Public Property TechnicalErrorMessage As String = ""
@@ -33,23 +30,17 @@ Public Class FenbenexErrorObject
     End Function
 
     ''' <summary>
-    ''' The error point as text, or "" while none is set (0). Nothing in the library sets one.
+    ''' The error point as text: "", as nothing in the library gives an error one.
     ''' </summary>
     Public Function ReturnErrorPoint() As String
-        If c_iErrorPoint = 0 Then
-            Return ""
-        End If
-        Return c_iErrorPoint.ToString
+        Return ""
     End Function
 
     ''' <summary>
-    ''' The quantity as text, or "" while none is set (0). Nothing in the library sets one.
+    ''' The quantity as text: "", as nothing in the library gives an error one.
     ''' </summary>
     Public Function ReturnQuantity() As String
-        If c_dQuantity = 0 Then
-            Return ""
-        End If
-        Return c_dQuantity.ToString
+        Return ""
     End Function
 
 End Class
