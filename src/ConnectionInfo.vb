@@ -1413,6 +1413,8 @@ Imports SAPbobsCOM
                     Me.c_SAPDBType = TrxEnums.SAPDBType.MSSQL2012
                 Case SAPbobsCOM.BoDataServerTypes.dst_MSSQL2014
                     Me.c_SAPDBType = TrxEnums.SAPDBType.MSSQL2014
+                Case SAPbobsCOM.BoDataServerTypes.dst_MSSQL2016
+                    Me.c_SAPDBType = TrxEnums.SAPDBType.MSSQL2016
 
             End Select
             c_bOpenWysisConnectionCalled = True
@@ -2438,12 +2440,6 @@ Imports SAPbobsCOM
 
         m_oCompany = New SAPbobsCOM.Company()
         Try
-            Dim oSQLVersion As SAPbobsCOM.BoDataServerTypes
-
-            Dim iRtn As Integer = GetSQLVersion(oSQLVersion, sRtnErr)
-            If iRtn <> 0 Then
-                Return iRtn
-            End If
             m_oCompany.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB
             m_oCompany.Server = Server
             m_oCompany.CompanyDB = CompanyDB
@@ -2638,6 +2634,7 @@ Imports SAPbobsCOM
                 c_oSQLFenbenexDBProcessor.HANAConnectionString = c_sFenbenexDbConnectionString
                 c_oSQLFenbenexDBProcessor.HANAConnection = g_oSQLFenbenexDbConnectionHANA
                 c_oSQLFenbenexDBProcessor.SystemType = c_SystemType
+                c_oSQLFenbenexDBProcessor.SAPDBType = c_SAPDBType
 
                 If (g_oSQLFenbenexDbConnectionHANA.State <> ConnectionState.Open AndAlso g_oSQLFenbenexDbConnectionHANA.State <> ConnectionState.Connecting) Then
                     g_oSQLFenbenexDbConnectionHANA.ConnectionString = c_sFenbenexDbConnectionString

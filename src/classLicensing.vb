@@ -84,6 +84,7 @@ Public Class License
             Dim lSuppliedSeed As Integer = 0
             Dim lRecordsChanged As Integer = 0
             iRtnCode = c_oDataConnection.SqlProcessor.ProcessSQL(g_objSqlCmd, False, sRtnErrMsg)
+            Return iRtnCode
         Catch ex As Exception
             sRtnErrMsg = "UpdateWsUserRecord:" & ex.Message
             Return -1
@@ -142,7 +143,7 @@ Public Class License
             g_oSqlCounter = New SqlDataAdapter
             g_objSqlCmd = New SqlCommand(sInsertStatement)
 
-            g_objSqlCmd.Parameters.Add("@UserID", SqlDbType.UniqueIdentifier).Value = Guid.Empty
+            g_objSqlCmd.Parameters.Add("@UserID", SqlDbType.UniqueIdentifier).Value = Guid.NewGuid
             g_objSqlCmd.Parameters.Add("@UserName", SqlDbType.VarChar, 50).Value = sUserName
             g_objSqlCmd.Parameters.Add("@FullName", SqlDbType.VarChar, 120).Value = sFullName
             ' Only the Administrator level sets the Admin column. Developer levels are stored with
@@ -170,6 +171,7 @@ Public Class License
             Dim lSuppliedSeed As Integer = 0
             Dim lRecordsChanged As Integer = 0
             iRtnCode = c_oDataConnection.SqlProcessor.ProcessSQL(g_objSqlCmd, False, sRtnErrMsg)
+            Return iRtnCode
         Catch ex As Exception
             sRtnErrMsg = "WriteNewWsUserRecord:" & ex.Message
             Return -1

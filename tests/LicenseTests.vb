@@ -70,8 +70,8 @@ Public Class LicenseTests
 
     <Fact>
     Public Sub WritesFindsAndChangesWsUsersRecords()
-        TestDatabase.Exec("Fenbenex", "delete from wsUsers where UserName in ('newkim', 'newlee')")
         Dim oSession As ConnectionInfo = StartupKit.Session("LicMac")
+        TestDatabase.Exec("Fenbenex", "delete from wsUsers where UserName in ('newkim', 'newlee')")
         Dim oLicense As License = oSession.License
         Dim sErr As String = ""
         Assert.Equal(0, oLicense.WriteNewWsUserRecord("newkim", "Kim K", OnePlaceEnums.UserSecurityLevel.Developer, "sue", sErr))
@@ -80,6 +80,7 @@ Public Class LicenseTests
         Dim oRows As DataTable = TestDatabase.Table("Fenbenex", "select UserName, FullName, SecurityLvl, Admin, CreatedBy, LastModifiedBy, BlockAccess from wsUsers where UserName in ('newkim', 'newlee') order by UserName")
         Assert.Equal({"newkim", "Kim K", "80", "0", "sue", "sue", "False"}, oRows.Rows(0).ItemArray.Select(Function(o) o.ToString))
         Assert.Equal({"newlee", "Lee L", "50", "1", "sue", "sue", "False"}, oRows.Rows(1).ItemArray.Select(Function(o) o.ToString))
+        Assert.Equal(2, CInt(TestDatabase.Scalar("Fenbenex", "select count(distinct UserID) from wsUsers where UserName in ('newkim', 'newlee')")))
 
         Dim bFound As Boolean, sGuid As String = ""
         Assert.Equal(0, oLicense.GetUserGuid("newkim", bFound, sGuid, sErr))
@@ -100,6 +101,11 @@ Public Class LicenseTests
         Assert.Equal(0, oCatalog.OpenConnectionForFenbenexDb(TestDatabase.Server, False, sErr))
         oCatalog.License.CheckForWsusersTable(bTable, sErr)
         Assert.True(bTable)
+
+        ' A session that was never opened can't write: the processor's error comes back.
+        Dim oNotOpened As License = New ConnectionInfo().License
+        Assert.Equal(-1, oNotOpened.WriteNewWsUserRecord("newann", "Ann A", OnePlaceEnums.UserSecurityLevel.Developer, "sue", sErr))
+        Assert.Equal(-1, oNotOpened.UpdateWsUserRecord("newkim", OnePlaceEnums.UserSecurityLevel.ViewOnly, "sue", sErr))
     End Sub
 
 End Class

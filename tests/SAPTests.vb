@@ -43,6 +43,13 @@ Public Class SAPTests
         Assert.Equal(0, oCi.SAPParameters(TestDatabase.Server, sDb, "nobody", "pw", "SAPTests", sErr))
         Assert.Equal(-103, oCi.OpenFenbenexConnection(True, sErr))
         Assert.StartsWith("-103: ", sErr)
+
+        ' J3: SAPHanaUserTest goes straight to the DI Connect with dst_HANADB (the stand-in reaches no HANA),
+        ' whatever SQL Server the instance was set to before (here one that doesn't answer).
+        Dim oHana As New ConnectionInfo
+        oHana.SAPUserTest("nohost.invalid", sDb, "clerk", "pw", sErr)
+        Assert.Equal(-104, oHana.SAPHanaUserTest("hana1:30015", "SBODEMO", "manager", "pw", sErr))
+        Assert.Contains("HANA", sErr)
     End Sub
 
     ' J11: SAPGetDataTable reads through a DI Recordset into typed columns; a bad table gives -1.

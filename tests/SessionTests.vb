@@ -72,6 +72,7 @@ Public Class SessionTests
         Dim sap As New ConnectionInfo
         Assert.Equal(0, sap.OpenConnectionForFenbenexDbSAP(TestDatabase.Server, False, sErr))
         Assert.Equal(TrxEnums.SystemType.SAP, sap.SystemType)
+        Assert.Equal(TrxEnums.SAPDBType.MSSQL2016, sap.SAPDBType)
         Assert.Equal(0, sap.SqlProcessor.ReturnSingleValue("select count(*) from wsCompany where CompanyDB = 'MacCatalogOnly'", False, sCount, sErr))
         Assert.Equal("1", sCount)
     End Sub
