@@ -537,8 +537,11 @@ Public Class ScriptBuilder
                 Select Case oRow("type_name").ToString
                     Case "varchar", "char"
                         oStreamWriter.Write("(" & oRow("max_length").ToString & ") ")
+                    Case "nvarchar", "nchar"
+                        ' max_length counts bytes, two per character; -1 is max.
+                        oStreamWriter.Write("(" & If(oRow("max_length") = -1, "max", oRow("max_length") \ 2) & ") ")
                     Case "decimal"
-
+                        oStreamWriter.Write("(" & oRow("precision").ToString & "," & oRow("scale").ToString & ") ")
                     Case Else
 
                 End Select
@@ -977,12 +980,14 @@ Public Class ScriptBuilder
         sRtnSQL = "SELECT  SYS.COLUMNS.name as column_name "
         sRtnSQL = sRtnSQL & "       ,SYS.SYSTYPES.name as type_name "
         sRtnSQL = sRtnSQL & "       ,SYS.COLUMNS.max_length "
+        sRtnSQL = sRtnSQL & "       ,SYS.COLUMNS.precision "
+        sRtnSQL = sRtnSQL & "       ,SYS.COLUMNS.scale "
         sRtnSQL = sRtnSQL & "       ,SYS.COLUMNS.is_nullable "
         sRtnSQL = sRtnSQL & "       ,SYS.COLUMNS.is_rowguidcol "
         sRtnSQL = sRtnSQL & "       ,SYS.COLUMNS.is_identity "
         sRtnSQL = sRtnSQL & "FROM    SYS.objects  "
         sRtnSQL = sRtnSQL & "        INNER JOIN SYS.columns ON SYS.COLUMNS.object_id = SYS.objects.object_id "
-        sRtnSQL = sRtnSQL & "        INNER JOIN SYS.systypes ON SYS.SYSTYPES.Xtype = SYS.COLUMNS.system_type_id "
+        sRtnSQL = sRtnSQL & "        INNER JOIN SYS.systypes ON SYS.SYSTYPES.xusertype = SYS.COLUMNS.user_type_id "
         sRtnSQL = sRtnSQL & "WHERE   SYS.objects.name = @tablename "
         sRtnSQL = sRtnSQL & "ORDER BY  "
         sRtnSQL = sRtnSQL & "        SYS.columns.column_id "
@@ -997,7 +1002,7 @@ Public Class ScriptBuilder
         sRtnSQL = "SELECT  SYS.SYSTYPES.name as type_name "
         sRtnSQL = sRtnSQL & "FROM    SYS.objects  "
         sRtnSQL = sRtnSQL & "        INNER JOIN SYS.columns ON SYS.COLUMNS.object_id = SYS.objects.object_id "
-        sRtnSQL = sRtnSQL & "        INNER JOIN SYS.systypes ON SYS.SYSTYPES.Xtype = SYS.COLUMNS.system_type_id "
+        sRtnSQL = sRtnSQL & "        INNER JOIN SYS.systypes ON SYS.SYSTYPES.xusertype = SYS.COLUMNS.user_type_id "
         sRtnSQL = sRtnSQL & "WHERE   SYS.objects.name = @tablename "
         sRtnSQL = sRtnSQL & "AND     SYS.COLUMNS.name = @columnname "
 

@@ -17,6 +17,7 @@ Public Class TableToolsTests
             TestDatabase.Exec(db, "create table Items (ID int IDENTITY(1,1) NOT NULL, ItemNo varchar(20) NOT NULL, Descr char(10) NULL, Qty int NULL, Price float NULL, Added datetime NULL)")
             TestDatabase.Exec(db, "create unique index IX_Items_ItemNo on Items (ItemNo)")
             TestDatabase.Exec(db, "insert into Items (ItemNo, Descr, Qty, Price, Added) values ('A1', 'it''s', 5, 1.5, '2024-03-04 10:11:12'), ('B2', NULL, 7, NULL, NULL)")
+            TestDatabase.Exec(db, "insert into wsTerms values (7, N'fr_FR', N'Commande %1 de %2'); insert into wssettings_sql (settinggroup, settingname, valuetype, DecimalValue) values ('grp', 'rate', 3, 2.5)")
         End If
         Return db
     End Function
@@ -64,9 +65,17 @@ Public Class TableToolsTests
             Assert.Equal(File.ReadAllText(sFile).TrimEnd, sb.TableScript.TrimEnd)
             Dim target As String = TestDatabase.MacolaCompany("MacScriptTarget")
             TestDatabase.Exec(target, File.ReadAllText(sFile))
-            Dim dt As DataTable = TestDatabase.Table(target, "select ItemNo, Descr, Qty, Price, Added from Items order by ItemNo")
-            Assert.Equal("A1|it's|5|1.5|2024-03-04 10:11:12;B2||7||", String.Join(";", dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm:ss"), v.ToString.Trim))))))
+            Assert.Equal("A1|it's|5|1.5|2024-03-04 10:11:12;B2||7||", Rows(target, "select ItemNo, Descr, Qty, Price, Added from Items order by ItemNo"))
             Assert.Equal(1, CInt(TestDatabase.Scalar(target, "select count(*) from sys.indexes where name = 'IX_Items_ItemNo'")))
+            ' The product's own tables: nvarchar columns keep their lengths, decimal(18,4) its scale.
+            For Each sTable As String In {"wsTerms", "wssettings_sql"}
+                sb.TableName = sTable
+                Assert.Equal(0, sb.GenerateScript(sErr))
+                TestDatabase.Exec(target, File.ReadAllText(sFile))
+                For Each sSql As String In {"select * from " & sTable, "select COLUMN_NAME, DATA_TYPE, CHARACTER_MAXIMUM_LENGTH, NUMERIC_PRECISION, NUMERIC_SCALE from INFORMATION_SCHEMA.COLUMNS where TABLE_NAME = '" & sTable & "' order by ORDINAL_POSITION"}
+                    Assert.Equal(Rows(Company(), sSql), Rows(target, sSql))
+                Next
+            Next
 
             sb.TableName = "NoSuchTable"
             Assert.Equal(-1, sb.GenerateScript(sErr))
@@ -76,6 +85,10 @@ Public Class TableToolsTests
             ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
         End Try
     End Sub
+
+    Private Shared Function Rows(ByVal db As String, ByVal sSql As String) As String
+        Return String.Join(";", TestDatabase.Table(db, sSql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm:ss"), v.ToString.Trim)))))
+    End Function
 
     <Fact>
     Public Sub FormatRichTextSQLGivesRtf()
