@@ -700,6 +700,7 @@ Public Class cDocuments
                                         ' ".pdf".
                                         ofrmReport.ReportProperties.ReportFullName = sTrackingNo.Trim & ".pdf"
                                         ofrmReport.PrinterName = sPrinterName
+                                        ofrmReport.Destination = c_eDestination
 
                                         iRtnVal = ofrmReport.ShowReport(sLabelReprintFolder, sRtnErrMsg)
                                         If iRtnVal <> 0 Then

@@ -33,6 +33,7 @@ Public Class DocumentListTests
         Assert.Equal(0, oDocuments.ReprintShippingLabel(2, colPrinters, sErr))
         Dim sUsps As String = File.ReadAllText(Path.Combine(sReprint, "ShipRush USPS Label for 9400222.pdf.print.txt"))
         Assert.Contains("Printer: " & Environment.NewLine, sUsps)
+        Assert.Contains("Destination: ReportDestinationScreen", sUsps)
         Assert.Equal(-1, oDocuments.ReprintShippingLabel(3, colPrinters, sErr))
         Assert.Contains("No reprint PDF file exists", sErr)
         Assert.Equal(-1, oDocuments.ReprintShippingLabel(4, colPrinters, sErr))
@@ -41,7 +42,9 @@ Public Class DocumentListTests
         TestDatabase.Exec(sDb, "insert into wssettings_sql (settinggroup, settingname, IntValue) values ('PikPak', 'PPLabelMoveToArchive', 1)")
         TestDatabase.Exec(sDb, "insert into wssettings_sql (settinggroup, settingname, StringValue) values ('ws setup', 'PPLabelArchiveFolder', @p0)", sArchive)
         Assert.Equal(0, oDocuments.ReprintShippingLabel(1, colPrinters, sErr))
-        Assert.Contains("Printer: " & DefaultPrinter(), File.ReadAllText(Path.Combine(sReprint, "ShipRush UPS Label for 1Z111.pdf.print.txt")))
+        Dim sUps As String = File.ReadAllText(Path.Combine(sReprint, "ShipRush UPS Label for 1Z111.pdf.print.txt"))
+        Assert.Contains("Printer: " & DefaultPrinter(), sUps)
+        Assert.Contains("Destination: ReportDestinationPrinter", sUps)
         Assert.True(File.Exists(Path.Combine(sArchive, "ShipRush UPS Label for 1Z111.pdf")))
         Assert.False(File.Exists(Path.Combine(sReprint, "ShipRush UPS Label for 1Z111.pdf")))
     End Sub
