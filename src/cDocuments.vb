@@ -2296,14 +2296,58 @@ Public Class cDocuments
     Public Function GetDocumentPrinterDataSetV4(ByVal sPath As String,
                                             ByRef dsRtnDocPrinters As DataSet) As Integer
         Dim iRtnVal As Integer = 0
+        Dim bFound As Boolean = False
+        Dim sRtnErrMsg As String = ""
+        Dim dtDocuments As DataTable = Nothing
 
-        dsRtnDocPrinters = CreateEmptyDocumentPrinterDataSet(True)
+        ' The saved file is the starting point, as in GetDocPrinterDataSet.
+        ReadExistingDocumentPrinterDataSetV4(sPath, bFound, dsRtnDocPrinters)
+        If Not bFound Then
+            dsRtnDocPrinters = CreateEmptyDocumentPrinterDataSet(True)
+        End If
 
-        ' CreateEmptyDocumentPrinterDataSet(True) already makes two tables. This call runs only if
-        ' that ever yields fewer.
+        ' A saved file may lack a table, for example DocumentsPrinter when it held no rows.
         If dsRtnDocPrinters.Tables.Count <= 1 Then
             AddEmptyDataTableToDataSet(True, dsRtnDocPrinters)
         End If
+        Dim dtDocPrinters As DataTable = dsRtnDocPrinters.Tables("DocumentsPrinter")
+        iRtnVal = GetDocumentTypeDataTableV4(bFound, dtDocPrinters, sRtnErrMsg)
+        If iRtnVal <> 0 Then
+            XtraMessageBox.Show(sRtnErrMsg, "Fenbenex", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return -1
+        End If
+        ' GetDocumentsDataTable shows its own message.
+        iRtnVal = GetDocumentsDataTable(bFound, dtDocuments)
+        If iRtnVal <> 0 Then
+            Return -1
+        End If
+
+        ' A document goes under the parent row of its doc type; without one (PKGINV, PKGMBOL and
+        ' PKGBOL) its ParentID stays "". Documents already present are matched on the trimmed,
+        ' upper-cased doc type and name.
+        For Each oDocRow As DataRow In dtDocuments.Rows
+            Dim bDoesExist As Boolean = False
+            Dim sParentID As String = ""
+            For Each oPrinterDocRow As DataRow In dtDocPrinters.Rows
+                If oPrinterDocRow.Item("DocType").ToString.Trim.ToUpper = oDocRow.Item("DocType").ToString.Trim.ToUpper Then
+                    If oPrinterDocRow.Item("ParentID").ToString = "NONE" Then
+                        sParentID = oPrinterDocRow.Item("ID").ToString
+                    ElseIf oPrinterDocRow.Item("DocName").ToString.Trim.ToUpper = oDocRow.Item("DocumentName").ToString.Trim.ToUpper Then
+                        bDoesExist = True
+                    End If
+                End If
+            Next
+            If Not bDoesExist Then
+                Dim oRow As DataRow = dtDocPrinters.NewRow
+                oRow.Item("DocType") = oDocRow.Item("DocType").ToString
+                oRow.Item("DocName") = oDocRow.Item("DocumentName").ToString
+                oRow.Item("ID") = oDocRow.Item("ID").ToString
+                oRow.Item("ParentID") = sParentID
+                oRow.Item("Printer") = oDocRow.Item("Printer")
+                oRow.Item("OutputToScreen") = oDocRow.Item("PrimaryOutput")
+                dtDocPrinters.Rows.Add(oRow)
+            End If
+        Next
     End Function
 
     Public Function GetDocPrinterDataSet(ByVal sPath As String) As DataSet
@@ -2545,18 +2589,18 @@ Public Class cDocuments
                 oCol = dt2.Columns.Add("LabelPrinter")
                 oCol.DefaultValue = ""
 
+                ' Adds rows for "UPS", "FEDEX" and "USPS". Only Carrier is filled; LabelType,
+                ' Manifest and LabelPrinter take the "" default.
+                oRow = dt2.NewRow
+                oRow.Item("Carrier") = "UPS"
+                dt2.Rows.Add(oRow)
+                oRow = dt2.NewRow
+                oRow.Item("Carrier") = "FEDEX"
+                dt2.Rows.Add(oRow)
+                oRow = dt2.NewRow
+                oRow.Item("Carrier") = "USPS"
+                dt2.Rows.Add(oRow)
             End If
-            ' Adds rows for "UPS", "FEDEX" and "USPS". Only Carrier is filled; LabelType, Manifest
-            ' and LabelPrinter take the "" default.
-            oRow = dt2.NewRow
-            oRow.Item("Carrier") = "UPS"
-            dt2.Rows.Add(oRow)
-            oRow = dt2.NewRow
-            oRow.Item("Carrier") = "FEDEX"
-            dt2.Rows.Add(oRow)
-            oRow = dt2.NewRow
-            oRow.Item("Carrier") = "USPS"
-            dt2.Rows.Add(oRow)
         End If
 
         Return dsDocPrinter

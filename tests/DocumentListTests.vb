@@ -78,7 +78,9 @@ Public Class DocumentListTests
         Assert.Equal(DefaultPrinter(), dsPrinters.Tables("DocumentsPrinter").Rows(1)("Printer"))
 
         Dim dsV4 As DataSet = Nothing
+        Dim fTree = Function(ds As DataSet) ds.Tables("DocumentsPrinter").Rows.Cast(Of DataRow).Select(Function(r) r("DocType").ToString & "/" & r("DocName").ToString & "/" & r("ParentID").ToString)
         Assert.Equal(0, oDocuments.GetDocumentPrinterDataSetV4(c_sFolder, dsV4))
+        Assert.Equal({"PKG01/Box/NONE", "PKG02/Pallet/NONE", "INV/Invoices/NONE", "SHD/Bill of lading/NONE", "PKG01/Box label/PKG01_PARENT", "PKGBOL/Bol/"}, fTree(dsV4))
         Assert.Equal({"UPS", "FEDEX", "USPS"}, dsV4.Tables("LabelPrinters").Rows.Cast(Of DataRow).Select(Function(r) r("Carrier").ToString))
         bFound = False
         Dim dsRead As DataSet = Nothing
@@ -89,6 +91,15 @@ Public Class DocumentListTests
         Assert.Equal(0, oDocuments.ReadExistingDocumentPrinterDataSetV4(c_sFolder, bFound, dsRead))
         Assert.True(bFound)
         Assert.Equal(DefaultPrinter(), dsRead.Tables("LabelPrinters").Rows(0)("LabelPrinter"))
+        AddDocument(sDb, "PKG02", "Pallet label", "C:\Docs\x.rpt")
+        Assert.Equal(0, oDocuments.GetDocumentPrinterDataSetV4(c_sFolder, dsV4))
+        Assert.Equal(DefaultPrinter(), dsV4.Tables("LabelPrinters").Rows(0)("LabelPrinter"))
+        Assert.Equal("PKG02/Pallet label/PKG02_PARENT", fTree(dsV4).Last)
+        Assert.Equal(7, dsV4.Tables("DocumentsPrinter").Rows.Count)
+        dsV4.Tables("DocumentsPrinter").Clear()
+        dsV4.WriteXml(Path.Combine(c_sFolder, "DocPrintersV4.xml")) ' a saved file without documents
+        Assert.Equal(0, oDocuments.GetDocumentPrinterDataSetV4(c_sFolder, dsV4))
+        Assert.Equal(7, dsV4.Tables("DocumentsPrinter").Rows.Count)
     End Sub
 
 End Class
