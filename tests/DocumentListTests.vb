@@ -33,6 +33,7 @@ Public Class DocumentListTests
         Assert.Equal(0, oDocuments.ReprintShippingLabel(2, colPrinters, sErr))
         Dim sUsps As String = File.ReadAllText(Path.Combine(sReprint, "ShipRush USPS Label for 9400222.pdf.print.txt"))
         Assert.Contains("Printer: " & Environment.NewLine, sUsps)
+        Assert.Contains("Destination: ReportDestinationScreen", sUsps)
         Assert.Equal(-1, oDocuments.ReprintShippingLabel(3, colPrinters, sErr))
         Assert.Contains("No reprint PDF file exists", sErr)
         Assert.Equal(-1, oDocuments.ReprintShippingLabel(4, colPrinters, sErr))
@@ -41,7 +42,9 @@ Public Class DocumentListTests
         TestDatabase.Exec(sDb, "insert into wssettings_sql (settinggroup, settingname, IntValue) values ('PikPak', 'PPLabelMoveToArchive', 1)")
         TestDatabase.Exec(sDb, "insert into wssettings_sql (settinggroup, settingname, StringValue) values ('ws setup', 'PPLabelArchiveFolder', @p0)", sArchive)
         Assert.Equal(0, oDocuments.ReprintShippingLabel(1, colPrinters, sErr))
-        Assert.Contains("Printer: " & DefaultPrinter(), File.ReadAllText(Path.Combine(sReprint, "ShipRush UPS Label for 1Z111.pdf.print.txt")))
+        Dim sUps As String = File.ReadAllText(Path.Combine(sReprint, "ShipRush UPS Label for 1Z111.pdf.print.txt"))
+        Assert.Contains("Printer: " & DefaultPrinter(), sUps)
+        Assert.Contains("Destination: ReportDestinationPrinter", sUps)
         Assert.True(File.Exists(Path.Combine(sArchive, "ShipRush UPS Label for 1Z111.pdf")))
         Assert.False(File.Exists(Path.Combine(sReprint, "ShipRush UPS Label for 1Z111.pdf")))
     End Sub
@@ -75,7 +78,9 @@ Public Class DocumentListTests
         Assert.Equal(DefaultPrinter(), dsPrinters.Tables("DocumentsPrinter").Rows(1)("Printer"))
 
         Dim dsV4 As DataSet = Nothing
+        Dim fTree = Function(ds As DataSet) ds.Tables("DocumentsPrinter").Rows.Cast(Of DataRow).Select(Function(r) r("DocType").ToString & "/" & r("DocName").ToString & "/" & r("ParentID").ToString)
         Assert.Equal(0, oDocuments.GetDocumentPrinterDataSetV4(c_sFolder, dsV4))
+        Assert.Equal({"PKG01/Box/NONE", "PKG02/Pallet/NONE", "INV/Invoices/NONE", "SHD/Bill of lading/NONE", "PKG01/Box label/PKG01_PARENT", "PKGBOL/Bol/"}, fTree(dsV4))
         Assert.Equal({"UPS", "FEDEX", "USPS"}, dsV4.Tables("LabelPrinters").Rows.Cast(Of DataRow).Select(Function(r) r("Carrier").ToString))
         bFound = False
         Dim dsRead As DataSet = Nothing
@@ -86,6 +91,15 @@ Public Class DocumentListTests
         Assert.Equal(0, oDocuments.ReadExistingDocumentPrinterDataSetV4(c_sFolder, bFound, dsRead))
         Assert.True(bFound)
         Assert.Equal(DefaultPrinter(), dsRead.Tables("LabelPrinters").Rows(0)("LabelPrinter"))
+        AddDocument(sDb, "PKG02", "Pallet label", "C:\Docs\x.rpt")
+        Assert.Equal(0, oDocuments.GetDocumentPrinterDataSetV4(c_sFolder, dsV4))
+        Assert.Equal(DefaultPrinter(), dsV4.Tables("LabelPrinters").Rows(0)("LabelPrinter"))
+        Assert.Equal("PKG02/Pallet label/PKG02_PARENT", fTree(dsV4).Last)
+        Assert.Equal(7, dsV4.Tables("DocumentsPrinter").Rows.Count)
+        dsV4.Tables("DocumentsPrinter").Clear()
+        dsV4.WriteXml(Path.Combine(c_sFolder, "DocPrintersV4.xml")) ' a saved file without documents
+        Assert.Equal(0, oDocuments.GetDocumentPrinterDataSetV4(c_sFolder, dsV4))
+        Assert.Equal(7, dsV4.Tables("DocumentsPrinter").Rows.Count)
     End Sub
 
 End Class
