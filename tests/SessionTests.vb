@@ -28,8 +28,15 @@ Public Class SessionTests
         Assert.Equal("MyAddOn", ci.ApplicationName)
         Assert.Equal(CStr(TestDatabase.Scalar("master", "select @@SERVERNAME")), ci.ServerRealName)
         Assert.Equal(0, Insert(ci, 102, True))
+        ' The setting and the error log write other tables on connections of their own: they go on at once.
+        Dim n As Integer
+        Assert.Equal(0, ci.Settings.UpdateString("Labels", "during", "Printer", n, sErr))
+        ci.ErrorLog.ErrorMessage = "during"
+        Assert.Equal(0, ci.ErrorLog.Insert(sErr))
         Assert.Equal(0, ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Rollback, sErr))
         Assert.Equal(0, ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Rollback, sErr))
+        Assert.Equal("during", CStr(TestDatabase.Scalar(db, "select stringvalue from wssettings_sql where settingname = 'Printer'")))
+        Assert.Equal(1, CInt(TestDatabase.Scalar(db, "select count(*) from WiErrLog where ErrorMsg = 'during'")))
 
         Assert.Equal(1, CInt(TestDatabase.Scalar(db, "select count(*) from wsTerms where TermsID in (101, 102)")))
         Assert.Equal(1, CInt(TestDatabase.Scalar(db, "select count(*) from wsTerms where TermsID = 101")))

@@ -36,6 +36,7 @@ Partial Public Class Session
         Server.AddCollations(Conn)
         AddFunctions(Conn, Me)
         SQLitePCL.raw.sqlite3_busy_timeout(Conn.Handle, _srv.LockTimeoutMs)
+        SQLitePCL.raw.sqlite3_set_authorizer(Conn.Handle, New SQLitePCL.strdelegate_authorizer(AddressOf NoteWrite), Nothing)
         ' "x" is an identifier, never a string, as in T-SQL with QUOTED_IDENTIFIER ON
         Dim dummy As Integer
         SQLitePCL.raw.sqlite3_db_config(Conn.Handle, 1013, 0, dummy)
@@ -128,7 +129,6 @@ Partial Public Class Session
     Public Sub BeginTran(out As TdsBuilder)
         If TranCount = 0 Then
             SyncAttachments(Nothing)
-            ExecRaw("BEGIN")
             _tranId = Threading.Interlocked.Increment(_tranSeq)
             out.EnvChangeBytes(8, BitConverter.GetBytes(_tranId), New Byte() {})
         End If
@@ -139,20 +139,13 @@ Partial Public Class Session
         TranCount -= 1
         If TranCount <= 0 Then
             TranCount = 0
-            Try
-                ExecRaw("COMMIT")
-            Catch ex As SqliteException
-                Throw MapError(ex)
-            End Try
+            ReleaseTables(False)
             out.EnvChangeBytes(9, New Byte() {}, BitConverter.GetBytes(_tranId))
         End If
     End Sub
 
     Public Sub RollbackAll(Optional out As TdsBuilder = Nothing)
-        Try
-            ExecRaw("ROLLBACK")
-        Catch
-        End Try
+        ReleaseTables(True)
         TranCount = 0
         If out IsNot Nothing Then out.EnvChangeBytes(10, New Byte() {}, BitConverter.GetBytes(_tranId))
     End Sub
@@ -705,9 +698,12 @@ Partial Public Class Session
         If dbs IsNot Nothing Then SyncAttachments(dbs)
         Using cmd = PrepareCommand(sql, tr, vars)
             Try
+                HoldTables(sql)
                 Return cmd.ExecuteNonQuery()
             Catch ex As SqliteException
                 Throw MapError(ex)
+            Finally
+                If TranCount = 0 Then ReleaseTables(False)
             End Try
         End Using
     End Function

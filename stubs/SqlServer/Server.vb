@@ -28,6 +28,8 @@ Public Class Server
     Public ReadOnly Lock As New Object
     Public ReadOnly MachineName As String = Environment.MachineName
     Public LockTimeoutMs As Integer = 5000
+    ' "db.table" -> the session that holds it for writing (see Locks.vb)
+    Public ReadOnly Writers As New Dictionary(Of String, Session)
     Private _nextSpid As Integer = 51
     Private ReadOnly _admin As SqliteConnection
 

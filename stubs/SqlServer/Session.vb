@@ -80,6 +80,7 @@ Partial Public Class Session
             Dim me2 As Session = Nothing
             _srv.Sessions.TryRemove(Spid, me2)
             Try
+                If TranCount > 0 Then RollbackAll()
                 CloseDatabase()
             Catch
             End Try
