@@ -1,5 +1,6 @@
 ' Stand-in for Microsoft SQL Server, for the tests and the example (not the real server).
-' Server.vb: what the whole server knows: its databases (one SQLite file each), logins and live sessions.
+' Server.vb: what the whole server knows: its databases (one SQLite file each), logins, live sessions and the
+' tables they hold for writing.
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports Microsoft.Data.Sqlite
