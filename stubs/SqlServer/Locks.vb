@@ -9,7 +9,8 @@ Partial Public Class Session
 
     ' SQLite's authorizer, asked as a statement is prepared: notes the tables it creates, deletes from, inserts into or updates.
     Private Function NoteWrite(user As Object, action As Integer, p0 As String, p1 As String, db As String, inner As String) As Integer
-        If (action = 2 OrElse action = 9 OrElse action = 18 OrElse action = 23) AndAlso db <> "main" AndAlso db <> "temp" Then _writes.Add((db, p0, action = 2))
+        If (action = 2 OrElse action = 9 OrElse action = 18 OrElse action = 23) AndAlso db <> "main" AndAlso db <> "temp" AndAlso
+           Not p0.StartsWith("sqlite_", StringComparison.OrdinalIgnoreCase) Then _writes.Add((db, p0, action = 2))
         Return 0
     End Function
 
@@ -17,7 +18,8 @@ Partial Public Class Session
     Private Sub HoldTables(sql As String)
         _writes.Clear()
         Dim stmt As SQLitePCL.sqlite3_stmt = Nothing
-        SQLitePCL.raw.sqlite3_prepare_v2(Conn.Handle, sql, stmt)
+        ' a statement that fails to prepare writes nothing (its error comes when it runs)
+        If SQLitePCL.raw.sqlite3_prepare_v2(Conn.Handle, sql, stmt) <> 0 Then _writes.Clear()
         If stmt IsNot Nothing Then stmt.Dispose()
         Dim giveUp = DateTime.UtcNow.AddMilliseconds(_srv.LockTimeoutMs)
         For Each w In _writes.Distinct().ToList()
