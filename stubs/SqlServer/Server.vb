@@ -1,5 +1,6 @@
 ' Stand-in for Microsoft SQL Server, for the tests and the example (not the real server).
-' Server.vb: what the whole server knows: its databases (one SQLite file each), logins and live sessions.
+' Server.vb: what the whole server knows: its databases (one SQLite file each), logins, live sessions and the
+' tables they hold for writing.
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports Microsoft.Data.Sqlite
@@ -28,6 +29,8 @@ Public Class Server
     Public ReadOnly Lock As New Object
     Public ReadOnly MachineName As String = Environment.MachineName
     Public LockTimeoutMs As Integer = 5000
+    ' "db.table" -> the session that holds it for writing (see Locks.vb)
+    Public ReadOnly Writers As New Dictionary(Of String, Session)
     Private _nextSpid As Integer = 51
     Private ReadOnly _admin As SqliteConnection
 
