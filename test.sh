@@ -13,7 +13,7 @@ dotnet build example/Example.vbproj -c Release -nologo -v q
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
 data=$(mktemp -d)
-dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" > "$data.log" 2>&1 &
+dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" --sa-password x --password-alias '<password>=YOUR_SQL_PASSWORD' > "$data.log" 2>&1 &
 server=$!
 trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
 for i in $(seq 1 60); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.5; done

@@ -54,7 +54,10 @@ Module Program
 
     ''' <summary>Makes what the session needs on the server when it is not there yet.</summary>
     Private Sub CreateMissingDatabases(ByVal sServer As String, ByVal sCompany As String)
-        Exec(sServer, "master", "IF NOT EXISTS (select name from master..syslogins where name = 'wisysuser') CREATE LOGIN wisysuser WITH PASSWORD = 'x'")
+        ' The logins the library signs in with, under the password it carries for them.
+        For Each sLogin As String In {"wisysuser", "FenbeNexUser"}
+            Exec(sServer, "master", "IF NOT EXISTS (select name from master..syslogins where name = @p0) CREATE LOGIN " & sLogin & " WITH PASSWORD = 'YOUR_SQL_PASSWORD'", sLogin)
+        Next
         CreateDatabase(sServer, "Fenbenex", "FenbenexCatalog.sql")
         CreateDatabase(sServer, "msllockdb", "MslLockDb.sql")
         If CreateDatabase(sServer, sCompany, "CompanyDatabase.sql") Then

@@ -14,7 +14,7 @@ fi
 dotnet build example/Example.vbproj -c Release -nologo -v q
 dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
 data=$(mktemp -d)
-dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" --port "$port" > "$data.log" 2>&1 &
+dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" --port "$port" --sa-password YOUR_SQL_PASSWORD > "$data.log" 2>&1 &
 server=$!
 trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
 for i in $(seq 1 60); do (exec 3<>/dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.5; done

@@ -12,6 +12,7 @@ Public NotInheritable Class StartupKit
     Public Shared Function StartupCompany(ByVal sDatabase As String) As String
         TestDatabase.MacolaCompany(sDatabase)
         TestDatabase.ProgressionScreens()
+        TestDatabase.EnsureLogin("macuser", "secret")
         If CInt(TestDatabase.Scalar(sDatabase, "select count(*) from wssettings_sql where settingname = 'sqluser'")) = 0 Then
             Using oCommon As New TrxCommon
                 TestDatabase.Exec(sDatabase, "insert into wssettings_sql (settinggroup, settingname, valuetype, stringvalue, intvalue) " &

@@ -40,6 +40,28 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub AsksForTheSqlLoginWhenTheStoredOneIsRefused()
+        StartupKit.StartupCompany("StartLogin")
+        Using oCommon As New TrxCommon
+            TestDatabase.Exec("StartLogin", "update wssettings_sql set stringvalue = @p0 where settingname = 'sqlpass'", oCommon.Encrypt("stale"))
+            Dim sErr As String = ""
+            StartupKit.WhenShown("frmUserPassword", Sub(f) StartupKit.Click(f, "cmdCancel"))
+            Assert.Equal(-1, New DesktopConnection().Initialize({"-R" & TestDatabase.Server, "-DStartLogin", "-Ujoe"}, TrxEnums.SAPDBType.MSSQL, sErr))
+
+            StartupKit.WhenShown("frmUserPassword", Sub(f)
+                                                        StartupKit.Find(Of Control)(f, "txtServer").Text = TestDatabase.Server
+                                                        StartupKit.Find(Of Control)(f, "txtUser").Text = "macuser"
+                                                        StartupKit.Find(Of Control)(f, "txtPassword").Text = "secret"
+                                                        StartupKit.Click(f, "cmdOK")
+                                                    End Sub)
+            Dim oDesk As New DesktopConnection
+            Assert.Equal(0, oDesk.Initialize({"-R" & TestDatabase.Server, "-DStartLogin", "-Ujoe"}, TrxEnums.SAPDBType.MSSQL, sErr))
+            Assert.Equal({"StartLogin", "macuser"}, {oDesk.Database, oDesk.SQLUser})
+            Assert.Equal("secret", oCommon.Decrypt(TestDatabase.Scalar("StartLogin", "select stringvalue from wssettings_sql where settingname = 'sqlpass'").ToString))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CompanyLoginAddsRemovesAndOpensTheChosenCompany()
         StartupKit.StartupCompany("StartMac7") : StartupKit.StartupCompany("StartMac7b")
         Dim sRefused As String = "", iRows As Integer

@@ -49,13 +49,14 @@ Public Module TestDatabase
     End Function
 
     ''' <summary>
-    ''' The Fenbenex catalog and msllockdb, once per run, with the login the library's security check
-    ''' looks for (wisysuser).
+    ''' The Fenbenex catalog and msllockdb, once per run, with the logins the library signs in with under
+    ''' the password it carries for them (FenbeNexUser, and wisysuser that its security check looks for).
     ''' </summary>
     Public Sub EnsureCatalog()
         SyncLock c_oLock
             If c_bReady Then Return
-            Exec("master", "IF NOT EXISTS (select name from master..syslogins where name = 'wisysuser') CREATE LOGIN wisysuser WITH PASSWORD = 'x'")
+            EnsureLogin("wisysuser", "YOUR_SQL_PASSWORD")
+            EnsureLogin("FenbeNexUser", "YOUR_SQL_PASSWORD")
             CreateDatabase("Fenbenex", "FenbenexCatalog.sql")
             CreateDatabase("msllockdb", "MslLockDb.sql")
             c_bReady = True
@@ -90,6 +91,10 @@ Public Module TestDatabase
         End SyncLock
         Return sDatabase
     End Function
+
+    Public Sub EnsureLogin(ByVal sLogin As String, ByVal sPassword As String)
+        Exec("master", "IF NOT EXISTS (select name from master..syslogins where name = @p0) CREATE LOGIN " & sLogin & " WITH PASSWORD = '" & sPassword & "'", sLogin)
+    End Sub
 
     ''' <summary>Creates the database from a schema script and maps wisysuser into it; False when it was there.</summary>
     Private Function CreateDatabase(ByVal sDatabase As String, ByVal sScript As String) As Boolean

@@ -509,11 +509,12 @@ Partial Public Class Session
 
     Private Sub CreateLogin(s As List(Of Tok))
         Dim name = s(2).Text
-        Dim defDb As String = Nothing
+        Dim defDb As String = Nothing, password As String = Nothing
         For j = 3 To s.Count - 3
             If s(j).IsWord("DEFAULT_DATABASE") AndAlso s(j + 1).IsOp("=") Then defDb = s(j + 2).Text
+            If s(j).IsWord("PASSWORD") AndAlso s(j + 1).IsOp("=") Then password = s(j + 2).Text
         Next
-        _srv.CreateLogin(name, defDb)
+        _srv.CreateLogin(name, defDb, password)
     End Sub
 
     Private Sub EnsureUsersTable(db As String)

@@ -547,7 +547,7 @@ Partial Public Class Session
         Dim proc = String.Join(".", If(g(1).Parts, New List(Of String) From {g(1).Text}))
         Dim pn = proc.ToLowerInvariant()
         If pn.StartsWith("sys.") OrElse pn.StartsWith("dbo.") Then pn = pn.Substring(4)
-        ' role membership is not kept by the stand-in (it accepts any login), so adding to a role is accepted
+        ' role membership is not kept by the stand-in (it checks no permissions), so adding to a role is accepted
         If pn = "sp_addrolemember" OrElse pn = "sp_droprolemember" Then Done(out, 0, 0, 0) : Return
         If pn <> "sp_executesql" Then Throw New SqlError(2812, "Could not find stored procedure '" & proc & "'.")
         ' arguments: statement, declarations, then @name = value

@@ -16,6 +16,7 @@ Public Class LoginInfo
     Public Sid As Byte()
     Public Created As String
     Public DefaultDb As String
+    Public Password As String
 End Class
 
 Public Class Server
@@ -28,22 +29,24 @@ Public Class Server
     Public ReadOnly Lock As New Object
     Public ReadOnly MachineName As String = Environment.MachineName
     Public LockTimeoutMs As Integer = 5000
+    Public ReadOnly PasswordAliases As New Dictionary(Of String, String)
     Private _nextSpid As Integer = 51
     Private ReadOnly _admin As SqliteConnection
 
     Public Const SysPrefix As String = "standin_"
 
-    Public Sub New(dataDir As String)
+    Public Sub New(dataDir As String, saPassword As String)
         Me.DataDir = Path.GetFullPath(dataDir)
         Directory.CreateDirectory(Me.DataDir)
         Dim masterFile = Path.Combine(Me.DataDir, "master.db")
         _admin = OpenFile(masterFile)
         Exec(_admin, "PRAGMA journal_mode=WAL")
         Exec(_admin, "CREATE TABLE IF NOT EXISTS " & SysPrefix & "databases (name TEXT COLLATE NOCASE PRIMARY KEY, dbid INTEGER, file TEXT, crdate TEXT)")
-        Exec(_admin, "CREATE TABLE IF NOT EXISTS " & SysPrefix & "logins (name TEXT COLLATE NOCASE PRIMARY KEY, sid BLOB, createdate TEXT, dbname TEXT)")
+        Exec(_admin, "CREATE TABLE IF NOT EXISTS " & SysPrefix & "logins (name TEXT COLLATE NOCASE PRIMARY KEY, sid BLOB, createdate TEXT, dbname TEXT, password TEXT)")
         Exec(_admin, "CREATE TABLE IF NOT EXISTS " & SysPrefix & "users (uid INTEGER PRIMARY KEY, name TEXT COLLATE NOCASE UNIQUE, sid BLOB, createdate TEXT)")
         Exec(_admin, "INSERT OR IGNORE INTO " & SysPrefix & "databases VALUES ('master', 1, 'master.db', '" & DateText(DateTime.Now) & "')")
-        Exec(_admin, "INSERT OR IGNORE INTO " & SysPrefix & "logins VALUES ('sa', X'01', '" & DateText(DateTime.Now) & "', 'master')")
+        Exec(_admin, "INSERT OR IGNORE INTO " & SysPrefix & "logins VALUES ('sa', X'01', '" & DateText(DateTime.Now) & "', 'master', NULL)")
+        Exec(_admin, "UPDATE " & SysPrefix & "logins SET password = $p0 WHERE name = 'sa'", saPassword)
         LoadDatabases()
         ' database files put into the folder by hand join the registry
         For Each f In Directory.GetFiles(Me.DataDir, "*.db")
@@ -189,10 +192,10 @@ Public Class Server
         Dim r As New List(Of LoginInfo)
         SyncLock Lock
             Using cmd = _admin.CreateCommand()
-                cmd.CommandText = "SELECT name, sid, createdate, dbname FROM " & SysPrefix & "logins ORDER BY createdate, name"
+                cmd.CommandText = "SELECT name, sid, createdate, dbname, password FROM " & SysPrefix & "logins ORDER BY createdate, name"
                 Using rd = cmd.ExecuteReader()
                     While rd.Read()
-                        r.Add(New LoginInfo With {.Name = rd.GetString(0), .Sid = CType(rd.GetValue(1), Byte()), .Created = rd.GetString(2), .DefaultDb = If(rd.IsDBNull(3), "master", rd.GetString(3))})
+                        r.Add(New LoginInfo With {.Name = rd.GetString(0), .Sid = CType(rd.GetValue(1), Byte()), .Created = rd.GetString(2), .DefaultDb = If(rd.IsDBNull(3), "master", rd.GetString(3)), .Password = If(rd.IsDBNull(4), Nothing, rd.GetString(4))})
                     End While
                 End Using
             End Using
@@ -204,12 +207,23 @@ Public Class Server
         Return Logins().FirstOrDefault(Function(l) l.Name.Equals(name, StringComparison.OrdinalIgnoreCase))
     End Function
 
-    Public Sub CreateLogin(name As String, defaultDb As String)
+    Public Sub CreateLogin(name As String, defaultDb As String, password As String)
         SyncLock Lock
             If FindLogin(name) IsNot Nothing Then Throw New SqlError(15025, "The server principal '" & name & "' already exists.")
-            Exec(_admin, "INSERT INTO " & SysPrefix & "logins VALUES ($p0, $p1, $p2, $p3)", name, Guid.NewGuid().ToByteArray(), DateText(DateTime.Now), If(defaultDb, "master"))
+            Exec(_admin, "INSERT INTO " & SysPrefix & "logins VALUES ($p0, $p1, $p2, $p3, $p4)", name, Guid.NewGuid().ToByteArray(), DateText(DateTime.Now), If(defaultDb, "master"), password)
         End SyncLock
     End Sub
+
+    ' The check at sign-in: a SQL login with its password (an aliased password counts as the one it stands for).
+    ' Windows authentication is let in as before: SSPI, and the SQLDMO stand-in's LoginSecure, which signs in as
+    ' the account the stand-in runs under without a password.
+    Public Function SignsIn(name As String, password As String, sspi As Boolean) As Boolean
+        If sspi OrElse (password = "" AndAlso name = Environment.UserName) Then Return True
+        Dim lg = FindLogin(name)
+        Dim p As String = Nothing
+        If Not PasswordAliases.TryGetValue(password, p) Then p = password
+        Return lg IsNot Nothing AndAlso lg.Password = p
+    End Function
 
     Public Sub DropLogin(name As String)
         SyncLock Lock

@@ -120,6 +120,14 @@ Partial Public Class Session
     End Function
 
     ' ------------------------------------------------------------------ LOGIN7
+    ' SQL Server's answer to a refused sign-in; the connection closes after it.
+    Private Function Refused(out As TdsBuilder, ByRef ok As Boolean) As Byte()
+        out.Message(True, 18456, 1, 14, "Login failed for user '" & LoginName & "'.", _srv.MachineName)
+        out.Done(TokDone, DoneError, 0, 0)
+        ok = False
+        Return out.ToArray()
+    End Function
+
     Private Function Login(d As Byte(), ByRef ok As Boolean) As Byte()
         Dim r As New TdsReader(d)
         Dim field = Function(off As Integer) As String
@@ -132,6 +140,9 @@ Partial Public Class Session
         ClientPid = BitConverter.ToInt32(d, 16)
         HostName = field(36)
         LoginName = field(40)
+        ' the password's bytes come with their nibbles swapped and xor A5
+        Dim pw = d.Skip(BitConverter.ToUInt16(d, 44)).Take(BitConverter.ToUInt16(d, 46) * 2).Select(Function(b) CByte(((b Xor &HA5) << 4 Or (b Xor &HA5) >> 4) And &HFF))
+        Dim password = Encoding.Unicode.GetString(pw.ToArray())
         AppName = field(48)
         Dim lang = field(64)
         Dim database = field(68)
@@ -142,6 +153,7 @@ Partial Public Class Session
         Dim oldSize = _chan.PacketSize
         If packetSize >= 512 AndAlso packetSize <= 32767 Then _chan.PacketSize = packetSize
 
+        If Not _srv.SignsIn(LoginName, password, (d(25) And &H80) <> 0) Then Return Refused(out, ok) ' OptionFlags2 &H80: SSPI
         If database = "" Then
             Dim lg = _srv.FindLogin(LoginName)
             database = If(lg IsNot Nothing AndAlso _srv.FindDb(lg.DefaultDb) IsNot Nothing, lg.DefaultDb, "master")
@@ -149,10 +161,7 @@ Partial Public Class Session
         Dim db = _srv.FindDb(database)
         If db Is Nothing Then
             out.Message(True, 4060, 1, 11, "Cannot open database """ & database & """ requested by the login. The login failed.", _srv.MachineName)
-            out.Message(True, 18456, 1, 14, "Login failed for user '" & LoginName & "'.", _srv.MachineName)
-            out.Done(TokDone, DoneError, 0, 0)
-            ok = False
-            Return out.ToArray()
+            Return Refused(out, ok)
         End If
         CurrentDb = db.Name
         LoginDb = db.Name
