@@ -4,9 +4,9 @@
 '        [--password-alias A=B]...
 ' The port also comes from SQLSTANDIN_PORT, sa's password from SQLSTANDIN_SA_PASSWORD (the options win).
 ' sa is the login there is first, to create the others with; a sign-in giving password A is checked as
-' giving B (the library spells its one scrubbed password two ways, <password> and YOUR_SQL_PASSWORD). It listens on 127.0.0.1 and on the
-' addresses of the machine's own name, so that it also answers at its @@SERVERNAME (the machine
-' name), which ConnectionInfo connects to when it is given localhost.
+' giving B (the library spells its one scrubbed password two ways, <password> and YOUR_SQL_PASSWORD).
+' It listens on 127.0.0.1 and on the addresses of the machine's own name, so that it also answers at
+' its @@SERVERNAME (the machine name), which ConnectionInfo connects to when it is given localhost.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
