@@ -14,7 +14,7 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
 # The library shows its busy window from a worker thread that pumps messages while the main thread draws; under
 # Mono that now and then crashes in libgdiplus (after which Mono's crash reporter hangs) or leaves Mono's windowing
-# stuck, so that busy windows stay open. Such a run is cut off after 15 minutes, and a run that did not pass runs
+# stuck, so that busy windows stay open. Such a run is cut off after 10 minutes, and a run that did not pass runs
 # once more on a fresh stand-in and display: a fault in the code fails both runs.
 data=""; server=""
 trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
@@ -25,7 +25,7 @@ for try in 1 2; do
   server=$!
   for i in $(seq 1 60); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.5; done
   rc=0
-  timeout -k 10 900 xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Release/net48/Tests.dll -parallel none -noappdomain || rc=$?
+  timeout -k 10 600 xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Release/net48/Tests.dll -parallel none -noappdomain || rc=$?
   [ $rc = 0 ] && exit 0
   echo "the test run did not pass (exit code $rc)" >&2
 done
