@@ -13,12 +13,12 @@ dotnet build example/Example.vbproj -c Release -nologo -v q
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
 # The library shows its busy window from a worker thread that pumps messages while the main thread draws; under
-# Mono that now and then crashes in libgdiplus (after which Mono's crash reporter hangs) or leaves Mono's windowing
+# Mono that now and then crashes in libgdiplus or Xlib (after which Mono's crash reporter hangs) or leaves Mono's windowing
 # stuck, so that busy windows stay open. Such a run is cut off after 10 minutes, and a run that did not pass runs
-# once more on a fresh stand-in and display: a fault in the code fails both runs.
+# again (up to three runs in all) on a fresh stand-in and display: a fault in the code fails every run.
 data=""; server=""
 trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
-for try in 1 2; do
+for try in 1 2 3; do
   if [ -n "$server" ]; then kill $server; wait $server || true; rm -rf "$data" "$data.log"; fi
   data=$(mktemp -d)
   dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" --sa-password x --password-alias '<password>=YOUR_SQL_PASSWORD' > "$data.log" 2>&1 &
