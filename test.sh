@@ -17,9 +17,10 @@ dotnet build stubs/SqlServer/SqlServer.vbproj -c Release -nologo -v q
 # stuck, so that busy windows stay open. Such a run is cut off after 10 minutes, and a run that did not pass runs
 # again (up to three runs in all) on a fresh stand-in and display: a fault in the code fails every run.
 data=""; server=""
-trap 'kill $server 2>/dev/null; rm -rf "$data" "$data.log"' EXIT
+stop() { [ -z "$server" ] || { kill $server 2>/dev/null; wait $server || true; rm -rf "$data" "$data.log"; }; }
+trap stop EXIT
 for try in 1 2 3; do
-  if [ -n "$server" ]; then kill $server; wait $server || true; rm -rf "$data" "$data.log"; fi
+  stop
   data=$(mktemp -d)
   dotnet stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data "$data" --sa-password x --password-alias '<password>=YOUR_SQL_PASSWORD' > "$data.log" 2>&1 &
   server=$!
