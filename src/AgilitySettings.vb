@@ -30,7 +30,7 @@ Public Class AgilitySettings
 
         iReturn = GetSettingsTable(bFound, ds, sRtnErrMsg)
 
-        If iReturn <> 0 Then
+        If iReturn <> 0 OrElse Not ds.Tables.Contains("AgilitySettings") Then
             Return -1
         End If
 
@@ -83,7 +83,7 @@ Public Class AgilitySettings
 
         iReturn = GetSettingsTable(bFound, ds, sRtnErrMsg)
 
-        If iReturn <> 0 Then
+        If iReturn <> 0 OrElse Not ds.Tables.Contains("AgilitySettings") Then
             Return -1
         End If
 
@@ -238,7 +238,7 @@ Public Class AgilitySettings
     End Function
 
     ''' <summary>
-    ''' Always hands back a new DataSet. Returns -1 only when the folder lookup returns -1.
+    ''' Always hands back a new DataSet. Returns -1 when the folder lookup returns -1 or the file cannot be read.
     ''' bRtnFound is True only when the file was read and held an AgilitySettings table.
     ''' </summary>
     Private Function GetSettingsTable(ByRef bRtnFound As Boolean, _
@@ -285,7 +285,8 @@ Public Class AgilitySettings
             End If
 
         Catch ex As Exception
-
+            sRtnErrMsg = "GetSettingsTable:" & ex.Message
+            Return -1
         Finally
             o = Nothing
 

@@ -28,6 +28,17 @@ Public Class LocalSettingsTests
     End Sub
 
     <Fact>
+    Public Sub AgilitySettingsLeavesAnUnreadableFileAsItIs()
+        Dim sFile As String = System.IO.Path.Combine(StartupKit.PrivateAgilityFolder(), "AgilitySettings.xml")
+        Dim sText As String = "<NewDataSet><AgilitySettings><SettingName>Width</SettingName><ValueType>2</ValueType><IntValue>640</IntValue></AgilitySettings><AgilitySettings><SettingName>Ti"
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sFile))
+        System.IO.File.WriteAllText(sFile, sText)
+        Dim sErr As String = ""
+        Assert.Equal(-1, New AgilitySettings().SaveValue("Dark", True, sErr))
+        Assert.Equal(sText, System.IO.File.ReadAllText(sFile))
+    End Sub
+
+    <Fact>
     Public Sub DebugFlagsSaveAndEditTheOptionsFile()
         Dim sErr As String = "", bFound As Boolean, dt As DataTable = Nothing
         Dim oFlags As New DebugFlags
