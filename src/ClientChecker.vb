@@ -77,6 +77,7 @@ Public Class ClientChecker
         Dim cDs_Temp As New System.Data.DataSet
         Dim RowX As DataRow
         Dim iCount As Integer = 0
+        Dim vreg As Microsoft.Win32.RegistryKey = Nothing
         Try
             Dim bESSource As Boolean = False
             Dim bProgSource As Boolean = False
@@ -92,7 +93,7 @@ Public Class ClientChecker
             bESSource = pCls_Update.GetESInfo(sEpStr_Server, sESPath, sESDrive)
             bProgSource = pCls_Update.GetProgressionInfo(sProgServer, sProgPath, sProgDrive)
             pStr_WinDrive = pCls_Update.GetWinDrive
-            Dim vreg As Microsoft.Win32.RegistryKey = pCls_Update.CreateFenbenexReg()
+            vreg = pCls_Update.CreateFenbenexReg()
 
 
             'set connection
@@ -147,6 +148,8 @@ Public Class ClientChecker
             Return -1
 
 
+        Finally
+            If vreg IsNot Nothing Then vreg.Close()
         End Try
     End Function
 
