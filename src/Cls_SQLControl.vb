@@ -30,7 +30,7 @@ Friend Class Cls_SQLControl
         If vWinAuth Then
             strConn = "data source=" + vServer + ";initial catalog=" + vCatalog + ";integrated security=SSPI" + ";POOLING=FALSE"
         Else
-            strConn = "data source=" + vServer + ";initial catalog=" + vCatalog + ";User ID=" + vUser + ";Password=" + vPass + ";POOLING=FALSE"
+            strConn = "data source=" + vServer + ";initial catalog=" + vCatalog + ";" + New SqlClient.SqlConnectionStringBuilder With {.UserID = vUser, .Password = vPass}.ConnectionString + ";POOLING=FALSE"
         End If
 
         Return SetSqlConn(strConn, sRtnErrMsg)
@@ -231,6 +231,8 @@ Friend Class Cls_SQLControl
         Catch ex As Exception
             sRtnErrMsg = "UpdateClient:" & ex.Message
             Return -1
+        Finally
+            If regX IsNot Nothing Then regX.Close()
         End Try
     End Function
     Public Event ProcessingFile(ByVal vFile As String)
