@@ -116,24 +116,25 @@ Friend Class Cls_Update
             CreateFenbenexReg = Registry.LocalMachine.OpenSubKey("SOFTWARE\FenbeNex", True)
             If IsNothing(CreateFenbenexReg) Then
                 CreateFenbenexReg = Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
-                CreateFenbenexReg.CreateSubKey("FenbeNex")
+                CreateFenbenexReg = CreateFenbenexReg.CreateSubKey("FenbeNex")
             End If
 
         Catch ex As Exception
 
             CreateFenbenexReg = Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
-            CreateFenbenexReg.CreateSubKey("FenbeNex")
+            CreateFenbenexReg = CreateFenbenexReg.CreateSubKey("FenbeNex")
 
         End Try
     End Function
 
     Function CreateFile(ByVal sTargetDir As String, ByVal sAttachment() As Byte) As Long
         Dim err As Integer = 0
-        Dim fs As New System.IO.FileStream(sTargetDir, IO.FileMode.Create, IO.FileAccess.Write)
+        Using fs As New System.IO.FileStream(sTargetDir, IO.FileMode.Create, IO.FileAccess.Write)
 
-        fs.Write(sAttachment, 0, sAttachment.Length)
-        fs.Flush()
-        fs.Close()
+            fs.Write(sAttachment, 0, sAttachment.Length)
+            fs.Flush()
+            fs.Close()
+        End Using
         CreateFile = 0
     End Function
 
