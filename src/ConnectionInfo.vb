@@ -412,7 +412,8 @@ Imports SAPbobsCOM
             sRtnErrMsg = "ReturnMacolaDatabaseNames:" & ex.Message
             Return -1
         Finally
-
+            con.Close()
+            con.Dispose()
         End Try
 
     End Function
@@ -1142,7 +1143,7 @@ Imports SAPbobsCOM
             'This property gets the name of the 
             'computer from SQL (for Tablet Barcoding)
             Dim sRtnErrMsg As String = ""
-            If (c_sServer.Trim.ToUpper = "[LOCAL]" Or c_sServer.Trim.ToUpper = "LOCALHOST") Then
+            If (c_sServer.Trim.ToUpper = "(LOCAL)" Or c_sServer.Trim.ToUpper = "LOCALHOST") Then
                 If c_sServerRealName.Trim = "" Or _
                     (c_sServerRealName.Trim.ToUpper = c_sServer.Trim.ToUpper) Then
                     GetServerRealName(sRtnErrMsg)
@@ -1252,6 +1253,12 @@ Imports SAPbobsCOM
                 End Try
                 Try
                     g_oSQLMacLockConnection.Dispose()
+                Catch ex As Exception
+
+                End Try
+                Try
+                    g_oSQLFenbenexDbConnection.Close()
+                    g_oSQLFenbenexDbConnection.Dispose()
                 Catch ex As Exception
 
                 End Try
@@ -2087,6 +2094,11 @@ Imports SAPbobsCOM
                 Catch ex As Exception
 
                 End Try
+                Try
+                    g_oSQLFenbenexDbConnection.Close()
+                Catch ex As Exception
+
+                End Try
 
             ElseIf Me.c_SystemType = TrxEnums.SystemType.SAP Or _
                     Me.c_SystemType = TrxEnums.SystemType.HANA Then
@@ -2106,7 +2118,7 @@ Imports SAPbobsCOM
                                 If c_SAPDBType = TrxEnums.SAPDBType.HANADB Then
                                     g_oHANATransaction.Commit()
                                     g_oHANATransaction.Dispose()
-                                Else
+                                ElseIf SqlTransactionInUse() Then
                                     g_oSQLTransaction.Commit()
                                     g_oSQLTransaction.Dispose()
                                 End If
@@ -2133,7 +2145,7 @@ Imports SAPbobsCOM
                                 If c_SAPDBType = TrxEnums.SAPDBType.HANADB Then
                                     g_oHANATransaction.Rollback()
                                     g_oHANATransaction.Dispose()
-                                Else
+                                ElseIf SqlTransactionInUse() Then
                                     g_oSQLTransaction.Rollback()
                                     g_oSQLTransaction.Dispose()
                                 End If
@@ -2320,6 +2332,9 @@ Imports SAPbobsCOM
 
             ' A failed version probe returns before this line and leaves any earlier Company
             ' object in place.
+            If g_oSAPCompany IsNot Nothing AndAlso g_oSAPCompany.Connected Then
+                g_oSAPCompany.Disconnect()
+            End If
             g_oSAPCompany = New SAPbobsCOM.Company()
         Catch ex As Exception
             SAPParameters = -1
@@ -2413,6 +2428,9 @@ Imports SAPbobsCOM
             Me.c_sSAPUser = UserName
             Me.c_sSAPPassword = Password
             Me.c_SAPDBType = TrxEnums.SAPDBType.HANADB
+            If g_oSAPCompany IsNot Nothing AndAlso g_oSAPCompany.Connected Then
+                g_oSAPCompany.Disconnect()
+            End If
             g_oSAPCompany = New SAPbobsCOM.Company()
             ' iRtn starts at 0, and the factory writes it only on failure.
             Dim iRtn As Short
@@ -2827,12 +2845,12 @@ Imports SAPbobsCOM
                 ' LANGUAGE=us_english fixes the session language whatever the login default is.
                 ' Example: server "SRV01" and database "DATA01" give "data source=SRV01;initial
                 ' catalog=DATA01;...;pooling=true".
-                c_sDatabaseConnectionString = "data source=" & c_sServer & ";initial catalog=" & c_sDatabase & ";user id=" & c_sSqlUser & ";password=" & c_sPassword & ";" & _
+                c_sDatabaseConnectionString = "data source=" & c_sServer & ";initial catalog=" & c_sDatabase & ";" & New SqlConnectionStringBuilder With {.UserID = c_sSqlUser, .Password = c_sPassword}.ConnectionString & ";" & _
                                         "Application Name=" & c_sApplicationName & ";" & _
                                         "persist security info = true;LANGUAGE=us_english;" & _
                                         "Workstation ID =" & c_sHostName & ";pooling=true"
             Else
-                c_sDatabaseConnectionString = "data source=" & c_sServer & ";initial catalog=" & c_sDatabase & ";user id=" & c_sSqlUser & ";password=" & c_sPassword & ";" & _
+                c_sDatabaseConnectionString = "data source=" & c_sServer & ";initial catalog=" & c_sDatabase & ";" & New SqlConnectionStringBuilder With {.UserID = c_sSqlUser, .Password = c_sPassword}.ConnectionString & ";" & _
                                                         "Application Name=" & c_sApplicationName & ";" & _
                                                         "persist security info = true;LANGUAGE=us_english;" & _
                                                         "Workstation ID =" & c_sHostName & ";pooling=false"
@@ -3129,7 +3147,7 @@ Imports SAPbobsCOM
                 sRtnErrMsg = "Must provide a password"
                 Return False
             End If
-
+            Return True
 
         Catch ex As Exception
             sRtnErrMsg = "TestMacLockConnectivity:" & ex.Message
@@ -3272,8 +3290,8 @@ Imports SAPbobsCOM
     ''' <summary>
     ''' Classifies the database from the tables present. cicmpy plus COMPFILE_SQL gives VersionES,
     ''' and COMPFILE_SQL alone gives Version7x. OITM gives SystemType.SAP with version Undetermined,
-    ''' overriding both. If none match, c_eMacolaVersion keeps its earlier value. Errors are
-    ''' reported only in sRtnErrMsg.
+    ''' overriding both. If none match, c_eMacolaVersion keeps its earlier value. Errors return
+    ''' -1 with the text in sRtnErrMsg.
     ''' </summary>
     Private Function CheckDatabaseVersion(ByRef sRtnErrMsg As String) As Integer
 
@@ -3351,6 +3369,7 @@ Imports SAPbobsCOM
 
         Catch ex As Exception
             sRtnErrMsg = ex.Message
+            Return -1
         Finally
             oCon2.Close()
             oCon2.Dispose()

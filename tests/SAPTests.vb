@@ -99,6 +99,20 @@ Public Class SAPTests
         Assert.Equal({"1|Commit0|4.5", "2|Commit1|"}, oRows.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
     End Sub
 
+    ' A DI transaction opened by the caller, on a session opened without the SQL wrapper, commits or rolls back with 0.
+    <Fact>
+    Public Sub SapCommitWithoutSqlWrapperSucceeds()
+        For Each eAction In {TrxEnums.TransactionAction.Commit, TrxEnums.TransactionAction.Rollback}
+            Using oCi As New ConnectionInfo
+                Dim sErr As String = ""
+                Assert.Equal(0, oCi.SAPParameters(TestDatabase.Server, TestDatabase.SAPCompany("SapNoWrap"), "manager", "pw", "SAPTests", sErr))
+                Assert.True(oCi.OpenFenbenexConnection(False, sErr) = 0, sErr)
+                oCi.SAPCompany.StartTransaction()
+                Assert.True(oCi.CloseFenbenexConnection(eAction, sErr) = 0, sErr)
+            End Using
+        Next
+    End Sub
+
     ''' <summary>AddRecord shows its record in a MsgBox; this closes each modal box as it opens.</summary>
     Private Shared Function CloseMessageBoxes() As System.Windows.Forms.Timer
         Dim oTimer As New System.Windows.Forms.Timer With {.Interval = 100}
