@@ -66,9 +66,13 @@ Module DatatableExtensions
 						Case "System.String" ' Nếu là kiểu string thì cho giá trị mặc định là "" để tránh bị lỗi null
 							prop.SetValue(item, "", Nothing)
 						Case "System.Int16"
+							prop.SetValue(item, CShort(0), Nothing)
 						Case "System.Int32"
+							prop.SetValue(item, 0, Nothing)
 						Case "System.Int64"
+							prop.SetValue(item, 0L, Nothing)
 						Case "System.Double"
+							prop.SetValue(item, 0.0R, Nothing)
 						Case "System.Decimal" ' Nếu là kiểu số thì cho giá trị mặc định là 0
 							prop.SetValue(item, 0D, Nothing)
 						Case "System.Boolean" ' Nếu là kiểu Boolean thì cho giá trị mặc định là False
