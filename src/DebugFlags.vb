@@ -315,7 +315,7 @@ Public Class DebugFlags
       Dim drView As DataRowView
 
 
-      Dim sw2 As New System.IO.StreamWriter(sFenbenexRootDir & c_sFILE_NAME, True)
+      Using sw2 As New System.IO.StreamWriter(sFenbenexRootDir & c_sFILE_NAME, True)
 
       Dim iValue As Short = 0
 
@@ -343,7 +343,7 @@ Public Class DebugFlags
 
       Next
 
-      sw2.Close()
+      End Using
 
     Catch ex As Exception
       sRtnErrMsg = "SaveSettings:" & ex.Message
