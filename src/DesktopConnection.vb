@@ -97,6 +97,7 @@ Public Class DesktopConnection
         Call frm.SetErrorObjectValues(True, Me.c_oErrorObject, sTechnicalErrorMessage)
 
         Call frm.ShowDialog()
+        frm.Dispose()
 
     End Sub
     Sub ShowErrorScreen(ByVal sTechnicalErrorMessage As String, ByVal sMessageTitle As String)
@@ -105,6 +106,7 @@ Public Class DesktopConnection
         Call frm.SetErrorObjectValues(True, Me.c_oErrorObject, sTechnicalErrorMessage)
         frm.Text = sMessageTitle.Trim
         Call frm.ShowDialog()
+        frm.Dispose()
 
     End Sub
     ReadOnly Property BypassSplash() As Boolean
@@ -551,9 +553,9 @@ Public Class DesktopConnection
                     End If
 
                 Case TrxEnums.FenbenexApplication.AgilityMobile
-                    c_sDatabase = sDatabase
+                    If c_sCompanyToOpenOverride.Trim = "" Then c_sDatabase = sDatabase
                 Case Else
-                    c_sDatabase = sDatabase
+                    If c_sCompanyToOpenOverride.Trim = "" Then c_sDatabase = sDatabase
             End Select
 
 
@@ -978,6 +980,7 @@ Public Class DesktopConnection
             If iRtn = 0 Then
                 If c_sFenbenexUser.Trim = "" Then c_sFenbenexUser = Environment.UserName
                 iRtn = ValidateFenbenexUserInUserTable(c_sFenbenexUser, c_bUserIsInFenbenexUserTable, c_sUserTableUserGuid, c_iUsersSecurityLevel, c_bUserIsAdmin, c_bUserIsBlocked, c_sPasswordWsUserTable, sRtnErrMsg)
+                If iRtn <> 0 AndAlso InitializeInternal = 0 Then InitializeInternal = iRtn
 
             End If
             c_sLoggedInUserForHostName = c_sFenbenexUser
@@ -1356,7 +1359,7 @@ Public Class DesktopConnection
                 End If
 
                 If c_sSQLUser.Trim = "" Then
-                    Dim frm As New frmUserPassword
+                    Using frm As New frmUserPassword
                     frm.Title = c_sScreenTitle
                     If frm.ShowDialog = Windows.Forms.DialogResult.OK Then
                         c_sSQLUser = frm.User
@@ -1381,6 +1384,7 @@ Public Class DesktopConnection
                         sRtnErrMsg = ""
                         Return -102
                     End If
+                    End Using
                 End If
 
             Catch ex As Exception
@@ -1555,7 +1559,7 @@ Public Class DesktopConnection
 
     End Function
     Private Function TestConnectionInfo(ByVal sServer As String, ByVal sUser As String, ByVal sPassword As String) As Integer
-        Dim oSqlCon As New SqlConnection("data source=" & sServer & ";initial catalog=Master;user id=" & sUser & ";password=" & sPassword)
+        Dim oSqlCon As New SqlConnection((New SqlConnectionStringBuilder With {.DataSource = sServer, .InitialCatalog = "Master", .UserID = sUser, .Password = sPassword}).ConnectionString)
         Dim oCmd As New SqlCommand
         Try
             oSqlCon.Open()
