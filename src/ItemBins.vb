@@ -44,6 +44,7 @@ Partial Public Class DataStructures
                         ' g_iDecimalPlacesForQtyTrx after each addition.
                         .Quantity += itmBin.Quantity
                         'Add new serial lot to previous bin SLs
+                        If Not itmBin.SerialLotNumbers Is itmTmp.SerialLotNumbers Then
                         For Each Lot As DataStructures.ItemSerialLot In itmBin.SerialLotNumbers
                             ' Each lot is re-created through Add, so its number is stored as given
                             ' and is not padded. ExpirationDays and ParentSerialLotNumber are not
@@ -80,6 +81,7 @@ Partial Public Class DataStructures
                                 .User_fld_9 = Lot.User_fld_9
                             End With
                         Next
+                        End If
                     End With
                 End If
             Next

@@ -80,6 +80,7 @@ Partial Public Class DataStructures
                             ' The Quantity setter rounds the sum to g_iDecimalPlacesForQtyTrx.
                             .Quantity += itmBin.Quantity
                             'Add new serial lot to previous bin transfer SLs
+                            If Not itmBin.SerialLotNumbers Is itmTmp.SerialLotNumbers Then
                             For Each Lot As DataStructures.ItemSerialLot In itmBin.SerialLotNumbers
                                 ' Lots are re-created through Add, so their numbers are not
                                 ' padded. HoldFlag, HoldReason, ExpirationDays and
@@ -114,6 +115,7 @@ Partial Public Class DataStructures
                                     .MfgSerialLotNumber = Lot.MfgSerialLotNumber
                                 End With
                             Next
+                            End If
 
                         End With
                     End If
