@@ -131,6 +131,10 @@ Public Class Printers
             Dim bNoOutputRecord As Boolean = False
             Dim dtDocs As DataTable = Nothing
             iReturn = oDataConnection.Documents.GetDefaultDocuments(sDocType, sCustomer, sItemNo, bNoOutputRecord, dtDocs, sRtnErrMsg)
+            If iReturn <> 0 Then
+                sRtnErr = "AllowUserPrinterChoice:" & sRtnErrMsg
+                Return -1
+            End If
             Dim oDocumentPrinter As DataStructures.DocumentPrinter
 
             Using frm As New frmChoosePrinter
@@ -658,10 +662,11 @@ Public Class Printers
             Else
                 ' With no assignments on file, every document is appended with a blank printer
                 ' to the collection passed in. That collection is not replaced here and must
-                ' already exist. IsCrystalReport is not set in this branch.
+                ' already exist. IsCrystalReport is set from the path as in the branch above.
                 For Each drow In dtDocumentsDef.Rows
                     sDocumentName = drow("DocumentName").ToString.ToUpper.Trim
-                    colDocumentPrinters.add(sPassedInDocType.Trim.ToUpper, sDocumentName, "", "")
+                    oDocumentPrinter = colDocumentPrinters.add(sPassedInDocType.Trim.ToUpper, sDocumentName, "", "")
+                    oDocumentPrinter.IsCrystalReport = drow("FullPath").ToString.ToUpper.Trim.Length > 3 AndAlso drow("FullPath").ToString.ToUpper.Trim.EndsWith("RPT")
                 Next
 
             End If

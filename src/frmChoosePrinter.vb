@@ -51,12 +51,9 @@ Public Class frmChoosePrinter
     Public WriteOnly Property AllowPrintToScreen() As Boolean
         Set(ByVal value As Boolean)
             f_bAllowPrintToScreen = value
-            If value = False Then
-                ' Only turning screen output off rebuilds the list here. Before Load the list is
-                ' empty and Load reads the flag itself.
-                If icbOutput.Properties.Items.Count > 0 Then
-                    LoadOutputOptions(f_bAllowPrintToScreen)
-                End If
+            ' Before Load the list is empty and Load reads the flag itself.
+            If icbOutput.Properties.Items.Count > 0 Then
+                LoadOutputOptions(f_bAllowPrintToScreen)
             End If
         End Set
     End Property

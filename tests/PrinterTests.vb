@@ -14,13 +14,14 @@ Public Class PrinterTests
         Dim oAsked As New List(Of String)
         Dim colPrinters As New DataStructures.DocumentPrinters
         Dim sErr As String = ""
+        ' Screen output is offered for the report only.
         Using Drive(Sub(f)
-                        oAsked.Add(Find(f, "lblDocumentName").Text)
+                        oAsked.Add(Find(f, "lblDocumentName").Text & " " & CObj(Find(f, "icbOutput")).Properties.Items.Count)
                         Click(f, "cmdOK")
                     End Sub)
             Assert.Equal(0, New Printers().BuildDocumentPrinterCollection(oConnection, " inv ", colPrinters, sErr))
         End Using
-        Assert.Equal({"INVOICE", "PACKING"}, oAsked)
+        Assert.Equal({"INVOICE 2", "PACKING 1"}, oAsked)
         Assert.Equal(DefaultPrinter(), colPrinters.FindPrinter("INV", "Invoice"))
         Assert.Equal(DefaultPrinter(), colPrinters.FindPrinter("INV", "Packing"))
         Assert.Equal("", colPrinters.FindPrinter("INV", "Old"))
