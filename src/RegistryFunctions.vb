@@ -52,17 +52,17 @@ Public Class RegistryFunctions
                 strValue = sreg.GetValue(ValueName)
                 If (sCreateSubKeys = True) Then
                     ' This creates a subkey named after the value, beside the value written next.
-                    sreg.CreateSubKey(ValueName)
+                    sreg.CreateSubKey(ValueName).Close()
                 End If
                 ' A String argument is stored as a string value.
                 sreg.SetValue(ValueName, Value)
             Else
                 'The specified subkey does not exist. We now create it.
-                regKey.CreateSubKey(Key)
+                regKey.CreateSubKey(Key).Close()
                 ' The new key is reopened writable before the value is written into it.
                 sreg = regKey.OpenSubKey(Key, True)
                 If (sCreateSubKeys = True) Then
-                    sreg.CreateSubKey(ValueName)
+                    sreg.CreateSubKey(ValueName).Close()
                 End If
                 sreg.SetValue(ValueName, Value)
             End If
@@ -77,6 +77,9 @@ Public Class RegistryFunctions
             ' write when no prior value existed. Check the return value, not ErrInfo.
             If ErrInfo = "" And strValue = "" Then
                 ErrInfo = "No value found for requested registry key"
+            End If
+            If Not (sreg Is Nothing) Then
+                sreg.Close()
             End If
         End Try
 
@@ -108,7 +111,7 @@ Public Class RegistryFunctions
                 regKey = Registry.Users
         End Select
         Try
-            sreg = regKey.OpenSubKey(Key, True)
+            sreg = regKey.OpenSubKey(Key, False)
             Return sreg.GetSubKeyNames
         Catch exp As Exception
             ErrInfo = exp.Message
@@ -117,6 +120,9 @@ Public Class RegistryFunctions
             ' occurred.
             If ErrInfo = "" And strValue = "" Then
                 ErrInfo = "No value found for requested registry key"
+            End If
+            If Not (sreg Is Nothing) Then
+                sreg.Close()
             End If
         End Try
         If (strValue Is Nothing) Or (strValue = "") Then
@@ -153,13 +159,13 @@ Public Class RegistryFunctions
         Try
 
 
-            sreg = regKey.OpenSubKey(Key, True)
+            sreg = regKey.OpenSubKey(Key, bCreateSubKey)
             If Not (sreg Is Nothing) Then
                 ' GetValue returns Nothing when the value does not exist.
                 strValue = sreg.GetValue(ValueName)
                 If (strValue Is Nothing) Then
                     If (bCreateSubKey = True) Then
-                        sreg.CreateSubKey(ValueName)
+                        sreg.CreateSubKey(ValueName).Close()
                         ' An empty value is written, so later reads still fall back to
                         ' DefaultValue.
                         sreg.SetValue(ValueName, "")
@@ -169,11 +175,11 @@ Public Class RegistryFunctions
                 'The specified subkey does not exist. We now create it.
                 If (bCreateSubKey = True) Then
 
-                    regKey.CreateSubKey(Key)
+                    regKey.CreateSubKey(Key).Close()
                     sreg = regKey.OpenSubKey(Key, True)
 
                     If (bCreateSubKey = True) Then
-                        sreg.CreateSubKey(ValueName)
+                        sreg.CreateSubKey(ValueName).Close()
                     End If
                     sreg.SetValue(ValueName, "")
                 End If
@@ -184,6 +190,9 @@ Public Class RegistryFunctions
         Finally
             If ErrInfo = "" And strValue = "" Then
                 ErrInfo = "No value found for requested registry key"
+            End If
+            If Not (sreg Is Nothing) Then
+                sreg.Close()
             End If
         End Try
 
@@ -220,6 +229,7 @@ Public Class RegistryFunctions
             ' DeleteSubKey throws when Key has subkeys or does not exist. Either message goes to
             ' ErrInfo.
             regKey.DeleteSubKey(Key)
+            sKey = Key
 
         Catch exp As Exception
             ErrInfo = exp.Message
@@ -228,6 +238,7 @@ Public Class RegistryFunctions
                 ErrInfo = "No value found for requested registry key"
             End If
         End Try
+        Return sKey
 
     End Function
 
