@@ -64,7 +64,9 @@ Public Class SpinAnimation
 
     Sub ChangeWidth(iNewWidth As Integer)
 
-        c_oSpinner.Width = iNewWidth
+        c_iWidth = iNewWidth
+
+        If c_oSpinner IsNot Nothing Then c_oSpinner.Width = iNewWidth
 
     End Sub
 
@@ -197,13 +199,13 @@ Public Class SpinAnimation
     End Sub
 
     ''' <summary>
-    ''' Does nothing when the parent form is missing.
+    ''' In cursor mode, leaves the cursor alone when the parent form is missing.
     ''' </summary>
     Public Sub StopIt()
 
         Try
 
-            If c_fParentForm Is Nothing Then
+            If c_fParentForm Is Nothing AndAlso f_bCusorMode Then
 
             Else
 
@@ -217,11 +219,11 @@ Public Class SpinAnimation
                     spinner.WorkerSupportsCancellation = True
                     spinner.CancelAsync()
 
-                    c_bIsRunning = False
-
                 End If
 
             End If
+
+            c_bIsRunning = False
 
         Catch ex As Exception
 

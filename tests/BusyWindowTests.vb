@@ -52,7 +52,20 @@ Public Class BusyWindowTests
             Assert.Same(Cursors.WaitCursor, oHost.Cursor)
             oCursor.StopIt()
             Assert.Same(Cursors.Default, oHost.Cursor)
+            Assert.False(oCursor.IsRunning)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SpinnerWithoutAParentFormStillCloses()
+        Dim oSpin As New SpinAnimation(Nothing, "Loading items")
+        oSpin.StartProcessing()
+        Try
+            Assert.True(WaitFor(Function() OpenForm("frmProcessing") IsNot Nothing))
+        Finally
+            oSpin.StopIt()
+        End Try
+        Assert.True(WaitFor(Function() OpenForm("frmProcessing") Is Nothing))
     End Sub
 
     <Fact>
