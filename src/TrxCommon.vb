@@ -137,7 +137,7 @@ Public Class TrxCommon
             iPos As Int16
 
         nTemp = ""
-        nTemp = Convert.ToString(dNumber)
+        nTemp = Convert.ToString(dNumber, CultureInfo.InvariantCulture)
         iPos = nTemp.IndexOf(".") + 1
 
         If iPos = 0 Then
@@ -158,7 +158,7 @@ Public Class TrxCommon
 
             sBitSystem = "32Bit"
 
-            If InStr(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "x86") Then
+            If InStr(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "x86") > 0 OrElse Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable("ProgramFiles(x86)")) Then
                 sBitSystem = "64Bit"
                 Return True
             Else
@@ -721,6 +721,7 @@ Public Class TrxCommon
                 Return "Fenbenex.PopTrx.WipReturn"
 
             Case "POP-CLOSE"
+                Return "-1"
 
             Case "OE-CONFIRM-SHIP"
                 Return "Fenbenex.OeTrx.ConfirmShip"
