@@ -11,6 +11,7 @@ Public Class TrxTrace
         If Not c_fAudit Is Nothing Then
             c_fAudit.Close()
             c_fAudit.Dispose()
+            c_fAudit = Nothing
         End If
     End Sub
     Public Sub ShowTrxAuditForm()
@@ -20,7 +21,7 @@ Public Class TrxTrace
 
     Public WriteOnly Property DoAuditTrailOrderRide() As Boolean
         Set(ByVal Value As Boolean)
-            c_bDoAuditTrail = True
+            c_bDoAuditTrail = Value
         End Set
 
     End Property
