@@ -214,17 +214,17 @@ Public Class cDocuments
                 strSql = strSql & "("
                 strSql = strSql & "select DocumentName from wsDocumentCustomer DOCCUS "
                 strSql = strSql & "where DOCCUS.DocType = @DocType "
-                strSql = strSql & "and (DOCCUS.Customer = @CusNumber "
+                strSql = strSql & "and ((DOCCUS.Customer = @CusNumber "
                 strSql = strSql & "and DOCCUS.TableType = 0) "
                 strSql = strSql & "or (DOCCUS.Customer = @CusType "
-                strSql = strSql & "and DOCCUS.TableType = 1) "
+                strSql = strSql & "and DOCCUS.TableType = 1)) "
                 strSql = strSql & "union "
                 strSql = strSql & "select DocumentName from wsDocumentItem DOCITEM "
                 strSql = strSql & "where DOCITEM.DocType = @DocType "
-                strSql = strSql & "and (DOCITEM.ItemNo = @ItemNo "
+                strSql = strSql & "and ((DOCITEM.ItemNo = @ItemNo "
                 strSql = strSql & "and DOCITEM.TableType = 0) "
                 strSql = strSql & "or (DOCITEM.ItemNo = @ProdCat "
-                strSql = strSql & "and DOCITEM.TableType = 1)"
+                strSql = strSql & "and DOCITEM.TableType = 1))"
                 strSql = strSql & ")"
                 strSql = strSql & "union "
                 ' In a UNION, the result columns take their names from the first SELECT. Rows from
@@ -241,17 +241,17 @@ Public Class cDocuments
                 strSql = strSql & "("
                 strSql = strSql & "select DocumentName from wsDocumentCustomer DOCCUS "
                 strSql = strSql & "where DOCCUS.DocType = @DocType "
-                strSql = strSql & "and (DOCCUS.Customer = @CusNumber "
+                strSql = strSql & "and ((DOCCUS.Customer = @CusNumber "
                 strSql = strSql & "and DOCCUS.TableType = 0) "
                 strSql = strSql & "or (DOCCUS.Customer = @CusType "
-                strSql = strSql & "and DOCCUS.TableType = 1)"
+                strSql = strSql & "and DOCCUS.TableType = 1))"
                 strSql = strSql & "union "
                 strSql = strSql & "select DocumentName from wsDocumentItem DOCITEM "
                 strSql = strSql & "where DOCITEM.DocType = @DocType "
-                strSql = strSql & "and (DOCITEM.ItemNo = @ItemNo "
+                strSql = strSql & "and ((DOCITEM.ItemNo = @ItemNo "
                 strSql = strSql & "and DOCITEM.TableType = 0) "
                 strSql = strSql & "or (DOCITEM.ItemNo = @ProdCat "
-                strSql = strSql & "and DOCITEM.TableType = 1)"
+                strSql = strSql & "and DOCITEM.TableType = 1))"
                 strSql = strSql & ")"
                 c_oCmdGetDocuments.CommandText = strSql
 
@@ -471,6 +471,7 @@ Public Class cDocuments
             Using oCommand As New System.Data.SqlClient.SqlCommand(sSql)
                 iRtnVal = c_oSqlProcessor.ReturnSingleRow(oCommand, False, oRtnRow, bRtnFound, sRtnErrMsg)
                 If iRtnVal <> 0 Then
+                    Return "5"
                 Else
                     If bRtnFound Then
                         If oRtnRow.Item("stringvalue").ToString.Trim = "6" Then
@@ -658,7 +659,7 @@ Public Class cDocuments
                                 ' failing on the move afterwards.
                                 If sLabelArchiveFolder.Trim <> "" Then
                                     If Not System.IO.Directory.Exists(sLabelArchiveFolder) Then
-                                        sRtnErrMsg = "The folder name entered as the Label Archive folder on the Agility\Options\Pickpack\Shipping screen does not exist." & vbCrLf & sLabelReprintFolder.Trim & "  Check your ShipRush settings under APS options."
+                                        sRtnErrMsg = "The folder name entered as the Label Archive folder on the Agility\Options\Pickpack\Shipping screen does not exist." & vbCrLf & sLabelArchiveFolder.Trim & "  Check your ShipRush settings under APS options."
                                         Return -1
                                     End If
                                 End If
@@ -1277,8 +1278,11 @@ Public Class cDocuments
         Dim FileSize As UInt32
         Dim iRtn As Integer = 0
         Dim objFS As System.IO.FileStream = New System.IO.FileStream(sTargetDir, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-        objFS.Write(sAttachment, 0, sAttachment.Length)
-        objFS.Close()
+        Try
+            objFS.Write(sAttachment, 0, sAttachment.Length)
+        Finally
+            objFS.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -1305,6 +1309,7 @@ Public Class cDocuments
             If iRtnVal <> 0 Then
                 sRtnErrMsg = "GetDefaultDocuments:" & sRtnErrMsg
                 iRtnVal = -1
+                Return -1
             Else
                 If bRtnRecordsFound Then
                     ' Exactly two rows means both wsDocumentCustomer and wsDocumentitem have the
@@ -1328,6 +1333,7 @@ Public Class cDocuments
             If iRtnVal <> 0 Then
                 sRtnErrMsg = "GetDefaultDocuments:" & sRtnErrMsg
                 iRtnVal = -1
+                Return -1
             End If
             ' The prepared command is shared, so all five values are set on every call, replacing
             ' those from the previous call. A blank customer or item gives a blank type and
@@ -1503,6 +1509,9 @@ Public Class cDocuments
             Dim iNoOfCopiesFromItemTable As Integer = 1
             ' The copy divisor starts at 1 and changes only when the item is found.
             iRtnVal = GetProdCategoryCustType(sCustomerNo, sItemNo, sCustType, sProdCat, iNoOfCopiesFromItemTable, sRtnErrMsg)
+            If iRtnVal <> 0 Then
+                Return -1
+            End If
 
             ' Upper-cased once here. The document lookup and the printer matching below use this
             ' form.
@@ -1531,6 +1540,7 @@ Public Class cDocuments
             Dim ofrmReport As New Fenbenex.AllPrint.Report()
             sStep = "PrintDocumentsInternal 12.3"
             ofrmReport.NiceLabelVerToUse = sNiceLabelVerToUse
+            ofrmReport.Dispose()
             sStep = "PrintDocumentsInternal 12.4"
             Dim iShipmentNo As Integer = 0
             Dim iPkgNo As Integer = 0
@@ -1665,6 +1675,7 @@ Public Class cDocuments
                     ' and "Pack.WLB" is passed to DoPrinting. The file was saved as "Pack.wlb",
                     ' and Windows file names ignore case.
                     sDocFullPath = If(IsDBNull(oRow.Item("fullPath")), "", oRow.Item("fullPath").ToString.Trim.ToUpper)
+                    sFileType = ""
                     If sDocFullPath.Length > 3 Then
                         sFileType = sDocFullPath.Substring(sDocFullPath.Length - 3, 3)
                     End If

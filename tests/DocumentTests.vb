@@ -93,6 +93,8 @@ Public Class DocumentTests
         TestDatabase.Exec(sDb, "insert into wsDocumentCustomer (DocType, DocumentName, Customer, TableType, seqNo) values ('PCK', 'Std', 'C1', 0, 2)")
         TestDatabase.Exec(sDb, "insert into wsDocumentCustomer (DocType, DocumentName, Customer, TableType, seqNo) values ('PCK', 'Vip', 'WHOLE', 1, 1)")
         TestDatabase.Exec(sDb, "insert into wsDocumentItem (DocType, DocumentName, ItemNo, TableType, seqNo) values ('PCK', 'Carton', 'CAT', 1, 1)")
+        ' A customer-type row of another doc type does not touch PCK's documents.
+        TestDatabase.Exec(sDb, "insert into wsDocumentCustomer (DocType, DocumentName, Customer, TableType, seqNo) values ('INV', 'Std', 'WHOLE', 1, 1)")
         Dim oDocuments As cDocuments = Connect(sDb).Documents
         Dim fChosen = Function(sCustomer As String, sItem As String) As String
                           Dim dtDocuments As DataTable = Nothing, bFound As Boolean, sErr As String = ""
