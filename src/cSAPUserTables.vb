@@ -51,7 +51,7 @@ Public Class cSAPUserTables
 
     Public Function AddRecord(ByRef sDocEntry As String, ByRef sRtnErr As String) As Integer
         Try
-            MsgBox(c_oGeneralData.ToXMLString)
+            System.Diagnostics.Debug.WriteLine(c_oGeneralData.ToXMLString)
             c_oGeneralParams = c_oGeneralService.Add(c_oGeneralData)
             ' sDocEntry receives the DocEntry key that the new record was given.
             sDocEntry = c_oGeneralParams.GetProperty("DocEntry")
@@ -307,6 +307,7 @@ Implements IDisposable
             Else
                 Dim oConn As New SqlClient.SqlConnection, cmdInsert As New SqlClient.SqlCommand
                 Dim Prm As SqlClient.SqlParameter, pCollect As SqlClient.SqlParameterCollection
+                Try
                 oConn.ConnectionString = c_oADOConnection.ConnectionString
                 cmdInsert.Connection = oConn
                 cmdInsert.CommandText = c_cmdInsert.CommandText
@@ -334,6 +335,9 @@ Implements IDisposable
                 End With
                 iRtnValue = cmdInsert.ExecuteNonQuery
                 oConn.Close()
+                Finally
+                    oConn.Dispose()
+                End Try
             End If
         Catch oExcept As Exception
             sRtnErrMsg = oExcept.Message
@@ -357,10 +361,13 @@ Implements IDisposable
             ' AppendText creates the file if it does not exist, and entries are separated by lines
             ' holding a single space.
             swFromFile = System.IO.File.AppendText(FullPath)
-            swFromFile.WriteLine(" ")
-            swFromFile.Write(strData)
-            swFromFile.WriteLine(" ")
-            swFromFile.Close()
+            Try
+                swFromFile.WriteLine(" ")
+                swFromFile.Write(strData)
+                swFromFile.WriteLine(" ")
+            Finally
+                swFromFile.Close()
+            End Try
             bAns = True
         Catch Ex As Exception
             ErrInfo = Ex.Message

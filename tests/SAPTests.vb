@@ -73,28 +73,26 @@ Public Class SAPTests
     <Fact>
     Public Sub SapUserTablesAddAndUpdateUdoRecords()
         Dim sDb As String = TestDatabase.SAPCompany("SapUdo")
-        Using oCloser As System.Windows.Forms.Timer = CloseMessageBoxes()
-            For Each eAction In {TrxEnums.TransactionAction.Commit, TrxEnums.TransactionAction.Rollback}
-                Using oCi As ConnectionInfo = OpenSession(sDb)
-                    Dim oUdo As cSAPUserTables = oCi.SAPUserTables, sErr As String = ""
-                    Dim asDocEntry(1) As String
-                    For i As Integer = 0 To 1
-                        Assert.Equal(0, oUdo.TableName("WSPACK", sErr))
-                        Assert.Equal(0, oUdo.SetProperty("U_Carton", eAction.ToString & i, sErr))
-                        Assert.Equal(0, oUdo.AddRecord(asDocEntry(i), sErr))
-                    Next
-                    oUdo.TableName("WSPACK", sErr)
-                    oUdo.SetProperty("DocEntry", asDocEntry(0), sErr)
-                    oUdo.SetProperty("U_Weight", "4.5", sErr)
-                    Assert.Equal(0, oUdo.UpdateRecord(asDocEntry(0), sErr))
-                    If eAction = TrxEnums.TransactionAction.Commit Then Assert.Equal({"1", "2"}, asDocEntry)
+        For Each eAction In {TrxEnums.TransactionAction.Commit, TrxEnums.TransactionAction.Rollback}
+            Using oCi As ConnectionInfo = OpenSession(sDb)
+                Dim oUdo As cSAPUserTables = oCi.SAPUserTables, sErr As String = ""
+                Dim asDocEntry(1) As String
+                For i As Integer = 0 To 1
+                    Assert.Equal(0, oUdo.TableName("WSPACK", sErr))
+                    Assert.Equal(0, oUdo.SetProperty("U_Carton", eAction.ToString & i, sErr))
+                    Assert.Equal(0, oUdo.AddRecord(asDocEntry(i), sErr))
+                Next
+                oUdo.TableName("WSPACK", sErr)
+                oUdo.SetProperty("DocEntry", asDocEntry(0), sErr)
+                oUdo.SetProperty("U_Weight", "4.5", sErr)
+                Assert.Equal(0, oUdo.UpdateRecord(asDocEntry(0), sErr))
+                If eAction = TrxEnums.TransactionAction.Commit Then Assert.Equal({"1", "2"}, asDocEntry)
 
-                    Assert.Equal(-1, oUdo.TableName("NOSUCHUDO", sErr))
-                    Assert.Contains("NOSUCHUDO", sErr)
-                    Assert.Equal(0, oCi.CloseFenbenexConnection(eAction, sErr))
-                End Using
-            Next
-        End Using
+                Assert.Equal(-1, oUdo.TableName("NOSUCHUDO", sErr))
+                Assert.Contains("NOSUCHUDO", sErr)
+                Assert.Equal(0, oCi.CloseFenbenexConnection(eAction, sErr))
+            End Using
+        Next
         Dim oRows As DataTable = TestDatabase.Table(sDb, "select DocEntry, U_Carton, U_Weight from [@WSPACK] order by DocEntry")
         Assert.Equal({"1|Commit0|4.5", "2|Commit1|"}, oRows.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray())
     End Sub
@@ -112,17 +110,5 @@ Public Class SAPTests
             End Using
         Next
     End Sub
-
-    ''' <summary>AddRecord shows its record in a MsgBox; this closes each modal box as it opens.</summary>
-    Private Shared Function CloseMessageBoxes() As System.Windows.Forms.Timer
-        Dim oTimer As New System.Windows.Forms.Timer With {.Interval = 100}
-        AddHandler oTimer.Tick, Sub()
-                                    For Each oForm In System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form).ToList()
-                                        If oForm.Modal Then oForm.Close()
-                                    Next
-                                End Sub
-        oTimer.Start()
-        Return oTimer
-    End Function
 
 End Class
