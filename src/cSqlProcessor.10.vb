@@ -63,7 +63,7 @@ Partial Public Class cSqlProcessor
                     'cause the database to lock after command timed out
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         Dim oCmd As New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oCmd.Connection = g_oSQLConnection2
+                        oCmd.Connection = oCmdObject.Connection
                         oCmd.ExecuteNonQuery()
                     End If
                     If c_sNewDatabase.Trim <> "" Then oCmdObject.Connection.ChangeDatabase(c_sNewDatabase)
@@ -93,6 +93,7 @@ Partial Public Class cSqlProcessor
             End Try
 
         ElseIf SystemType = TrxEnums.SystemType.SAP Or SystemType = TrxEnums.SystemType.HANA Then
+            Dim oTempConn As Object = Nothing
             Try
                 If c_eDatabaseType = TrxEnums.DatabaseType.Fenbenex Then
                     If SAPDBType = TrxEnums.SAPDBType.HANADB Then
@@ -100,7 +101,7 @@ Partial Public Class cSqlProcessor
                         ' FENBENEX schema on it. It never uses g_oHANAConnection or
                         ' g_oHANATransaction, so the command runs outside any open transaction
                         ' whatever bInTransaction says.
-                        Dim oTempConn As Object = c_oCommon.GetNewHANAConnection(iRtnValue, sRtnErrMsg)
+                        oTempConn = c_oCommon.GetNewHANAConnection(iRtnValue, sRtnErrMsg)
                         If iRtnValue <> 0 Then GoTo JustReturnValue
                         oTempConn.ConnectionString = HANAConnectionString
                         oTempConn.Open()
@@ -217,6 +218,7 @@ Partial Public Class cSqlProcessor
                 ' The non-transaction connection is closed here even for transactional calls,
                 ' unless it is meant to stay open. Which connection gets closed depends on
                 ' SAPDBType, not on the branch that ran.
+                If oTempConn IsNot Nothing Then oTempConn.Close()
                 If SAPDBType = TrxEnums.SAPDBType.HANADB Then
                     If Not c_bLeaveNonTrxConnectionOpen Then g_oHANAConnection2.Close()
                 Else
@@ -278,7 +280,7 @@ JustReturnValue:
                     'cause the database to lock after command timed out
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         Dim oCmd As New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oCmd.Connection = g_oSQLConnection2
+                        oCmd.Connection = oCmdObject.Connection
                         oCmd.ExecuteNonQuery()
                     End If
                     If c_sNewDatabase.Trim <> "" Then oCmdObject.Connection.ChangeDatabase(c_sNewDatabase)
@@ -306,10 +308,11 @@ JustReturnValue:
             End Try
 
         ElseIf SystemType = TrxEnums.SystemType.SAP Or SystemType = TrxEnums.SystemType.HANA Then
+            Dim oTempConn As Object = Nothing
             Try
                 If c_eDatabaseType = TrxEnums.DatabaseType.Fenbenex Then
                     If SAPDBType = TrxEnums.SAPDBType.HANADB Then
-                        Dim oTempConn As Object = c_oCommon.GetNewHANAConnection(iRtnValue, sRtnErrMsg)
+                        oTempConn = c_oCommon.GetNewHANAConnection(iRtnValue, sRtnErrMsg)
                         If iRtnValue <> 0 Then GoTo JustReturnValue
                         oTempConn.ConnectionString = HANAConnectionString
                         oTempConn.Open()
@@ -413,6 +416,7 @@ JustReturnValue:
                 iRtnValue = -1
                 GoTo JustReturnValue
             Finally
+                If oTempConn IsNot Nothing Then oTempConn.Close()
                 If SAPDBType = TrxEnums.SAPDBType.HANADB Then
                     If Not c_bLeaveNonTrxConnectionOpen Then g_oHANAConnection2.Close()
                 Else
