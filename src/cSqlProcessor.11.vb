@@ -72,7 +72,7 @@ Partial Public Class cSqlProcessor
                     oSqlCommand.Connection.Open()
                     ' The isolation level is set only when non-transaction connections stay open,
                     ' so it lasts for later statements in that g_oSQLConnection2 session.
-                    If (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) Then
+                    If (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) AndAlso oSqlCommand.Connection Is g_oSQLConnection2 Then
                         Dim cmd As New SqlCommand("set transaction isolation level READ UNCOMMITTED")
                         cmd.Connection = g_oSQLConnection2
                         cmd.ExecuteNonQuery()
@@ -118,8 +118,10 @@ Partial Public Class cSqlProcessor
                     ' Fenbenex data on HANA ignores bInTransaction. The statement always runs
                     ' outside g_oHANATransaction, with the provider's default timeout.
                     If (SAPDBType = TrxEnums.SAPDBType.HANADB) Then
-                        g_oHANAConnection2.ConnectionString = HANAConnectionString
-                        g_oHANAConnection2.Open()
+                        If g_oHANAConnection2.State <> ConnectionState.Open Then
+                            g_oHANAConnection2.ConnectionString = HANAConnectionString
+                            g_oHANAConnection2.Open()
+                        End If
 
                         Dim oCmd As Object
                         ' A failure here comes back through iRtnCode and sRtnErrMsg, so the call
@@ -350,7 +352,7 @@ Partial Public Class cSqlProcessor
 
                 If oSqlCommand.Connection.State <> ConnectionState.Open Then
                     oSqlCommand.Connection.Open()
-                    If (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) Then
+                    If (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) AndAlso oSqlCommand.Connection Is g_oSQLConnection2 Then
                         Dim cmd As New SqlCommand("set transaction isolation level READ UNCOMMITTED")
                         cmd.Connection = g_oSQLConnection2
                         cmd.ExecuteNonQuery()
@@ -394,16 +396,19 @@ Partial Public Class cSqlProcessor
                         If (iRtnCode <> 0) Then Exit Try
                         oConn.ConnectionString = HANAConnectionString
                         oConn.Open()
+                        Try
+                            Dim oCmd As Object
+                            oCmd = c_oCommon.GetNewHANACommand(iRtnCode, sRtnErrMsg)
+                            If (iRtnCode <> 0) Then Exit Try
+                            oCmd.Connection = oConn
+                            oCmd.CommandText = "SET SCHEMA FENBENEX"
+                            oCmd.ExecuteNonQuery()
 
-                        Dim oCmd As Object
-                        oCmd = c_oCommon.GetNewHANACommand(iRtnCode, sRtnErrMsg)
-                        If (iRtnCode <> 0) Then Exit Try
-                        oCmd.Connection = oConn
-                        oCmd.CommandText = "SET SCHEMA FENBENEX"
-                        oCmd.ExecuteNonQuery()
-
-                        oCmd.CommandText = sSqlStatement
-                        iRtnRecordAffected = oCmd.ExecuteNonQuery()
+                            oCmd.CommandText = sSqlStatement
+                            iRtnRecordAffected = oCmd.ExecuteNonQuery()
+                        Finally
+                            oConn.Close()
+                        End Try
                     Else
                         'direct sql for SAP_MSSQL
                         Call GetSAPTimeoutValue()
