@@ -15,7 +15,9 @@ Partial Public Class cSqlProcessor
             If SAPGetRecordsAffected <> 0 Then
                 Exit Function
             End If
-            g_oHANAConnection2.ConnectionString = c_sCurrentConnString
+            If g_oHANAConnection2.State <> ConnectionState.Open Then
+                g_oHANAConnection2.ConnectionString = c_sCurrentConnString
+            End If
             oCommand.Connection = g_oHANAConnection2
             If oCommand.Connection.State <> ConnectionState.Open Then
                 oCommand.Connection.Open()
@@ -99,7 +101,7 @@ Partial Public Class cSqlProcessor
                     ' session will be kept open for later calls.
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         Dim oCmd As New SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oCmd.Connection = g_oSQLConnection2
+                        oCmd.Connection = oCmdObject.Connection
                         oCmd.ExecuteNonQuery()
                     End If
                     If c_sNewDatabase.Trim <> "" Then
@@ -141,6 +143,7 @@ Partial Public Class cSqlProcessor
                         End If
                         oConnection.ConnectionString = Me.HANAConnectionString
                         oConnection.Open()
+                        Try
 
                         Dim oHANACommand As Object = c_oCommon.GetNewHANACommand(ReturnSingleValue, sRtnErrMsg)
                         If ReturnSingleValue <> 0 Then
@@ -154,6 +157,9 @@ Partial Public Class cSqlProcessor
                         ' come after it.
                         c_oCommon.ConvertHANACommandObject(oCmdObject, oHANACommand)
                         oRtnValue = oHANACommand.ExecuteScalar
+                        Finally
+                            oConnection.Close()
+                        End Try
                     Else
                         If bInTransaction Then
                             ' No open SAP transaction means there is nothing to join, so the call
