@@ -72,7 +72,7 @@ Partial Public Class cSqlProcessor
           ' for every later query while the connection is kept open.
           If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
             Dim oSql As New SqlCommand("set transaction isolation level READ UNCOMMITTED")
-            oSql.Connection = g_oSQLConnection2
+            oSql.Connection = oCmdObject.Connection
             oSql.ExecuteNonQuery()
           End If
           ' c_sNewDatabase is used once: it is cleared after the first open. If the connection was
@@ -113,6 +113,7 @@ Partial Public Class cSqlProcessor
         End If
       End Try
     ElseIf Me.SystemType = TrxEnums.SystemType.SAP Or Me.SystemType = TrxEnums.SystemType.HANA Then
+      c_iSQLErrorNumber = 0
       Try
         ' For Fenbenex on a HANA company, each call builds its own connection from
         ' HANAConnectionString. bInTransaction is ignored on this path.
@@ -138,7 +139,12 @@ Partial Public Class cSqlProcessor
             oHANACommand.ExecuteNonQuery()
 
             c_oCommon.ConvertHANACommandObject(oCmdObject, oHANACommand)
-            sRntValue = oHANACommand.ExecuteScalar
+            oExecValue = oHANACommand.ExecuteScalar
+            If Not oExecValue Is Nothing Then
+              sRntValue = oExecValue.ToString
+            Else
+              sRntValue = ""
+            End If
           Else
             If bInTransaction Then
               ' A transactional call fails with -1 unless SAPSqlTransactionInUse returns True. In
@@ -270,6 +276,9 @@ Partial Public Class cSqlProcessor
       Finally
         ' The connection to close is chosen by SAPDBType, not by bInTransaction. The transaction
         ' connections are never closed here.
+        If oHANAConnection IsNot Nothing Then
+          oHANAConnection.Close()
+        End If
         If Me.SAPDBType = TrxEnums.SAPDBType.HANADB Then
           If Not c_bLeaveNonTrxConnectionOpen Then
             g_oHANAConnection2.Close()
@@ -341,7 +350,7 @@ Partial Public Class cSqlProcessor
           oSqlCommand.Connection.Open()
           If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
             Dim oSql As New SqlCommand("set transaction isolation level READ UNCOMMITTED")
-            oSql.Connection = g_oSQLConnection2
+            oSql.Connection = oSqlCommand.Connection
             oSql.ExecuteNonQuery()
           End If
           If Not c_sNewDatabase.Trim = "" Then
@@ -529,6 +538,9 @@ Partial Public Class cSqlProcessor
       Finally
         ' The early Returns inside Try also pass through here, so a non-transaction connection is
         ' closed even after a failed transaction check, unless it is to be left open.
+        If oHANAConnection IsNot Nothing Then
+          oHANAConnection.Close()
+        End If
         If Me.SAPDBType = TrxEnums.SAPDBType.HANADB Then
           If Not c_bLeaveNonTrxConnectionOpen Then
             g_oHANAConnection2.Close()
