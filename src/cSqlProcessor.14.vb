@@ -1,6 +1,7 @@
 Option Strict Off
 Option Explicit On
 Imports System.Runtime.InteropServices
+Imports System.Text.RegularExpressions
 
 Partial Public Class cSqlProcessor
     Implements IDisposable
@@ -51,18 +52,22 @@ Partial Public Class cSqlProcessor
                 sValue = oItem.ParameterName
                 ' Single quotes are doubled so the value stays one literal, e.g. O'Neil becomes
                 ' 'O''Neil'.
-                sItem = oItem.Value.ToString.Replace("'", "''")
+                If TypeOf oItem.Value Is Date Then
+                    sItem = CDate(oItem.Value).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
+                Else
+                    sItem = Convert.ToString(oItem.Value, Globalization.CultureInfo.InvariantCulture).Replace("'", "''")
+                End If
                 Select Case oItem.SqlDbType
                     ' ADD CASES AS REQUIRED.
                     Case SqlDbType.Char, SqlDbType.DateTime, SqlDbType.Image, SqlDbType.NChar, SqlDbType.NText,
                          SqlDbType.NVarChar, SqlDbType.UniqueIdentifier, SqlDbType.SmallDateTime, SqlDbType.Text,
                          SqlDbType.VarBinary, SqlDbType.VarChar, SqlDbType.Xml, SqlDbType.Date, SqlDbType.Time,
                          SqlDbType.DateTime2
-                        sSQL = sSQL.Replace(sValue, "'" & sItem & "'")
+                        sSQL = Regex.Replace(sSQL, Regex.Escape(sValue) & "(?![\w@#$])", Function(m) "'" & sItem & "'")
                     Case Else
                         ' Numeric and other unlisted types go in unquoted, e.g. @Qty with 5
                         ' becomes 5.
-                        sSQL = sSQL.Replace(sValue, sItem)
+                        sSQL = Regex.Replace(sSQL, Regex.Escape(sValue) & "(?![\w@#$])", Function(m) sItem)
                 End Select
             Next
         Finally
@@ -130,7 +135,7 @@ Partial Public Class cSqlProcessor
                 ' The isolation level lasts for the session. It is set only when the second
                 ' connection is being opened and will stay open, so it is not sent again on every
                 ' call.
-                If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
+                If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen And oCmdObject.Connection Is g_oSQLConnection2 Then
                     Dim oCmdReadUncommitted As New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
                     oCmdReadUncommitted.Connection = g_oSQLConnection2
                     oCmdReadUncommitted.ExecuteNonQuery()
@@ -165,12 +170,12 @@ Partial Public Class cSqlProcessor
             sRtnErrMsg = "GetAttachment:" & ex.Message
             Return -1
         Finally
-            ' The transaction connection stays open for the later commit or rollback. Only the
-            ' second connection is closed, and only when it is not meant to stay open.
-            If bInTransaction Then
+            ' The transaction connection stays open for the later commit or rollback. Any other
+            ' connection used here is closed, and only when it is not meant to stay open.
+            If bInTransaction And c_eDatabaseType = TrxEnums.DatabaseType.CompanyData Then
             Else
                 If Not c_bLeaveNonTrxConnectionOpen Then
-                    g_oSQLConnection2.Close()
+                    oCmdObject.Connection.Close()
                 End If
             End If
 
@@ -283,6 +288,8 @@ Partial Public Class cSqlProcessor
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                g_oSQLConnection2.Dispose()
+                g_oSQLMacLockConnection.Dispose()
             End If
 
         End If
