@@ -66,7 +66,7 @@ Partial Public Class cSqlProcessor
                     ' connection will stay open across calls.
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         Dim oSqlCommand As New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oSqlCommand.Connection = g_oSQLConnection2
+                        oSqlCommand.Connection = oCmdObject.Connection
                         oSqlCommand.ExecuteNonQuery()
                     End If
 
@@ -126,8 +126,10 @@ Partial Public Class cSqlProcessor
                     If SAPDBType = TrxEnums.SAPDBType.HANADB Then
                         ' This branch always reads on the second HANA connection, whatever
                         ' bInTransaction says.
-                        g_oHANAConnection2.ConnectionString = HANAConnectionString
-                        g_oHANAConnection2.Open()
+                        If g_oHANAConnection2.State <> ConnectionState.Open Then
+                            g_oHANAConnection2.ConnectionString = HANAConnectionString
+                            g_oHANAConnection2.Open()
+                        End If
                         ' ReturnSingleRow takes the helper's status. A nonzero status skips the
                         ' query and is returned unchanged, and the Finally block still runs on the
                         ' way out.
@@ -232,7 +234,7 @@ Partial Public Class cSqlProcessor
                             End If
 
                             If c_sNewDatabase.Trim <> "" Then
-                                oCmdObject.Connection.ChangeDatabase(c_sNewDatabase)
+                                oCmd.Connection.ChangeDatabase(c_sNewDatabase)
                             End If
                             c_sNewDatabase = ""
                         End If
