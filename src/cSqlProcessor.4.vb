@@ -66,9 +66,9 @@ Partial Public Class cSqlProcessor
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         ' Runs only when the non-transaction connection is kept open, so the
                         ' session-level setting carries over to later queries on it. It targets
-                        ' g_oSQLConnection2 whichever connection was just opened.
+                        ' the connection that was just opened.
                         Dim oSetLockMode As New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oSetLockMode.Connection = g_oSQLConnection2
+                        oSetLockMode.Connection = oCommand.Connection
                         oSetLockMode.ExecuteNonQuery()
                     End If
                     ' A pending database switch is applied only when the connection was just
@@ -127,6 +127,7 @@ Partial Public Class cSqlProcessor
                         If ReturnValues <> 0 Then Exit Function
                         oConnection.ConnectionString = HANAConnectionString
                         oConnection.Open()
+                        Try
 
                         oCommand = c_oCommon.GetNewHANACommand(ReturnValues, sRtnErrMsg)
                         If ReturnValues <> 0 Then Exit Function
@@ -143,6 +144,9 @@ Partial Public Class cSqlProcessor
                         oDataAdapter.SelectCommand = oCommand
                         oRntDataset = New DataSet("Records")
                         oDataAdapter.Fill(oRntDataset)
+                        Finally
+                            oConnection.Close()
+                        End Try
 
                     Else ' this is not a HANA DB only a HANA System
                         Dim oAdapter = New SqlDataAdapter
@@ -340,7 +344,7 @@ Partial Public Class cSqlProcessor
                 '  inquires
                 If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                     Dim oSetLockMode As New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                    oSetLockMode.Connection = g_oSQLConnection2
+                    oSetLockMode.Connection = oCommand.Connection
                     oSetLockMode.ExecuteNonQuery()
                 End If
                 If c_sNewDatabase.Trim <> "" Then oCommand.Connection.ChangeDatabase(c_sNewDatabase)
@@ -360,6 +364,10 @@ Partial Public Class cSqlProcessor
             oAdapter.SelectCommand = oCommand
             oRntDataset = New DataSet("Records")
             oAdapter.Fill(oRntDataset)
+            If Not (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) Then
+                oCommand.CommandText = "SET TRANSACTION ISOLATION LEVEL READ COMMITTED"
+                oCommand.ExecuteNonQuery()
+            End If
             If oRntDataset.Tables.Count > 0 Then
                 If oRntDataset.Tables(0).Rows.Count > 0 Then bRtnRecordsFound = True
             End If
@@ -404,9 +412,11 @@ Partial Public Class cSqlProcessor
 
         ' Connect To SAP B1 Database
         iRetCode = SAPConnect(sRtnErr)
+        If iRetCode <> 0 Then Return iRetCode
 
         ' Connect To Query Recordset Object
         objRecordSet = g_oSAPCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         ' Execute SQL Query
         objRecordSet.DoQuery(sSQL)
 
@@ -417,8 +427,10 @@ Partial Public Class cSqlProcessor
 
         End If
 
+        Finally
         ' Release Objects
         Runtime.InteropServices.Marshal.FinalReleaseComObject(objRecordSet)
+        End Try
 
         ' Return Zero For Success
         Return iRetCode
