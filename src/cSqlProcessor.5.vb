@@ -80,7 +80,7 @@ Partial Public Class cSqlProcessor
                     ' connection is kept open across calls.
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         Dim oCmd As New SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oCmd.Connection = g_oSQLConnection2
+                        oCmd.Connection = oCommand.Connection
                         oCmd.ExecuteNonQuery()
                     End If
                     If c_sNewDatabase.Trim <> "" Then
@@ -139,9 +139,12 @@ Partial Public Class cSqlProcessor
 
         ElseIf g_eSystemType = TrxEnums.SystemType.SAP Or SystemType = TrxEnums.SystemType.HANA Then
 
-            Dim oConnection As Object
+            Dim oConnection As Object = Nothing
             Dim oCommand As Object
             Dim oDataAdapter As Object
+
+            ' Reset so a caller reads only this call's SqlException number.
+            c_iSQLErrorNumber = 0
 
             Try
 
@@ -343,9 +346,12 @@ Partial Public Class cSqlProcessor
                 iRetval = -1
                 Return iRetval
             Finally
-                ' Only the shared non-transaction connections are closed here, and only when they
-                ' are not meant to stay open.
-                If SAPDBType = TrxEnums.SAPDBType.HANADB Then
+                ' A connection opened by this call is released here. The shared non-transaction
+                ' connections are closed only when they are not meant to stay open.
+                If oConnection IsNot Nothing Then
+                    oConnection.Dispose()
+                End If
+                If (c_eDatabaseType = TrxEnums.DatabaseType.Fenbenex AndAlso SAPDBType = TrxEnums.SAPDBType.HANADB) OrElse (c_eDatabaseType <> TrxEnums.DatabaseType.Fenbenex AndAlso SystemType = TrxEnums.SystemType.HANA) Then
                     If Not c_bLeaveNonTrxConnectionOpen Then
                         g_oHANAConnection2.Close()
                     End If
