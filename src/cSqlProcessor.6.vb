@@ -94,11 +94,11 @@ Partial Public Class cSqlProcessor
                     oCmdObject.Connection.Open()
 
                     ' The isolation level lasts for the session, so it is only issued when the
-                    ' connection stays open between calls. It always goes to g_oSQLConnection2,
-                    ' whatever connection the command uses.
+                    ' connection stays open between calls. It goes to the connection the
+                    ' command uses.
                     If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
                         Dim oTempCmd As System.Data.SqlClient.SqlCommand = New System.Data.SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oTempCmd.Connection = g_oSQLConnection2
+                        oTempCmd.Connection = oCmdObject.Connection
                         oTempCmd.ExecuteNonQuery()
                     End If
                     'Once the new connection has been opened, it seems to retain the previous connection's database.
@@ -160,13 +160,15 @@ Partial Public Class cSqlProcessor
                 If c_eDatabaseType = TrxEnums.DatabaseType.Fenbenex Then
                     bRtnRecordsFound = False
 
-                    ' A Fenbenex query on HANA always opens g_oHANAConnection2 with
-                    ' HANAConnectionString and ignores bInTransaction.
+                    ' A Fenbenex query on HANA always uses g_oHANAConnection2, opening it with
+                    ' HANAConnectionString when it is closed, and ignores bInTransaction.
                     If SAPDBType = TrxEnums.SAPDBType.HANADB Then
 
 
-                        g_oHANAConnection2.ConnectionString = HANAConnectionString
-                        g_oHANAConnection2.Open()
+                        If g_oHANAConnection2.State <> System.Data.ConnectionState.Open Then
+                            g_oHANAConnection2.ConnectionString = HANAConnectionString
+                            g_oHANAConnection2.Open()
+                        End If
 
                         oActualCmd = c_oCommon.GetNewHANACommand(iRetVal, sRtnErrMsg)
                         'Oddly, if iRetVal<>0, you still have oCmd
@@ -250,8 +252,7 @@ Partial Public Class cSqlProcessor
                         If oRntDataset.Tables.Item(0).Rows.Count > 0 Then bRtnRecordsFound = True
                     End If
                 Else
-                    ' bRtnRecordsFound is never set to False on this branch, so it keeps the
-                    ' caller's value when no rows come back.
+                    bRtnRecordsFound = False
                     If SystemType = TrxEnums.SystemType.HANA Then
 
 
