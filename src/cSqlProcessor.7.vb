@@ -100,7 +100,7 @@ Partial Public Class cSqlProcessor
                         'uncommitted read at this point.
 
                         Dim oCmd As SqlCommand = New SqlCommand("set transaction isolation level READ UNCOMMITTED")
-                        oCmd.Connection = g_oSQLConnection2
+                        oCmd.Connection = oCmdObject.Connection
                         oCmd.ExecuteNonQuery()
                     End If
 
@@ -169,8 +169,10 @@ Partial Public Class cSqlProcessor
                         Dim oHANADataAdapter As Object
                         Dim oHANACmdObject As Object
 
-                        g_oHANAConnection2.ConnectionString = Me.HANAConnectionString
-                        g_oHANAConnection2.Open()
+                        If g_oHANAConnection2.State <> ConnectionState.Open Then
+                            g_oHANAConnection2.ConnectionString = Me.HANAConnectionString
+                            g_oHANAConnection2.Open()
+                        End If
 
                         ' A non-zero status exits with that value as the result and sRtnErrMsg
                         ' filled. The Finally block still runs.
