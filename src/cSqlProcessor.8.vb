@@ -114,7 +114,7 @@ Partial Public Class cSqlProcessor
 
 						'Company Data-enable read uncommitted
 						oCommand = New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-						oCommand.Connection = g_oSQLConnection2
+						oCommand.Connection = oCmdObject.Connection
 						oCommand.ExecuteNonQuery()
 					End If
 
@@ -403,7 +403,10 @@ Partial Public Class cSqlProcessor
 				sRtnErrMsg = "ReturnValues :" & exc.Message
 				Return (-1)
 			Finally
-				' Which connection gets closed depends on SAPDBType, not on bInTransaction.
+				If hANAConnection IsNot Nothing Then
+					hANAConnection.Close()
+				End If
+				' Which shared connection gets closed depends on SAPDBType, not on bInTransaction.
 				If SAPDBType = TrxEnums.SAPDBType.HANADB Then
 					If Not (c_bLeaveNonTrxConnectionOpen) Then
 						g_oHANAConnection2.Close()
@@ -456,6 +459,10 @@ Partial Public Class cSqlProcessor
 					oCmdObject.Connection = g_oSQLConnection2
 				Case TrxEnums.DatabaseType.Maclock
 					oCmdObject.Connection = g_oSQLMacLockConnection
+					oCommand.Connection = g_oSQLMacLockConnection
+					If g_oSQLMacLockConnection.State <> ConnectionState.Open Then
+						g_oSQLMacLockConnection.Open()
+					End If
 				Case TrxEnums.DatabaseType.Fenbenex
 					If g_oSQLConnection2.ConnectionString.Trim = "" Then
 						g_oSQLConnection2.ConnectionString = c_sCurrentConnString
@@ -493,6 +500,10 @@ Partial Public Class cSqlProcessor
 			oRntDataset = New DataSet("Records")
 
 			oDataAdapter.Fill(oRntDataset, 0, iMaxNoOfRecsToReturn, "Records")
+			If Not (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) Then
+				oCommand.CommandText = "SET TRANSACTION ISOLATION LEVEL READ COMMITTED"
+				oCommand.ExecuteNonQuery()
+			End If
 
 			If oRntDataset.Tables.Count > 0 Then
 				If oRntDataset.Tables(0).Rows.Count > 0 Then
@@ -550,6 +561,10 @@ Partial Public Class cSqlProcessor
 					oCmdObject.Connection = g_oSQLConnection2
 				Case TrxEnums.DatabaseType.Maclock
 					oCmdObject.Connection = g_oSQLMacLockConnection
+					oCommand.Connection = g_oSQLMacLockConnection
+					If g_oSQLMacLockConnection.State <> ConnectionState.Open Then
+						g_oSQLMacLockConnection.Open()
+					End If
 				Case TrxEnums.DatabaseType.Fenbenex
 					If g_oSQLConnection2.ConnectionString.Trim = "" Then
 						g_oSQLConnection2.ConnectionString = c_sCurrentConnString
@@ -586,6 +601,10 @@ Partial Public Class cSqlProcessor
 			' Fill without a table name creates the table as "Table", not "Records". Callers
 			' should use Tables(0).
 			oDataAdapter.Fill(oRntDataset)
+			If Not (c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen) Then
+				oCommand.CommandText = "SET TRANSACTION ISOLATION LEVEL READ COMMITTED"
+				oCommand.ExecuteNonQuery()
+			End If
 
 			If oRntDataset.Tables.Count > 0 Then
 				If oRntDataset.Tables(0).Rows.Count > 0 Then
@@ -634,7 +653,7 @@ Partial Public Class cSqlProcessor
 		Try
 			'Check to see if Macola is in a Transaction
 
-			If c_eDatabaseType = TrxEnums.DatabaseType.CompanyData Then
+			If c_eDatabaseType = TrxEnums.DatabaseType.CompanyData OrElse c_eDatabaseType = TrxEnums.DatabaseType.Fenbenex Then
 				If bInTransaction Then
 					'Make sure we have a valid sql trx available
 					If SqlTransactionInUse(sRtnErrMsg) = False Then
@@ -662,7 +681,7 @@ Partial Public Class cSqlProcessor
 					Dim cmd As SqlClient.SqlCommand
 					'Company Data-enable read uncommitted
 					cmd = New SqlClient.SqlCommand("set transaction isolation level READ UNCOMMITTED")
-					cmd.Connection = g_oSQLConnection2
+					cmd.Connection = oCmdObject.Connection
 					cmd.ExecuteNonQuery()
 				End If
 
@@ -688,6 +707,9 @@ Partial Public Class cSqlProcessor
 			sRtnErrMsg = "ReturnValues :" & exc.Message
 			Return (-1)
 		Finally
+			If Not bInTransaction AndAlso Not (c_bLeaveNonTrxConnectionOpen) Then
+				g_oSQLConnection2.Close()
+			End If
 		End Try
 
 	End Function

@@ -96,4 +96,32 @@ Public Class SqlProcessorTests
         ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
     End Sub
 
+    ' An existence check closes its read connection, so a database switch asked for later applies.
+    <Fact>
+    Public Sub AnExistenceCheckClosesTheReadConnectionSoAPendingSwitchApplies()
+        Dim ci As ConnectionInfo = Open(False)
+        Dim sp As cSqlProcessor = ci.SqlProcessor
+        Dim sErr As String = "", bFound As Boolean, s As String = ""
+        Assert.Equal(0, sp.ReturnValues(New SqlCommand("select * from Items"), False, bFound, sErr))
+        Assert.True(bFound)
+        Assert.Equal(0, ci.ChangeDatabase("Fenbenex", False, sErr))
+        Assert.Equal(0, sp.ReturnSingleValue("select db_name()", False, s, sErr))
+        Assert.Equal("Fenbenex", s)
+        ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
+    End Sub
+
+    ' A lock-database processor that keeps its connection open with uncommitted reads sets them on that connection.
+    <Fact>
+    Public Sub ALockProcessorKeptOpenWithUncommittedReadsReads()
+        Dim ci As ConnectionInfo = Open(False)
+        Dim lp As New cSqlProcessor(TrxEnums.DatabaseType.Maclock)
+        lp.CurrentConnString = ci.SqlProcessor.CurrentConnString
+        lp.LeaveNonTrxConnectionOpen(True) = True
+        Dim sErr As String = "", bFound As Boolean, dt As DataTable = Nothing
+        Assert.Equal(0, lp.ReturnValues("select * from Items", False, dt, bFound, sErr))
+        Assert.Equal(3, dt.Rows.Count)
+        lp.Dispose()
+        ci.CloseFenbenexConnection(TrxEnums.TransactionAction.Commit, sErr)
+    End Sub
+
 End Class
