@@ -43,7 +43,7 @@ Partial Public Class cSqlProcessor
 
             If oCmdObject.Connection.State <> ConnectionState.Open Then
                 oCmdObject.Connection.Open()
-                If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
+                If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen And oCmdObject.Connection Is g_oSQLConnection2 Then
                     oSQLCommand2 = New SqlCommand("set transaction isolation level READ UNCOMMITTED")
                     oSQLCommand2.Connection = g_oSQLConnection2
                     oSQLCommand2.ExecuteNonQuery()
@@ -131,7 +131,7 @@ Partial Public Class cSqlProcessor
 
             If oCmdObject.Connection.State <> ConnectionState.Open Then
                 oCmdObject.Connection.Open()
-                If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
+                If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen And oCmdObject.Connection Is g_oSQLConnection2 Then
                     oSQLCommand2 = New SqlCommand("set transaction isolation level READ UNCOMMITTED")
                     oSQLCommand2.Connection = g_oSQLConnection2
                     oSQLCommand2.ExecuteNonQuery()
@@ -202,7 +202,7 @@ Partial Public Class cSqlProcessor
                         If iReturnCode <> 0 Then
                             Return iReturnCode
                         End If
-                        g_oHANAConnection2.ConnectionString = HANAConnectionString
+                        If g_oHANAConnection2.State <> ConnectionState.Open Then g_oHANAConnection2.ConnectionString = HANAConnectionString
                         oRntObject.Connection = g_oHANAConnection2
                     Else
                         If bInTransaction Then
@@ -218,7 +218,7 @@ Partial Public Class cSqlProcessor
             End Select
 
             If SystemType = TrxEnums.SystemType.HANA Then
-                oRntObject.Connection.Open()
+                If oRntObject.Connection.State <> ConnectionState.Open Then oRntObject.Connection.Open()
                 ' The schema is set on the fresh HANA connection before the query runs.
                 oRntObject.CommandText = "SET SCHEMA FENBENEX"
                 oRntObject.ExecuteNonQuery()
@@ -232,7 +232,7 @@ Partial Public Class cSqlProcessor
             Else
                 If oCmdObject.Connection.State <> ConnectionState.Open Then
                     oCmdObject.Connection.Open()
-                    If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen Then
+                    If c_bReadUncommitted And c_bLeaveNonTrxConnectionOpen And oCmdObject.Connection Is g_oSQLConnection2 Then
                         Dim oSQLCommand2 As SqlCommand = New SqlCommand("set transaction isolation level READ UNCOMMITTED")
                         oSQLCommand2.Connection = g_oSQLConnection2
                         oSQLCommand2.ExecuteNonQuery()
@@ -303,14 +303,14 @@ Partial Public Class cSqlProcessor
                         Case SqlDbType.Char, SqlDbType.DateTime, SqlDbType.Image, SqlDbType.NChar, SqlDbType.NText, SqlDbType.NVarChar, SqlDbType.SmallDateTime, SqlDbType.Text, SqlDbType.Timestamp, SqlDbType.UniqueIdentifier, SqlDbType.VarChar, SqlDbType.Date, SqlDbType.Time, SqlDbType.DateTime2
                             ' Text, date and binary types are quoted with embedded single quotes
                             ' doubled, so O'Neil becomes 'O''Neil'.
-                            sValue = oParam.Value.ToString.Replace("'", "''")
+                            sValue = If(IsDBNull(oParam.Value), "NULL", "'" & oParam.Value.ToString.Replace("'", "''") & "'")
                             ' For "x=@Id", the index is 2. Mid(sSQL,1,2) gives "x=", and the tail
                             ' starts at 2+3+1=6, past the end, so it is empty.
-                            sNewSQL = Mid(sSQL, 1, iStartPos) & "'" & sValue & "'" & Mid(sSQL, iStartPos + Len(oParam.ParameterName) + 1, Len(oCmd.CommandText))
+                            sNewSQL = Mid(sSQL, 1, iStartPos) & sValue & Mid(sSQL, iStartPos + Len(oParam.ParameterName) + 1)
 
                         Case Else
-                            sValue = oParam.Value.ToString
-                            sNewSQL = Mid(sSQL, 1, iStartPos) & sValue & Mid(sSQL, iStartPos + Len(oParam.ParameterName) + 1, Len(oCmd.CommandText))
+                            sValue = If(IsDBNull(oParam.Value), "NULL", oParam.Value.ToString)
+                            sNewSQL = Mid(sSQL, 1, iStartPos) & sValue & Mid(sSQL, iStartPos + Len(oParam.ParameterName) + 1)
                     End Select
 
                     sSQL = sNewSQL
