@@ -196,7 +196,7 @@ Friend Class cUserCheck
             sUsr_Id = p_oSqlCommand.ExecuteScalar & ""
 
             Dim sUserNameUpper As String = System.Environment.UserName.Trim.ToUpper
-            If sUserNameUpper = System.Environment.UserName.ToUpper() Then
+            If sUsr_Id.Trim() <> "" AndAlso sUsr_Id.Trim.ToUpper() = sUserName.Trim.ToUpper() Then
                 bRtnUserValid = True
             Else
                 bRtnUserValid = False
@@ -527,6 +527,8 @@ Friend Class cUserCheck
 
 
             Catch ex As Exception
+                sRtnErrMsg = "Error reading vtools.ini :" & ex.Message
+                iReturn = -1
             End Try
         End If
 
@@ -745,7 +747,7 @@ Friend Class cUserCheck
             p_oSqlCommand.Parameters.AddWithValue("@pass_user", sProgressionUser & "")
             Dim sReturnedUser As String = ""
             sReturnedUser = "" & p_oSqlCommand.ExecuteScalar()
-            If sReturnedUser.ToUpper.Trim = sProgressionUser.ToUpper.Trim() Then
+            If sReturnedUser.Trim() <> "" AndAlso sReturnedUser.ToUpper.Trim = sProgressionUser.ToUpper.Trim() Then
                 bRtnUserValid = True
             End If
 

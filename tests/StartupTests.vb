@@ -118,6 +118,13 @@ Public Class StartupTests
         Assert.True(bLocked)
         Assert.Equal({"StartMac7", "joe"}, {oDesk.Database, oDesk.FenbenexUser})
         Assert.Equal(TrxEnums.MacolaVersion.Version7x, oDesk.MacolaVersion)
+
+        ' A Windows user who is not among an ES company's users is refused it when the company can't be changed.
+        TestDatabase.MacolaEsCompany("StartESOthers")
+        StartupKit.StartupCompany("StartESOthers")
+        TestDatabase.Exec("StartESOthers", "delete from humres")
+        Assert.Equal(-3, New DesktopConnection().Initialize({"-R" & TestDatabase.Server, "-DStartESOthers"}, TrxEnums.SAPDBType.MSSQL, sErr))
+        Assert.Contains("not a Macola ES user", sErr)
     End Sub
 
     <Fact>

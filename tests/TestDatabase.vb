@@ -153,7 +153,7 @@ Public Module TestDatabase
 
     ''' <summary>
     ''' A Macola ES company database: MacolaCompany's tables plus the ES tables the session open reads:
-    ''' cicmpy (which makes it ES), ES's users (humres), bedryf with build 396 and the company name, and
+    ''' cicmpy (which makes it ES), ES's users (humres, with the Windows user), bedryf with build 396 and the company name, and
     ''' EbcPropTypes with customers (debcode) left aligned and vendors (crdcode) right aligned. Made once;
     ''' later calls find it.
     ''' </summary>
@@ -163,6 +163,7 @@ Public Module TestDatabase
             If CInt(Scalar(sDatabase, "select count(*) from INFORMATION_SCHEMA.TABLES where TABLE_NAME = 'cicmpy'")) = 0 Then
                 Exec(sDatabase, "CREATE TABLE cicmpy (cmp_code char(20))")
                 Exec(sDatabase, "CREATE TABLE humres (usr_id varchar(20))")
+                Exec(sDatabase, "insert into humres values (@p0)", Environment.UserName)
                 Exec(sDatabase, "CREATE TABLE bedryf (build varchar(20), bedrnm varchar(40))")
                 Exec(sDatabase, "insert into bedryf values ('396', @p0)", sDatabase & " ES Company")
                 Exec(sDatabase, "CREATE TABLE EbcPropTypes (TypeName varchar(30), RightAligned smallint)")
