@@ -10,7 +10,7 @@ Public Class clsNetAPI32
     ' Structures
     Private Structure SERVER_INFO_100
         Public sv100_platform_id As Integer
-        Public sv100_name As Integer
+        Public sv100_name As IntPtr
     End Structure
 
     ''' <summary>
@@ -99,7 +99,11 @@ Public Class clsNetAPI32
                     With oSQLServer
                         .LoginSecure = True
                         .Connect(sThisServer)
-                        sThisServer = .HostName
+                        Try
+                            sThisServer = .HostName
+                        Finally
+                            .DisConnect()
+                        End Try
                     End With
                 End If
 
@@ -135,14 +139,14 @@ Public Class clsNetAPI32
             ' ptrBuffer.
             For iCount = 0 To iReadEntries - 1
                 ' Get the pointer
-                ptrServers = New IntPtr(ptrBuffer.ToInt32 + (size * iCount))
+                ptrServers = New IntPtr(ptrBuffer.ToInt64 + (CLng(size) * iCount))
                 ' Read the INFO structure from memory
                 u_Servers = DirectCast(Marshal.PtrToStructure( _
                   ptrServers, GetType(SERVER_INFO_100)), SERVER_INFO_100)
 
                 ' sv100_name holds the address of a Unicode string inside the same buffer, so
                 ' it is read before the buffer is freed.
-                pScol.Add(Marshal.PtrToStringUni(New IntPtr(u_Servers.sv100_name)))
+                pScol.Add(Marshal.PtrToStringUni(u_Servers.sv100_name))
             Next
         End If
 

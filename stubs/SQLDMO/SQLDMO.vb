@@ -53,7 +53,7 @@ Namespace SQLDMO
     ''' Connect signs in to the server through SqlClient and fails as the sign-in fails: with Login /
     ''' Password, or when LoginSecure as the current user (Environment.UserName, no password), as
     ''' Windows authentication is not to be had here. HostName is the client workstation's name that
-    ''' the connection gives the server.
+    ''' the connection gives the server. The session stays open until DisConnect.
     ''' </summary>
     <ComVisible(True), ProgId("SQLDMO.SQLServer")>
     Public Class SQLServer
@@ -71,10 +71,15 @@ Namespace SQLDMO
                 oBuilder.UserID = If(Login Is Nothing, "", CStr(Login))
                 oBuilder.Password = If(Password Is Nothing, "", CStr(Password))
             End If
-            Using oConnection As New SqlConnection(oBuilder.ConnectionString)
-                oConnection.Open()
-            End Using
+            c_oConnection = New SqlConnection(oBuilder.ConnectionString)
+            c_oConnection.Open()
         End Sub
+
+        Public Sub DisConnect()
+            c_oConnection.Close()
+        End Sub
+
+        Private c_oConnection As SqlConnection
 
     End Class
 
