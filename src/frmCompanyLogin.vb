@@ -199,9 +199,9 @@ Public Class frmCompanyLogin
                 End If
 
                 ' The caller passes the database trimmed and upper-cased, and the row value is
-                ' normalised the same way. Only the database name is compared, so every row with
-                ' that name gets the current time, whatever its server.
-                If sDataBase = oDataRow.Item("Database").ToString.ToUpper.Trim Then
+                ' normalised the same way. The server is matched against the current selection
+                ' too, so only the chosen row gets the current time.
+                If sDataBase = oDataRow.Item("Database").ToString.ToUpper.Trim And f_sSelectedServer.Trim().ToUpper() = oDataRow.Item("server").ToString.ToUpper.Trim Then
                     oRow.Item("LastUsed") = DateTime.Now
                 End If
 
@@ -220,7 +220,7 @@ Public Class frmCompanyLogin
             f_dsCompanyList.WriteXml(sAgilityPath & "\CompanyList.XML", XmlWriteMode.WriteSchema)
 
         Catch ex As Exception
-
+            XtraMessageBox.Show(Me.LookAndFeel, "Error saving company list:" & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -271,12 +271,12 @@ Public Class frmCompanyLogin
 
 
         Catch ex As Exception
-
+            XtraMessageBox.Show(Me.LookAndFeel, "Error loading company list:" & ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
     Private Sub ShowAddCompanyScreen()
-        Dim frmMainLogin As New frmConnect
+        Using frmMainLogin As New frmConnect
         frmMainLogin.AgilityMode = True
         frmMainLogin.Title = f_sPackageName
         frmMainLogin.AllowConnectionChange = True
@@ -334,6 +334,7 @@ Public Class frmCompanyLogin
             ''Nothing to do
 
         End If
+        End Using
 
     End Sub
 
