@@ -31,6 +31,7 @@ Public Class frmEmulateUser
     End Sub
 
     Private Sub gvUserList_DoubleClick(sender As System.Object, e As System.EventArgs) Handles gvUserList.DoubleClick
+        If Not cmdOk.Enabled OrElse SelectedRow Is Nothing Then Return
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
