@@ -119,6 +119,8 @@ Public Class frmNewServer
       End Using
       Return True
     Catch ex As Exception
+      txtServerName.ErrorText = ex.Message
+      Return False
     Finally
       ' Runs on every return path, so the spinner never stays up after a failed check.
       If oSpin IsNot Nothing Then
