@@ -32,7 +32,7 @@ Module modDataSource
     'ODBC call
     Public Declare Auto Function SQLConfigDataSource Lib "odbccp32.dll" _
         (ByVal hwndParent As Integer, ByVal fRequest As Integer, _
-        ByVal lpszDriver As String, ByVal lpszAttributes As String) As Long
+        ByVal lpszDriver As String, ByVal lpszAttributes As String) As Integer
 
     ''' <summary>
     ''' Recreates a label-printing data source by deleting any DSN of the same name and then adding
