@@ -350,13 +350,16 @@ Public Class ucHelpAbout
                 If bIsEOF Then
                     vBatch = dr.Item("fsize").ToString.Trim
                 End If
+            Else
+                vErrMsg = sErrMsg
+                Return iRow
             End If
 
 
         Catch ex As Exception
             vErrMsg = ex.Message
-            ' The result is -3 when the query throws, with the message in vErrMsg. Otherwise the
-            ' result is 0.
+            ' The result is -3 when the query throws, with the message in vErrMsg. A failed
+            ' single-row call returns its own code and message. Otherwise the result is 0.
             Return CInt(-3)
         End Try
     End Function
