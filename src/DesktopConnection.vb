@@ -1251,7 +1251,7 @@ Public Class DesktopConnection
 
                         iRtnSecurityLvl = CShort(IIf(IsDBNull(drUser("SecurityLvl")), 0, drUser("SecurityLvl")))
                         bIsAdmin16 = CShort(IIf(IsDBNull(drUser("Admin")), 0, drUser("Admin")))
-                        bRtnIsAdmin = CBool(IIf(bIsAdmin16 = 1, True, False))
+                        bRtnIsAdmin = (bIsAdmin16 = 1)
 
                         bRtnIsBlocked = CBool(drUser("BlockAccess"))
                     End If

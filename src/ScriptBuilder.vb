@@ -398,7 +398,7 @@ Public Class ScriptBuilder
             End If
 
             'Check if the table was found
-            bTableExists = If(oScalar IsNot Nothing AndAlso Not Information.IsDBNull(oScalar) AndAlso CType(oScalar, Integer) <> 0, True, False)
+            bTableExists = oScalar IsNot Nothing AndAlso Not Information.IsDBNull(oScalar) AndAlso CType(oScalar, Integer) <> 0
 
         End Using
 

@@ -94,7 +94,6 @@ Public Class clsNetAPI32
                 ' connect fails, the whole list is rebuilt by NetServerEnum.
                 If sThisServer.Trim.ToUpper = "(LOCAL)" Then
 
-                    oSQLServer = New Object
                     oSQLServer = CreateObject("SQLDMO.SQLServer")
                     With oSQLServer
                         .LoginSecure = True

@@ -360,7 +360,7 @@ Public Class ucHelpAbout
             vErrMsg = ex.Message
             ' The result is -3 when the query throws, with the message in vErrMsg. A failed
             ' single-row call returns its own code and message. Otherwise the result is 0.
-            Return CInt(-3)
+            Return -3
         End Try
     End Function
 
