@@ -69,9 +69,9 @@ Public Class WsSettings
         Dim iNumRecords As Integer = 0
 
         sRtnErr = ""
-        ' COUNT(column) skips NULLs. A row that exists but holds NULL in stringvalue counts as 0,
-        ' so the insert branch runs for it.
-        sSql = "select count(stringvalue) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
+        ' Every row of the key is counted, also one that holds NULL in stringvalue, so an existing
+        ' row is updated rather than inserted again.
+        sSql = "select count(*) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
 
         Dim sqlCmd As New SqlCommand(sSql)
         sqlCmd.Parameters.AddWithValue("@settinggroup", If(vGroup, ""))
@@ -103,7 +103,7 @@ Public Class WsSettings
         Finally
             ' This closes the shared connection after every call, and the next call reopens it.
             ' This happens on both success and failure.
-            sqlCmd.Connection.Close()
+            If sqlCmd.Connection IsNot Nothing Then sqlCmd.Connection.Close()
             sqlCmd.Dispose()
 
         End Try
@@ -114,7 +114,7 @@ Public Class WsSettings
     Public Function UpdateCombo(ByVal vGroup As String, ByVal flagvalue As Integer, ByVal sSettingName As String, ByRef iNoRecordsAffected As Integer, ByRef sRtnErr As String) As Long
         Dim sSql As String = ""
         Dim iNumRecords As Integer
-        sSql = "select count(intvalue) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
+        sSql = "select count(*) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
         Dim sqlCmd As New SqlCommand(sSql)
         sqlCmd.Parameters.AddWithValue("@settinggroup", If(vGroup, ""))
         sqlCmd.Parameters.AddWithValue("@settingname", If(sSettingName, ""))
@@ -143,7 +143,7 @@ Public Class WsSettings
             Return -1
 
         Finally
-            sqlCmd.Connection.Close()
+            If sqlCmd.Connection IsNot Nothing Then sqlCmd.Connection.Close()
             sqlCmd.Dispose()
 
         End Try
@@ -153,7 +153,7 @@ Public Class WsSettings
     Public Function UpdateFlag(ByVal vGroup As String, ByVal flagvalue As Boolean, ByVal sSettingName As String, ByRef iNoRecordsAffected As Integer, ByRef sRtnErr As String) As Long
         Dim sSql As String = ""
         Dim iNumRecords As Integer = 0
-        sSql = "select count(intvalue) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
+        sSql = "select count(*) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
         Dim sqlCmd As New SqlCommand(sSql)
         sqlCmd.Parameters.AddWithValue("@settinggroup", If(vGroup, ""))
         sqlCmd.Parameters.AddWithValue("@settingname", If(sSettingName, ""))
@@ -179,7 +179,7 @@ Public Class WsSettings
             Return -1
 
         Finally
-            sqlCmd.Connection.Close()
+            If sqlCmd.Connection IsNot Nothing Then sqlCmd.Connection.Close()
             sqlCmd.Dispose()
 
         End Try
@@ -203,7 +203,7 @@ Public Class WsSettings
             ' vIntType is the column name itself, wrapped in brackets with any ] doubled. For
             ' example, "intvalue" becomes "[intvalue]". Pass one of the SettingsType constants.
             Dim sColumn As String = "[" & vIntType.Replace("]", "]]") & "]"
-            sSql = "select count(" & sColumn & ") from wssettings_sql " & sWhere
+            sSql = "select count(*) from wssettings_sql " & sWhere
             sqlCmd.CommandText = sSql
             iNumRecords = CInt(sqlCmd.ExecuteScalar.ToString)
             If iNumRecords = 0 Then
@@ -224,7 +224,7 @@ Public Class WsSettings
             Return -1
 
         Finally
-            sqlCmd.Connection.Close()
+            If sqlCmd.Connection IsNot Nothing Then sqlCmd.Connection.Close()
             sqlCmd.Dispose()
 
         End Try
@@ -233,10 +233,11 @@ Public Class WsSettings
     Public Function UpdateDouble(ByVal vGroup As String, ByVal dDoubleValue As Double, ByVal sSettingName As String, ByRef iNoRecordsAffected As Integer, ByRef sRtnErr As String) As Long
         Dim sSql As String = ""
         Dim iNumRecords As Integer = 0
-        sSql = "select count(dblvalue) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
+        sSql = "select count(*) from wssettings_sql where settinggroup = @settinggroup and settingname = @settingname"
         Dim sqlCmd As New SqlCommand(sSql)
         sqlCmd.Parameters.AddWithValue("@settinggroup", If(vGroup, ""))
         sqlCmd.Parameters.AddWithValue("@settingname", If(sSettingName, ""))
+        sqlCmd.Parameters.AddWithValue("@dblvalue", dDoubleValue)
         Try
 
             If c_oADOConnection.State <> ConnectionState.Open Then c_oADOConnection.Open()
@@ -246,10 +247,10 @@ Public Class WsSettings
             If iNumRecords = 0 Then
                 ' Double settings are written with valuetype 2 and intvalue 0, the same type code
                 ' used for strings.
-                sSql = "insert into wssettings_sql (settinggroup,settingname,valuetype,dblvalue,intvalue) values (@settinggroup,@settingname,2,'" & dDoubleValue & "',0)"
+                sSql = "insert into wssettings_sql (settinggroup,settingname,valuetype,dblvalue,intvalue) values (@settinggroup,@settingname,2,@dblvalue,0)"
                 sqlCmd.CommandText = sSql
             Else
-                sSql = "update wssettings_sql set dblvalue = " & dDoubleValue & " where settinggroup = @settinggroup and settingname = @settingname"
+                sSql = "update wssettings_sql set dblvalue = @dblvalue where settinggroup = @settinggroup and settingname = @settingname"
                 sqlCmd.CommandText = sSql
 
             End If
@@ -260,7 +261,7 @@ Public Class WsSettings
             Return -1
 
         Finally
-            sqlCmd.Connection.Close()
+            If sqlCmd.Connection IsNot Nothing Then sqlCmd.Connection.Close()
             sqlCmd.Dispose()
 
         End Try
