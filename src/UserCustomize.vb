@@ -995,8 +995,8 @@ Public Class UserCustomize
                     .Item("@ProcessID").Value = guID
                 End If
 
-                ' The language is sent as NULL, and "LanguageCode = NULL" never matches in SQL.
-                ' Only rows of this name whose LanguageCode is null are deleted.
+                ' No language is given: NULL matches every language, so the layout is deleted in
+                ' each one.
                 .Item("@LanguageCode").Value = System.DBNull.Value
 
             End With
@@ -1148,6 +1148,21 @@ Public Class UserCustomize
                 End If
                 iStep = 13
             End If
+            ' Stream5 holds SaveMiscData's settings, which a layout save does not write: the row
+            ' being replaced hands them on to the new one.
+            With c_cmdHeaderRead.Parameters
+                .Item("@Name").Value = sLayoutName.ToUpper.Trim
+                .Item("@ProcessID").Value = If(sViewGuid.Trim = "", System.DBNull.Value, CObj(New Guid(sViewGuid)))
+                .Item("@LanguageCode").Value = sLangCode
+            End With
+            Dim drReplaced As DataRow = Nothing
+            Dim bReplacedFound As Boolean = False
+            iReturnCode = c_oSqlProcessor.ReturnSingleRow(c_cmdHeaderRead, True, drReplaced, bReplacedFound, sRtnErrMsg)
+            If iReturnCode <> 0 Then
+                sRtnErrMsg = "SaveLayout:cmdHeaderRead:" & sRtnErrMsg
+                iReturnCode = c_oSqlProcessor.RollbackSqlTransaction("")
+                Return -1
+            End If
             iStep = 14
             With c_cmdHeaderDelete.Parameters
 
@@ -1236,6 +1251,7 @@ Public Class UserCustomize
                 .Item("@AprStream").Value = oStreamReader5.ReadToEnd
                 .Item("@AprStream2").Value = oStreamReader6.ReadToEnd
                 .Item("@DockPanelStream").Value = oStreamReader7.ReadToEnd
+                .Item("@Stream5").Value = If(bReplacedFound, drReplaced.Item("Stream5"), System.DBNull.Value)
                 iStep = 21
                 .Item("@CreatedBy").Value = ""
                 ' The row is recreated on every save, so CreatedDate always holds the time of the
@@ -1251,11 +1267,10 @@ Public Class UserCustomize
             iReturnCode = c_oSqlProcessor.ProcessSQL(c_cmdHeaderInsert, True, iRowsAffected, sRtnErrMsg)
             If iReturnCode <> 0 Then
                 iStep = 23
-                iReturnCode = c_oSqlProcessor.RollbackSqlTransaction(sRtnErrMsg)
-                If iReturnCode <> 0 Then
-                    sRtnErrMsg = "SaveLayout:" & sRtnErrMsg
-                    Return -1
-                End If
+                ' The rollback's own message would replace the insert's; the save failed either way.
+                iReturnCode = c_oSqlProcessor.RollbackSqlTransaction("")
+                sRtnErrMsg = "SaveLayout:" & sRtnErrMsg
+                Return -1
             Else
                 iStep = 24
                 iReturnCode = c_oSqlProcessor.CommitSqlTransaction(sRtnErrMsg)
@@ -1673,6 +1688,7 @@ Public Class UserCustomize
             End If
 
             iReturnCode = SaveLayout(sLayoutName, sProcessID, eLayoutType, sLangCode, oLayoutStream, oLayoutStream2, oLayoutStream3, oLayoutStream4, oAppearanceStream, oAppearanceStream2, oDockPanelStream, bIsPrivate, bIsUserPrivate, sUserName, iSecurityLevel, sRtnErrMsg)
+            SaveChanges = iReturnCode
         Catch ex As Exception
             sRtnErrMsg = "UserCustomize:SaveChanges:" & ex.Message
             Return -1
@@ -1710,6 +1726,7 @@ Public Class UserCustomize
             End If
 
             iReturnCode = SaveLayout(sLayoutName, sProcessID, eLayoutType, sLangCode, oLayoutStream, oLayoutStream2, oLayoutStream3, oLayoutStream4, oAppearanceStream, oAppearanceStream2, oDockPanelStream, bIsPrivate, bIsUserPrivate, sUserName, iSecurityLevel, sRtnErrMsg)
+            SaveChanges = iReturnCode
         Catch ex As Exception
             sRtnErrMsg = "UserCustomize:SaveChanges:" & ex.Message
             Return -1
@@ -1744,6 +1761,7 @@ Public Class UserCustomize
             End If
 
             iReturnCode = SaveLayout(sLayoutName, sProcessID, eLayoutType, sLangCode, oLayoutStream, oLayoutStream2, oLayoutStream3, oLayoutStream4, oAppearanceStream, oAppearanceStream2, oDockPanelStream, bIsPrivate, bIsUserPrivate, sUserName, iSecurityLevel, sRtnErrMsg)
+            SaveChanges = iReturnCode
         Catch ex As Exception
             sRtnErrMsg = "UserCustomize:SaveChanges:" & ex.Message
             Return -1
@@ -1870,7 +1888,7 @@ Public Class UserCustomize
             With c_cmdRead.Parameters
                 Dim guID As New Guid(sProcessID)
                 .Item("@ProcessID").Value = guID
-                ' No language is given here: as in DeleteLayout, NULL lists the language-neutral rows.
+                ' No language is given here: NULL lists the language-neutral rows.
                 .Item("@LanguageCode").Value = System.DBNull.Value
             End With
             Dim iReturnCode As Integer = 0
@@ -1998,7 +2016,7 @@ Public Class UserCustomize
             End If
             .Add("@LanguageCode", SqlDbType.NVarChar, 10)
         End With
-        sSQL = "Delete from wsLayout where Name = @Name and (ProcessID = @ProcessID or ProcessID is null) and (LanguageCode = @LanguageCode or LanguageCode is null)"
+        sSQL = "Delete from wsLayout where Name = @Name and (ProcessID = @ProcessID or ProcessID is null) and (LanguageCode = @LanguageCode or LanguageCode is null or @LanguageCode is null)"
         c_cmdHeaderDelete.CommandText = sSQL
         p = c_cmdHeaderDelete.Parameters
         With p
@@ -2033,11 +2051,10 @@ Public Class UserCustomize
         c_cmdHeaderFullUpdate.CommandText = sSQL
         p = c_cmdHeaderFullUpdate.Parameters
         sSQL = "Insert into wsLayout ("
-        ' The insert writes every layout column except Stream5, so a replaced row loses the misc
-        ' settings that SaveMiscData stored.
-        sSQL += "LayoutID, Name, Type, Stream, Stream2, Stream3, Stream4, AprStream, AprStream2, DockPanelStream, ProcessID, SecurityLvl, Private, CreatedBy, CreatedDate, LastModifiedBy, LastModifiedDate, UserPrivate, PrivateOwner, LanguageCode) "
+        ' Stream5 is the misc settings of the replaced row, which SaveLayout reads before its delete.
+        sSQL += "LayoutID, Name, Type, Stream, Stream2, Stream3, Stream4, Stream5, AprStream, AprStream2, DockPanelStream, ProcessID, SecurityLvl, Private, CreatedBy, CreatedDate, LastModifiedBy, LastModifiedDate, UserPrivate, PrivateOwner, LanguageCode) "
         sSQL += "Values("
-        sSQL += "@LayoutID, @Name, @Type, @Stream, @Stream2, @Stream3, @Stream4, @AprStream, @AprStream2, @DockPanelStream, @ProcessID, @SecurityLvl, @Private, @CreatedBy, @CreatedDate, @LastModifiedBy, @LastModifiedDate, @UserPrivate, @PrivateOwner, @LanguageCode) "
+        sSQL += "@LayoutID, @Name, @Type, @Stream, @Stream2, @Stream3, @Stream4, @Stream5, @AprStream, @AprStream2, @DockPanelStream, @ProcessID, @SecurityLvl, @Private, @CreatedBy, @CreatedDate, @LastModifiedBy, @LastModifiedDate, @UserPrivate, @PrivateOwner, @LanguageCode) "
         c_cmdHeaderInsert.CommandText = sSQL
         p = c_cmdHeaderInsert.Parameters
         With p
@@ -2059,6 +2076,7 @@ Public Class UserCustomize
             .Add("@Stream2", SqlDbType.Text)
             .Add("@Stream3", SqlDbType.Text)
             .Add("@Stream4", SqlDbType.Text)
+            .Add("@Stream5", SqlDbType.Text)
             .Add("@AprStream", SqlDbType.Text)
             .Add("@AprStream2", SqlDbType.Text)
             .Add("@DockPanelStream", SqlDbType.Text)

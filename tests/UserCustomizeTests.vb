@@ -39,6 +39,8 @@ Public Class UserCustomizeTests
         dtMisc.Rows.Add("Total")
         dtMisc.Rows.Add("Count")
         Assert.Equal(0, uc.SaveMiscData("Main", sProcess, dtMisc, "ME", 0, "EN-US", sErr))
+        ' Saving the layout again keeps them.
+        Assert.Equal(0, uc.SaveChanges("Main", sProcess, "ME", UserCustomize.LayoutTypes.Grid, oSaved, Nothing, Nothing, Nothing, False, False, 0, "EN-US", sErr))
         Dim dtRead As New DataTable
         Assert.Equal(0, uc.RestoreMiscData("Main", sProcess, "EN-US", bFound, dtRead, sErr))
         Assert.Equal({"Total", "Count"}, dtRead.Rows.Cast(Of DataRow).Select(Function(r) r("Panel").ToString).ToArray)
@@ -49,6 +51,10 @@ Public Class UserCustomizeTests
         Assert.False(bFound)
         Assert.Contains("not found", sErr)
         Assert.Equal(Arrangement(NewGrid()), Arrangement(oOther))
+        ' A save that fails says so, whichever control it is for.
+        Assert.Equal(-1, uc.SaveChanges(" ", sProcess, "ME", UserCustomize.LayoutTypes.Dialog, New DevExpress.XtraLayout.LayoutControl, Nothing, Nothing, False, False, 0, "EN-US", sErr))
+        Assert.Equal(-1, uc.SaveChanges(" ", sProcess, "ME", UserCustomize.LayoutTypes.Grid, New DevExpress.XtraGrid.Views.Layout.LayoutView, Nothing, Nothing, False, False, 0, "EN-US", sErr))
+        Assert.Equal(-1, uc.SaveChanges(" ", sProcess, "ME", UserCustomize.LayoutTypes.VertGrid, New DevExpress.XtraVerticalGrid.VGridControl, Nothing, Nothing, False, False, 0, "EN-US", sErr))
 
         Assert.Equal(0, uc.GetLayoutID(sProcess, "MAIN", "EN-US", sID, bFound, sErr))
         Assert.True(bFound)
@@ -84,7 +90,12 @@ Public Class UserCustomizeTests
         Assert.Equal(0, uc.ReadCustomizationsWithRoleLogic(sProcess, sOther, "EN-US", dt, bFound, sErr))
         Assert.Equal({"OPEN", "OTHERS"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("Name").ToString).ToArray)
 
-        ' ReadCustomizations and DeleteLayout take no language: they see the language-neutral rows.
+        ' DeleteLayout takes no language: it deletes the layout in each one.
+        Dim sID As String = ""
+        Assert.Equal(0, uc.DeleteLayout("German", sProcess, sErr))
+        Assert.Equal(0, uc.GetLayoutID(sProcess, "GERMAN", "DE-DE", sID, bFound, sErr))
+        Assert.False(bFound)
+        ' ReadCustomizations takes no language either: it lists the language-neutral rows.
         TestDatabase.Exec(db, "insert into wsLayout (LayoutID, ProcessID, Name, Type) values (@p0, @p1, 'LEGACY', 'GRD')", Guid.NewGuid, New Guid(sProcess))
         Assert.Equal(0, uc.ReadCustomizations(sProcess, sMe, dt, bFound, sErr))
         Assert.Equal({"LEGACY"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("Name").ToString).ToArray)
