@@ -30,29 +30,29 @@ Public Class StartupXml
             Dim oDataSet As New DataSet
             Dim oSnapShotList As New Collection
 
-            ' When the file is missing, no row is added. The empty DataSet is still written
-            ' below, creating a file with no CompanyServers table.
+            ' When the file is missing, it is started with an empty CompanyServers table.
             If IO.File.Exists(sFolder & "\Startup.XML") Then
                 'Import existing file
                 oDataSet.ReadXml(sFolder & "\Startup.XML")
-                ' The file must hold a CompanyServers table; otherwise Tables returns Nothing
-                ' and the call ends in -1.
-                If oDataSet.Tables("CompanyServers").Columns.Contains("LastUsed") = False Then
-                    oDataSet.Tables("CompanyServers").Columns.Add("LastUsed", Type.GetType("System.String"))
-                End If
-                If oDataSet.Tables("CompanyServers").Columns.Contains("LastUsed") = False Then
-                    oDataSet.Tables("CompanyServers").Columns.Add("LastUsed")
-                End If
-                Dim oNewCompanyServersRow As DataRow = Nothing
-                oNewCompanyServersRow = oDataSet.Tables("CompanyServers").NewRow
-                oNewCompanyServersRow("Server") = sNewServer.Trim
-                ' When the column was added just above, it is a String column, so the date is
-                ' stored as text.
-                oNewCompanyServersRow("LastUsed") = #1/1/1753#
-                oDataSet.Tables("CompanyServers").Rows.Add(oNewCompanyServersRow)
-                oDataSet.Tables("CompanyServers").AcceptChanges()
-
+            Else
+                oDataSet.Tables.Add("CompanyServers").Columns.Add("Server")
             End If
+            ' The file must hold a CompanyServers table; otherwise Tables returns Nothing
+            ' and the call ends in -1.
+            If oDataSet.Tables("CompanyServers").Columns.Contains("LastUsed") = False Then
+                oDataSet.Tables("CompanyServers").Columns.Add("LastUsed", Type.GetType("System.String"))
+            End If
+            If oDataSet.Tables("CompanyServers").Columns.Contains("LastUsed") = False Then
+                oDataSet.Tables("CompanyServers").Columns.Add("LastUsed")
+            End If
+            Dim oNewCompanyServersRow As DataRow = Nothing
+            oNewCompanyServersRow = oDataSet.Tables("CompanyServers").NewRow
+            oNewCompanyServersRow("Server") = sNewServer.Trim
+            ' When the column was added just above, it is a String column, so the date is
+            ' stored as text.
+            oNewCompanyServersRow("LastUsed") = #1/1/1753#
+            oDataSet.Tables("CompanyServers").Rows.Add(oNewCompanyServersRow)
+            oDataSet.Tables("CompanyServers").AcceptChanges()
 
             oDataSet.WriteXml(sFolder & "\Startup.XML")
 
@@ -206,6 +206,17 @@ Public Class StartupXml
 
     End Function
     ''' <summary>
+    ''' A file written without its schema gives LastUsed back as text, which sorts by its characters:
+    ''' the copy returned then holds it as a date. A LastUsed that is already a date keeps its table.
+    ''' </summary>
+    Private Function WithDatedLastUsed(ByVal oTable As DataTable) As DataTable
+        If oTable.Columns("LastUsed").DataType IsNot GetType(String) Then Return oTable
+        Dim oDatedTable As DataTable = oTable.Clone
+        oDatedTable.Columns("LastUsed").DataType = GetType(Date)
+        oDatedTable.Load(oTable.CreateDataReader)
+        Return oDatedTable
+    End Function
+    ''' <summary>
     ''' Returns a view of CompanyServers sorted by LastUsed, newest first, when that column
     ''' exists, and in file order otherwise. An empty table still succeeds with an empty view. A
     ''' missing file, table or Server column returns -1 with a message that includes the file
@@ -237,9 +248,9 @@ Public Class StartupXml
                         If oCompanyServersDataTable.Rows.Count > 0 Then
                             If oCompanyServersDataTable.Columns.Contains("LastUsed") Then
                                 dvRtnServers = oCompanyServersDataTable.DefaultView
-                                ' The view is over a table in oDataSet, which stays reachable
-                                ' through the view after this method returns.
-                                dvRtnServers = New DataView(oCompanyServersDataTable, "", "LastUsed DESC", DataViewRowState.CurrentRows)
+                                ' The view is over a table in oDataSet, or its copy, which stays
+                                ' reachable through the view after this method returns.
+                                dvRtnServers = New DataView(WithDatedLastUsed(oCompanyServersDataTable), "", "LastUsed DESC", DataViewRowState.CurrentRows)
                             Else
                                 dvRtnServers = oCompanyServersDataTable.DefaultView
                             End If
@@ -295,7 +306,7 @@ Public Class StartupXml
                         If oCompanyServersDataTable.Rows.Count > 0 Then
                             If oCompanyServersDataTable.Columns.Contains("LastUsed") Then
                                 dvRtnServers = oCompanyServersDataTable.DefaultView
-                                dvRtnServers = New DataView(oCompanyServersDataTable, "", "LastUsed DESC", DataViewRowState.CurrentRows)
+                                dvRtnServers = New DataView(WithDatedLastUsed(oCompanyServersDataTable), "", "LastUsed DESC", DataViewRowState.CurrentRows)
                             Else
                                 dvRtnServers = oCompanyServersDataTable.DefaultView
                             End If

@@ -21,6 +21,11 @@ Public Class CompanyListTests
         Dim oList As New StartupXml, oServers As DataView = Nothing
         Assert.Equal(-1, oList.ReadStartupXMLForServers(oServers, sErr))
         Assert.StartsWith("File " & sFolder & "\Startup.XML was not found.", sErr)
+        ' A server added before the list exists starts it.
+        Assert.Equal(0, oList.AddNewServerToStartupXML("srvZ", sErr))
+        Assert.Equal(0, oList.ReadStartupXMLForServers(oServers, sErr))
+        Assert.Equal({"srvZ"}, oServers.Cast(Of DataRowView).Select(Function(o) o("Server").ToString))
+        File.Delete(sFile)
 
         Dim oNames As New Collection From {"srvA", "srvB"}
         Assert.Equal(0, oCommon.CreateServerNameStartupXML(oNames, sErr))
@@ -32,6 +37,14 @@ Public Class CompanyListTests
         Assert.Equal({"srvC", "srvB"}, oServers.Cast(Of DataRowView).Select(Function(o) o("Server").ToString))
         Assert.True(CDate(oServers(0)("LastUsed")) > Date.Now.AddMinutes(-5))
         Assert.Equal("255", oServers(1)("Color").ToString)
+        ' LastUsed is kept as text in the file, and still sorts as a date: January 2021 is newer than December 2020.
+        Dim oFileData As New DataSet
+        oFileData.ReadXml(sFile)
+        oFileData.Tables("CompanyServers").Rows(0)("LastUsed") = CStr(#12/31/2020#)
+        oFileData.Tables("CompanyServers").Rows(1)("LastUsed") = CStr(#1/5/2021#)
+        oFileData.WriteXml(sFile, XmlWriteMode.WriteSchema)
+        Assert.Equal(0, oList.ReadStartupXMLForServers(oServers, sErr))
+        Assert.Equal(#1/5/2021#, CDate(oServers(0)("LastUsed")))
 
         ' Names already listed are not listed twice.
         Assert.Equal(0, oCommon.CreateServerNameStartupXML(New Collection From {"srvb", "srvD"}, sErr))
