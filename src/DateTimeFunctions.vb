@@ -614,6 +614,9 @@ Public Class DateTimeFunctions
                     dtConverted = dtConverted + " " & Left(sTime, 2) & ":" & Mid(sTime, 3, 2) & ":" & Right(sTime, 2)
                 End If
             End If
+        Else
+            ' 0 stands for no time, as TimeToLongPf packs Min_Date_Time.
+            dtConverted = Min_Date_Time
         End If
 
         On Error GoTo Error_Handler
@@ -672,6 +675,7 @@ Error_Handler:
                 ' Slices a yyyymmdd number, e.g. 20240305 gives 2024, 03, 05. DateSerial rolls
                 ' out-of-range parts over, so day 30 of February lands in March.
                 dtTemp = DateSerial(Left$(LongDateToConvert, 4), Mid$(LongDateToConvert, 5, 2), Right$(LongDateToConvert, 2))
+                dtTemp = dtTemp.Add(LongToTimePf(LongTimeToConvert).TimeOfDay)
                 Return dtTemp
             End If
         End If

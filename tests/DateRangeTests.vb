@@ -34,6 +34,8 @@ Public Class DateRangeTests
         Dim oDates As New DateTimeFunctions
         Assert.Equal({"09:05:07", "12:00:00", "12:34:56", "14:30:00"},
                      {90507L, 120000L, 123456L, 143000L}.Select(Function(l) oDates.LongToTimePf(l).ToString("HH:mm:ss")).ToArray)
+        ' 0, no time, is the same no-date value that the date converter gives for 0.
+        Assert.Equal(oDates.LongToDateTimePf(0), oDates.LongToTimePf(0))
         Assert.Equal(123456L, oDates.TimeToLongPf(#12:34:56 PM#))
         Assert.Equal("140509", oDates.TimeToString(#2:05:09 PM#, True, False))
         Assert.Equal("2400", oDates.TimeToString(#12:00:00 AM#, False, True))
