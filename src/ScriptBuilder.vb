@@ -535,10 +535,10 @@ Public Class ScriptBuilder
 
                 '   Build the length of the field based on the data type
                 Select Case oRow("type_name").ToString
-                    Case "varchar", "char"
-                        oStreamWriter.Write("(" & oRow("max_length").ToString & ") ")
+                    Case "varchar", "char", "varbinary", "binary"
+                        oStreamWriter.Write("(" & If(oRow("max_length") = -1, "max", oRow("max_length").ToString) & ") ")
                     Case "nvarchar", "nchar"
-                        ' max_length counts bytes, two per character; -1 is max.
+                        ' max_length counts bytes, two per character; -1 is max, here and above.
                         oStreamWriter.Write("(" & If(oRow("max_length") = -1, "max", oRow("max_length") \ 2) & ") ")
                     Case "decimal"
                         oStreamWriter.Write("(" & oRow("precision").ToString & "," & oRow("scale").ToString & ") ")
@@ -796,7 +796,7 @@ Public Class ScriptBuilder
                 If Not String.IsNullOrEmpty(c_sCommentBreakByColumnValue) Then
                     ' The column named here must be one of the selected columns, so it cannot be
                     ' an identity column or one excluded above.
-                    If String.Compare(sPrevCommentBreak, CStr(oRow1(c_sCommentBreakByColumnValue))) <> 0 Then
+                    If String.Compare(sPrevCommentBreak, oRow1(c_sCommentBreakByColumnValue).ToString) <> 0 Then
                         oStreamWriter.WriteLine("")
                         oStreamWriter.WriteLine(c_sEmptySpace.PadRight(c_iTabSpaces) & "--" & oRow1(c_sCommentBreakByColumnValue).ToString)
                         sPrevCommentBreak = oRow1(c_sCommentBreakByColumnValue).ToString
@@ -825,12 +825,12 @@ Public Class ScriptBuilder
                         sValue = "'" & oRow1(sColumnName).ToString & "'"
                     ElseIf oDataTable.Columns(sColumnName).DataType Is GetType(String) Then
                         ' The IF NOT EXISTS test runs directly, not through sp_executesql, so
-                        ' quotes are doubled only once: O'Brien becomes 'O''Brien'. TrimEnd drops
+                        ' quotes are doubled only once: O'Brien becomes N'O''Brien'. TrimEnd drops
                         ' trailing padding, the same as in the insert values.
                         sValue = oRow1(sColumnName).ToString.TrimEnd.Replace("'", "''")
-                        sValue = "'" & sValue & "'"
+                        sValue = "N'" & sValue & "'"
                     ElseIf oDataTable.Columns(sColumnName).DataType Is GetType(System.DateTime) Then
-                        sValue = "'" & oRow1(sColumnName).ToString & "'"
+                        sValue = "'" & CDate(oRow1(sColumnName)).ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "'"
                     ElseIf oDataTable.Columns(sColumnName).DataType Is GetType(Boolean) Then
                         ' Booleans are written as 1 or 0 for bit columns.
                         sValue = If(CType(oRow1(sColumnName), Boolean), "1", "0")
@@ -874,12 +874,13 @@ Public Class ScriptBuilder
                         ' The insert text sits inside an N'...' literal passed to sp_executesql,
                         ' so quotes are doubled twice. Each quote in the value becomes four, and
                         ' the wrapping '' becomes one quote inside the dynamic SQL. Example:
-                        ' O'Brien is written as ''O''''Brien'', sp_executesql receives 'O''Brien',
-                        ' and the row gets O'Brien.
+                        ' O'Brien is written as N''O''''Brien'', sp_executesql receives N'O''Brien',
+                        ' and the row gets O'Brien. The N keeps characters outside the code page.
                         sValue = oRow1(c1).ToString.TrimEnd.Replace("'", "''''")
-                        oStreamWriter.Write("''" & sValue & "''")
+                        oStreamWriter.Write("N''" & sValue & "''")
                     ElseIf oDataTable.Columns(c1).DataType Is GetType(System.DateTime) Then
-                        oStreamWriter.Write("''" & oRow1(c1).ToString & "''")
+                        ' ISO 8601 reads the same in every language and keeps the milliseconds.
+                        oStreamWriter.Write("''" & CDate(oRow1(c1)).ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "''")
                     ElseIf oDataTable.Columns(c1).DataType Is GetType(Boolean) Then
                         oStreamWriter.Write(If(CType(oRow1(c1), Boolean), "1", "0"))
                     Else

@@ -17,7 +17,7 @@ Public Class TableToolsTests
             TestDatabase.Exec(db, "create table Items (ID int IDENTITY(1,1) NOT NULL, ItemNo varchar(20) NOT NULL, Descr char(10) NULL, Qty int NULL, Price float NULL, Added datetime NULL)")
             TestDatabase.Exec(db, "create unique index IX_Items_ItemNo on Items (ItemNo)")
             TestDatabase.Exec(db, "insert into Items (ItemNo, Descr, Qty, Price, Added) values ('A1', 'it''s', 5, 1.5, '2024-03-04 10:11:12'), ('B2', NULL, 7, NULL, NULL)")
-            TestDatabase.Exec(db, "insert into wsTerms values (7, N'fr_FR', N'Commande %1 de %2'); insert into wssettings_sql (settinggroup, settingname, valuetype, DecimalValue) values ('grp', 'rate', 3, 2.5)")
+            TestDatabase.Exec(db, "insert into wsTerms values (7, N'fr_FR', N'Commande %1 de %2'); insert into wssettings_sql (settinggroup, settingname, valuetype, DecimalValue, DateValue) values ('grp', 'rate', 3, 2.5, '2024-03-04 10:11:12.123')")
         End If
         Return db
     End Function
@@ -60,15 +60,19 @@ Public Class TableToolsTests
         sb.IncludeDropTable = True : sb.IncludeCreateTable = True : sb.IncludeIndexes = True : sb.IncludeInserts = True
         sb.ScriptOutputPath = sFile
         sb.WriteScriptToProperty = True
+        ' A heading for each Descr, which B2 holds as NULL.
+        sb.CommentBreakByColumnValue = "Descr"
         Try
             Assert.Equal(0, sb.GenerateScript(sErr))
             Assert.Equal(File.ReadAllText(sFile).TrimEnd, sb.TableScript.TrimEnd)
             Dim target As String = TestDatabase.MacolaCompany("MacScriptTarget")
             TestDatabase.Exec(target, File.ReadAllText(sFile))
-            Assert.Equal("A1|it's|5|1.5|2024-03-04 10:11:12;B2||7||", Rows(target, "select ItemNo, Descr, Qty, Price, Added from Items order by ItemNo"))
+            Assert.Equal("A1|it's|5|1.5|2024-03-04 10:11:12.000;B2||7||", Rows(target, "select ItemNo, Descr, Qty, Price, Added from Items order by ItemNo"))
             Assert.Equal(1, CInt(TestDatabase.Scalar(target, "select count(*) from sys.indexes where name = 'IX_Items_ItemNo'")))
-            ' The product's own tables: nvarchar columns keep their lengths, decimal(18,4) its scale.
-            For Each sTable As String In {"wsTerms", "wssettings_sql"}
+            ' The product's own tables: nvarchar columns keep their lengths, decimal(18,4) its scale,
+            ' varbinary(max) its max, a date its milliseconds.
+            sb.CommentBreakByColumnValue = ""
+            For Each sTable As String In {"wsTerms", "wssettings_sql", "wsDocuments"}
                 sb.TableName = sTable
                 Assert.Equal(0, sb.GenerateScript(sErr))
                 TestDatabase.Exec(target, File.ReadAllText(sFile))
@@ -87,7 +91,7 @@ Public Class TableToolsTests
     End Sub
 
     Private Shared Function Rows(ByVal db As String, ByVal sSql As String) As String
-        Return String.Join(";", TestDatabase.Table(db, sSql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm:ss"), v.ToString.Trim)))))
+        Return String.Join(";", TestDatabase.Table(db, sSql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff"), v.ToString.Trim)))))
     End Function
 
     <Fact>
