@@ -9,7 +9,7 @@ Partial Public Class cSqlProcessor
     ''' Returns 0 unless creating the HANA command fails. In that case it returns the factory's
     ''' code, with the message in sRtnErr.
     ''' </summary>
-    Private Function SAPGetRecordsAffected(ByVal iRecordsAffected As Integer, ByRef sRtnErr As String) As Integer
+    Private Function SAPGetRecordsAffected(ByRef iRecordsAffected As Integer, ByRef sRtnErr As String) As Integer
         If SAPDBType = SAPDBType.HANADB Then
             Dim oCommand As Object = c_oCommon.GetNewHANACommand(SAPGetRecordsAffected, sRtnErr)
             If SAPGetRecordsAffected <> 0 Then
