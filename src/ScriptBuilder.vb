@@ -883,6 +883,9 @@ Public Class ScriptBuilder
                         oStreamWriter.Write("''" & CDate(oRow1(c1)).ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & "''")
                     ElseIf oDataTable.Columns(c1).DataType Is GetType(Boolean) Then
                         oStreamWriter.Write(If(CType(oRow1(c1), Boolean), "1", "0"))
+                    ElseIf oDataTable.Columns(c1).DataType Is GetType(Byte()) Then
+                        ' Binary values are written as a 0x hexadecimal literal.
+                        oStreamWriter.Write("0x" & BitConverter.ToString(CType(oRow1(c1), Byte())).Replace("-", ""))
                     Else
                         oStreamWriter.Write(oRow1(c1).ToString)
                     End If

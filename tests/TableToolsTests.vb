@@ -17,7 +17,7 @@ Public Class TableToolsTests
             TestDatabase.Exec(db, "create table Items (ID int IDENTITY(1,1) NOT NULL, ItemNo varchar(20) NOT NULL, Descr char(10) NULL, Qty int NULL, Price float NULL, Added datetime NULL)")
             TestDatabase.Exec(db, "create unique index IX_Items_ItemNo on Items (ItemNo)")
             TestDatabase.Exec(db, "insert into Items (ItemNo, Descr, Qty, Price, Added) values ('A1', 'it''s', 5, 1.5, '2024-03-04 10:11:12'), ('B2', NULL, 7, NULL, NULL)")
-            TestDatabase.Exec(db, "insert into wsTerms values (7, N'fr_FR', N'Commande %1 de %2'); insert into wssettings_sql (settinggroup, settingname, valuetype, DecimalValue, DateValue) values ('grp', 'rate', 3, 2.5, '2024-03-04 10:11:12.123')")
+            TestDatabase.Exec(db, "insert into wsTerms values (7, N'fr_FR', N'Commande %1 de %2'); insert into wssettings_sql (settinggroup, settingname, valuetype, DecimalValue, DateValue) values ('grp', 'rate', 3, 2.5, '2024-03-04 10:11:12.123'); insert into wsDocuments (DocType, attachment) values ('PICK', 0x0A1B2C)")
         End If
         Return db
     End Function
@@ -70,7 +70,7 @@ Public Class TableToolsTests
             Assert.Equal("A1|it's|5|1.5|2024-03-04 10:11:12.000;B2||7||", Rows(target, "select ItemNo, Descr, Qty, Price, Added from Items order by ItemNo"))
             Assert.Equal(1, CInt(TestDatabase.Scalar(target, "select count(*) from sys.indexes where name = 'IX_Items_ItemNo'")))
             ' The product's own tables: nvarchar columns keep their lengths, decimal(18,4) its scale,
-            ' varbinary(max) its max, a date its milliseconds.
+            ' varbinary(max) its max and bytes, a date its milliseconds.
             sb.CommentBreakByColumnValue = ""
             For Each sTable As String In {"wsTerms", "wssettings_sql", "wsDocuments"}
                 sb.TableName = sTable
@@ -80,6 +80,7 @@ Public Class TableToolsTests
                     Assert.Equal(Rows(Company(), sSql), Rows(target, sSql))
                 Next
             Next
+            Assert.Equal(New Byte() {&HA, &H1B, &H2C}, CType(TestDatabase.Scalar(target, "select attachment from wsDocuments"), Byte()))
 
             sb.TableName = "NoSuchTable"
             Assert.Equal(-1, sb.GenerateScript(sErr))
