@@ -1120,49 +1120,33 @@ Public Class UserCustomize
             End Try
 
             iStep = 10
-            ' A security level of -1000 means the level is carried over from the row being
-            ' replaced, and a null stored level becomes 0. Here sViewGuid must parse as a GUID;
-            ' otherwise New Guid throws and the catch block rolls back.
-            If iSecurityLevel = -1000 Then
-                With c_cmdHeaderRead.Parameters
-                    .Item("@Name").Value = sLayoutName.ToUpper.Trim
-                    Dim guID As New Guid(sViewGuid)
-                    .Item("@ProcessID").Value = guID
-                    .Item("@Name").Value = sLayoutName.ToUpper.Trim
-                    .Item("@LanguageCode").Value = sLangCode
-                End With
-                iStep = 12
-                Dim dr As DataRow = Nothing
-                Dim bRecordFound As Boolean = False
-                iReturnCode = c_oSqlProcessor.ReturnSingleRow(c_cmdHeaderRead, True, dr, bRecordFound, sRtnErrMsg)
-                If iReturnCode = 0 And bRecordFound Then
-                    iSecurityLevel = IIf(IsDBNull(dr.Item("SecurityLvl")), 0, dr.Item("SecurityLvl"))
-                End If
-                iStep = 12.1
-                If iReturnCode <> 0 Then
-                    iStep = 12.2
-                    iReturnCode = c_oSqlProcessor.RollbackSqlTransaction(sRtnErrMsg)
-                    sRtnErrMsg = "SaveLayout:cmdHeaderRead:" & sRtnErrMsg
-                    iStep = 12.3
-                    Return -1
-                End If
-                iStep = 13
-            End If
-            ' Stream5 holds SaveMiscData's settings, which a layout save does not write: the row
-            ' being replaced hands them on to the new one.
+            ' The row being replaced is read first. A security level of -1000 means the level is
+            ' carried over from it, and a null stored level becomes 0; its Stream5, which holds
+            ' SaveMiscData's settings that a layout save does not write, goes on to the new row.
+            ' sViewGuid parses as a GUID here, as GetLayoutID above has already required.
             With c_cmdHeaderRead.Parameters
                 .Item("@Name").Value = sLayoutName.ToUpper.Trim
-                .Item("@ProcessID").Value = If(sViewGuid.Trim = "", System.DBNull.Value, CObj(New Guid(sViewGuid)))
+                Dim guID As New Guid(sViewGuid)
+                .Item("@ProcessID").Value = guID
+                .Item("@Name").Value = sLayoutName.ToUpper.Trim
                 .Item("@LanguageCode").Value = sLangCode
             End With
-            Dim drReplaced As DataRow = Nothing
-            Dim bReplacedFound As Boolean = False
-            iReturnCode = c_oSqlProcessor.ReturnSingleRow(c_cmdHeaderRead, True, drReplaced, bReplacedFound, sRtnErrMsg)
+            iStep = 12
+            Dim dr As DataRow = Nothing
+            Dim bRecordFound As Boolean = False
+            iReturnCode = c_oSqlProcessor.ReturnSingleRow(c_cmdHeaderRead, True, dr, bRecordFound, sRtnErrMsg)
+            If iSecurityLevel = -1000 And iReturnCode = 0 And bRecordFound Then
+                iSecurityLevel = IIf(IsDBNull(dr.Item("SecurityLvl")), 0, dr.Item("SecurityLvl"))
+            End If
+            iStep = 12.1
             If iReturnCode <> 0 Then
+                iStep = 12.2
                 sRtnErrMsg = "SaveLayout:cmdHeaderRead:" & sRtnErrMsg
                 iReturnCode = c_oSqlProcessor.RollbackSqlTransaction("")
+                iStep = 12.3
                 Return -1
             End If
+            iStep = 13
             iStep = 14
             With c_cmdHeaderDelete.Parameters
 
@@ -1251,7 +1235,7 @@ Public Class UserCustomize
                 .Item("@AprStream").Value = oStreamReader5.ReadToEnd
                 .Item("@AprStream2").Value = oStreamReader6.ReadToEnd
                 .Item("@DockPanelStream").Value = oStreamReader7.ReadToEnd
-                .Item("@Stream5").Value = If(bReplacedFound, drReplaced.Item("Stream5"), System.DBNull.Value)
+                .Item("@Stream5").Value = If(bRecordFound, dr.Item("Stream5"), System.DBNull.Value)
                 iStep = 21
                 .Item("@CreatedBy").Value = ""
                 ' The row is recreated on every save, so CreatedDate always holds the time of the
