@@ -834,6 +834,8 @@ Public Class ScriptBuilder
                     ElseIf oDataTable.Columns(sColumnName).DataType Is GetType(Boolean) Then
                         ' Booleans are written as 1 or 0 for bit columns.
                         sValue = If(CType(oRow1(sColumnName), Boolean), "1", "0")
+                    ElseIf oDataTable.Columns(sColumnName).DataType Is GetType(Byte()) Then
+                        sValue = "0x" & BitConverter.ToString(CType(oRow1(sColumnName), Byte())).Replace("-", "")
                     Else
                         sValue = oRow1(sColumnName).ToString
                     End If

@@ -81,6 +81,12 @@ Public Class TableToolsTests
                 Next
             Next
             Assert.Equal(New Byte() {&HA, &H1B, &H2C}, CType(TestDatabase.Scalar(target, "select attachment from wsDocuments"), Byte()))
+            ' Inserts only where the row is missing: the test names the binary column.
+            sb.IncludeDropTable = False : sb.IncludeCreateTable = False : sb.IncludeIndexes = False
+            sb.InsertIfNotExistsSQL = "select 1 from wsDocuments where attachment = @attachment"
+            Assert.Equal(0, sb.GenerateScript(sErr))
+            TestDatabase.Exec(target, File.ReadAllText(sFile))
+            Assert.Equal(1, CInt(TestDatabase.Scalar(target, "select count(*) from wsDocuments")))
 
             sb.TableName = "NoSuchTable"
             Assert.Equal(-1, sb.GenerateScript(sErr))
